@@ -30,7 +30,7 @@ namespace GallaLia
                 // signs in as the current Windows account.
                 var user = DirectoryServices.UserPrincipal.Current;
 
-                var ADSSOData = new Structures.ADSSOData
+                var ADSSOData = new SelvoNia.Structures.ADSSOData
                 {
                     ADGroupSID = group.Sid.ToString(),
                     ADSID = user.Sid.ToString(),
@@ -56,7 +56,7 @@ namespace GallaLia
         /// </returns>
         public static string PerformADAuth(string baseUrl, string username, string password)
         {
-            var adData = new Structures.ADData()
+            var adData = new SelvoNia.Structures.ADData()
             {
                 ADUsername = username,
                 ADPassword = password

@@ -75,11 +75,6 @@ namespace GallaLia
             return await Helpers.GetResultAsync<List<DBSEvent>>(response);
         }
 
-        public static async Task<List<DBSRecord>> GetDBSCurrentlySignedIn(NetworkInfo networkInfo)
-        {
-            return await Helpers.RunWebRequestAsync<List<DBSRecord>>(Helpers.CreateWebRequest(networkInfo, "GET", "GetDBSCurrentlySignedIn", true));
-        }
-
         public static async Task<List<DBSEvent>> GetDbsEvents(NetworkInfo networkInfo, DateTime startDate, DateTime endDate, string dbsId)
         {
             // Unlike GetAllDbsEvents, this route takes seconds precision only, so milliseconds are
@@ -237,11 +232,6 @@ namespace GallaLia
         public static Dictionary<string, string> ReturnApplicationFiles(NetworkInfo networkInfo, string applicationRequested)
         {
             return Helpers.RunWebRequest<Dictionary<string, string>>(Helpers.CreateWebRequest(networkInfo, "GET", "ReturnApplicationFiles/" + applicationRequested, true));
-        }
-
-        public static async Task<List<ScanInfo>> ListAllScanCodes(NetworkInfo networkInfo)
-        {
-            return await Helpers.RunWebRequestAsync<List<ScanInfo>>(Helpers.CreateWebRequest(networkInfo, "GET", "ListAllScanCodes", true));
         }
     }
 }

@@ -1,11 +1,11 @@
 namespace GallaLia
 {
     using SelvoNia.Structures;
-    using System;
-    using System.Collections.Generic;
-    using System.Globalization;
-    using System.IO;
-    using System.Net;
+    using global::System;
+    using global::System.Collections.Generic;
+    using global::System.Globalization;
+    using global::System.IO;
+    using global::System.Net;
     using Newtonsoft.Json;
 
     /// <summary>
@@ -424,7 +424,7 @@ namespace GallaLia
         {
             // The steps run inside out: build the POST, serialize the activity into its body, then
             // send it and read the reply as a string dictionary.
-            return Helpers.RunWebRequest<Dictionary<string, string>>(Helpers.WriteToWebRequest<GroupTrackingActivity>(Helpers.CreateWebRequest(networkInfo, "POST", "AddGroupTrackingActivity", true), Activity));
+            return Helpers.RunWebRequest<Dictionary<string, string>>(Helpers.WriteToWebRequest(Helpers.CreateWebRequest(networkInfo, "POST", "AddGroupTrackingActivity", true), Activity));
         }
 
         //Other endpoints

@@ -4,6 +4,8 @@ using System.Globalization;
 using System.IO;
 using System.Net;
 using System.Net.Http;
+using System.Net.Security;
+using System.Security.Cryptography.X509Certificates;
 using System.Text;
 using System.Threading.Tasks;
 using Newtonsoft.Json;
@@ -41,6 +43,13 @@ namespace GallaLia
 		private static string EscapePathSegment(string value)
 		{
 			return value == null ? string.Empty : Uri.EscapeDataString(value);
+		}
+
+		private static bool AcceptAllCertifications(object sender, X509Certificate certification, X509Chain chain, SslPolicyErrors sslPolicyErrors)
+		{
+			// As in the SIMS Connect client: the server certificate is accepted only when the
+			// platform found no policy errors.
+			return sslPolicyErrors == SslPolicyErrors.None;
 		}
 
 		public static Dictionary<string, string> DeleteUser(NetworkInfo networkInfo, string UserID)

@@ -2,7 +2,7 @@ using Newtonsoft.Json;
 using System;
 using System.Net;
 
-namespace GallaLia
+namespace GallaLia.Exceptions
 {
     /// <summary>
     /// Raised for authentication failures; the original WebException is kept as the inner exception

@@ -99,10 +99,10 @@ namespace GallaLia.DoorAccess
             return result;
         }
 
-        public static List<Department> GetDepartments(NetworkInfo networkInfo)
+        public static List<SelvoNia.DoorAccessControl.Department> GetDepartments(NetworkInfo networkInfo)
         {
             var request = Helpers.CreateWebRequest(networkInfo, "GET", "DoorAccess/GetDepartments", true);
-            var result = Helpers.RunWebRequest<List<Department>>(request);
+            var result = Helpers.RunWebRequest<List<SelvoNia.DoorAccessControl.Department>>(request);
             return result;
         }
 

@@ -1,10 +1,10 @@
 namespace GallaLia.People
 {
-    using System;
-    using System.Globalization;
-    using System.Net;
+    using global::System;
+    using global::System.Globalization;
+    using global::System.Net;
     using SelvoNia.Pupils;
-    using System.Collections.Generic;
+    using global::System.Collections.Generic;
     using SelvoNia;
 
     public class PupilFunctions
