@@ -58,7 +58,19 @@ namespace NorletraCore
 
 		public IEnumerable<JObject> All(string table) => Table(table).Select(r => r.Data);
 
-		public void Stamp(string table) => Updates[table] = DateTime.Now;
+		/// <summary>Update times the service reads that change with another table's writes.</summary>
+		static readonly Dictionary<string, string> Companion = new Dictionary<string, string>(StringComparer.OrdinalIgnoreCase)
+		{
+			["PupilEvent"] = "ClubEvent",
+			["Visitors"] = "VisitorActivity",
+		};
+
+		public void Stamp(string table)
+		{
+			Updates[table] = DateTime.Now;
+			if (Companion.TryGetValue(table, out var other))
+				Updates[other] = Updates[table];
+		}
 
 		/// <summary>Adds a record and stamps its table (and any other tables named).</summary>
 		public void Add(string table, JObject item, params string[] alsoStamp)
