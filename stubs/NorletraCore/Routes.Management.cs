@@ -1,0 +1,15 @@
+// Stand-in for the NorletraCore API: the routes that GallaLia's tests call (Management group), one handler each, sharing the store.
+using System;
+using System.Collections.Generic;
+using System.Linq;
+using Newtonsoft.Json.Linq;
+
+namespace NorletraCore
+{
+	public static class ManagementRoutes
+	{
+		public static readonly List<Route> All = new List<Route>
+		{
+		};
+	}
+}
