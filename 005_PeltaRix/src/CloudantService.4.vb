@@ -87,7 +87,7 @@ Partial Public Class CloudantService
                 ' Match Cloudant and DBS
                 Dim cloudantStaff As CloudantStaff = Nothing
                 If cloudantPersonnel IsNot Nothing Then
-                    cloudantStaff = cloudantPersonnel.Find(Function(c) CBool(c.Id = dbsRecord.ID))
+                    cloudantStaff = cloudantPersonnel.Find(Function(c) CBool(c?.Id = dbsRecord.ID))
                 End If
                 ' A disabled record that has no Cloudant document is never created.
                 If cloudantStaff Is Nothing Then

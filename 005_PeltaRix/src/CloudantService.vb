@@ -439,7 +439,7 @@ Partial Public Class CloudantService
 
     Private Function CreateHttpClient(baseAddress As Uri) As HttpClient
 
-        If NorletraAnywhereSettings Is Nothing Then
+        If NorletraAnywhereSettings.ProxyAddress Is Nothing Then
             'these have to be read from the local datastore because the cloud DB is only contactable via 
             'the IA webserver
 

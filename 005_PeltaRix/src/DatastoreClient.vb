@@ -42,7 +42,7 @@ End Class
 ''' <summary>
 ''' Wraps ClientFunctions calls with one NetworkInfo. Most calls turn an exception into an empty
 ''' list, an empty string, False or Nothing rather than throwing. Only GetTableUpdates checks the
-''' token and reconnects.
+''' token and reconnects by itself; Reconnect serves callers that found the connection lost.
 ''' </summary>
 Public Class DatastoreClient
 
@@ -101,6 +101,14 @@ Public Class DatastoreClient
         End If
     End Function
 
+
+    ''' <summary>
+    ''' Requests a new token with the stored credentials, which NetworkDetails no longer holds.
+    ''' </summary>
+    Public Function Reconnect() As String
+        ConnectServiceToDB(MyUrl, MyUsername, MyPassword, MyPartnerid)
+        Return NetworkDetails.securityToken
+    End Function
 
     Public Function GetPupilList(IncludeDisabled As Boolean) As List(Of PupilRecord)
 

@@ -443,7 +443,6 @@ Public Class LongPoll
                         ' next change or heartbeat, within about 5 s.
                         While Not reader.EndOfStream AndAlso Not cancellationToken.IsCancellationRequested
                             ProcessPolledData(Await reader.ReadLineAsync())
-                            reader.DiscardBufferedData()
                         End While
                     End Using
                 End Using

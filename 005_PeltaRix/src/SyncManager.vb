@@ -52,7 +52,7 @@ Class SyncManager
         Dim token As String = Nothing
         While retry = True
             Try
-                token = ClientFunctions.GetSecurityToken(_datastoreClient.NetworkDetails)
+                token = _datastoreClient.Reconnect()
                 If String.IsNullOrEmpty(token) Then
                     retry = True
                 Else

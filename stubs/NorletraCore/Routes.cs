@@ -105,22 +105,22 @@ namespace NorletraCore
 				.Where(p => string.IsNullOrEmpty((string)p["EventName"]) ? c.Bool(2) : c.Bool(3))
 				.Select(p => ExtendedPrebook(c, p))),
 
-			// Events ({EventID, EventName, EventDate, Members: [ids], Questions: [...]})
+			// Events ({EventID, EventName, StartDate, EndDate, Members: [ids], Questions: [...]})
 			new Route("GET", "GetEventsByDate", 3, c => c.Store.All("Events")
-				.Where(e => Store.InRange(Store.DateOf(e, "EventDate"), Store.DayStart(c.Arg(0)), Store.DayEnd(c.Arg(1))))
+				.Where(e => Store.InRange(Store.DateOf(e, "StartDate"), Store.DayStart(c.Arg(0)), Store.DayEnd(c.Arg(1))))
 				.Select(e => c.Bool(2) ? e : Without(e, "Questions"))),
 			new Route("GET", "GetEventsByMember", 1, c => c.Store.All("Events")
 				.Where(e => e["Members"] is JArray members && members.Any(m => (string)m == c.Arg(0)))),
 
-			// Groups, destinations and group tracking ({ID, Name, Disabled}; members {GroupID, PupilID};
-			// activity {ActivityID, ActivityDate, Completed})
+			// Groups, destinations and group tracking ({ID, Name, Enabled}; members {GroupID, PupilID};
+			// activity {ActivityID, StartDateTime, Completed})
 			new Route("GET", "ListGroupTrackingActivity", 3, c => c.Store.All("GroupTrackingActivity")
-				.Where(a => Store.InRange(Store.DateOf(a, "ActivityDate"), c.Date(0), c.Date(1)) && (c.Bool(2) || !Store.Flag(a, "Completed")))),
-			new Route("GET", "ListPupilGroups", 1, c => c.Store.All("PupilGroups").Where(g => c.Bool(0) || !Store.Flag(g, "Disabled"))),
+				.Where(a => Store.InRange(Store.DateOf(a, "StartDateTime"), c.Date(0), c.Date(1)) && (c.Bool(2) || !Store.Flag(a, "Completed")))),
+			new Route("GET", "ListPupilGroups", 1, c => c.Store.All("PupilGroups").Where(g => c.Bool(0) || Store.Flag(g, "Enabled"))),
 			new Route("GET", "ListPupilGroupMembers", 1, c => GroupMembers(c)),
 			new Route("GET", "ListPupilGroupMembersSignedOut", 1, c => GroupMembers(c)
 				.Where(m => (string)c.Store.Find("Pupils", "PupilID", (string)m["PupilID"])?.Data["LastActivity"] == "OUT")),
-			new Route("GET", "ListDestinations", 1, c => c.Store.All("Destinations").Where(d => c.Bool(0) || !Store.Flag(d, "Disabled"))),
+			new Route("GET", "ListDestinations", 1, c => c.Store.All("Destinations").Where(d => c.Bool(0) || Store.Flag(d, "Enabled"))),
 
 			// A pupil's extended data, by the pupil's PersonID
 			new Route("GET", "GetMedicalConditions", 1, c => PersonRows(c, "MedicalConditions")),

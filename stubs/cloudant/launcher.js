@@ -1,17 +1,14 @@
 // Replacement for Cloudant (the CouchDB HTTP API the PeltaRix service syncs with): npm's
 // express-pouchdb, the server inside pouchdb-server 4.2.0, in memory on 127.0.0.1:PORT.
 // It lets in only HTTP Basic auth with the one key pair given (a Cloudant API key and its
-// password) and mends the two places where pouchdb-server differs from CouchDB on the service's
-// own calls: _bulk_get with an empty "docs" list never answers, and a continuous _changes feed
-// keeps running after its client has gone.
+// password), and mends the one place where pouchdb-server differs from CouchDB on the service's
+// own calls: a continuous _changes feed (the service's long poll) kept running after its client
+// had gone, with its listener and heartbeat timer.
 // Usage: node launcher.js PORT KEY PASSWORD     (setup.sh puts in the service's database)
 'use strict';
 const express = require('express');
-const bodyParser = require('body-parser');
 const wrappers = require('pouchdb-wrappers');
-const PouchDB = require('pouchdb-core')
-  .plugin(require('pouchdb-adapter-memory'))
-  .plugin(require('pouchdb-mapreduce'));
+const PouchDB = require('pouchdb-core').plugin(require('pouchdb-adapter-memory'));
 
 const [port, key, password] = process.argv.slice(2);
 if (!port || !key || !password) {
@@ -20,8 +17,7 @@ if (!port || !key || !password) {
 }
 
 const pouchApp = require('express-pouchdb')(PouchDB.defaults({ adapter: 'memory' }), {
-  mode: 'minimumForPouchDB',
-  overrideMode: { include: ['routes/find'] }
+  mode: 'minimumForPouchDB'
 });
 
 // Remembers the response of a feed's request, so the feed can be ended when it closes.
@@ -59,13 +55,6 @@ app.use((req, res, next) => {
 
 app.get('/:db/_changes', (req, res, next) => {
   req.query[feedResponse] = res;
-  next();
-});
-
-app.post('/:db/_bulk_get', bodyParser.json({ limit: '64mb' }), (req, res, next) => {
-  if (req.body && Array.isArray(req.body.docs) && req.body.docs.length === 0) {
-    return res.json({ results: [] });
-  }
   next();
 });
 

@@ -17,7 +17,7 @@ node "$HERE/launcher.js" "$PORT" "$KEY" "$PASSWORD" < /dev/null > "$DIR/cloudant
 echo $! > "$DIR/cloudant.pid"
 for i in $(seq 50); do
     if curl -s -f -o /dev/null -u "$KEY:$PASSWORD" "http://127.0.0.1:$PORT/"; then
-        exec "$HERE/setup.sh" "http://127.0.0.1:$PORT" "$KEY" "$PASSWORD" "$EID"
+        exec sh "$HERE/setup.sh" "http://127.0.0.1:$PORT" "$KEY" "$PASSWORD" "$EID"
     fi
     kill -0 "$(cat "$DIR/cloudant.pid")" 2>/dev/null || break
     sleep 0.2

@@ -1,0 +1,32 @@
+using System.Linq;
+using GallaLia.Core;
+using SelvoNia;
+using Xunit;
+
+namespace GallaLia.Tests
+{
+	[Collection("Core")]
+	public class CoreTests
+	{
+		readonly CoreStandIn _core;
+		public CoreTests(CoreStandIn core) => _core = core;
+
+		[Fact]
+		public void CoresRegisterLockTakeInstructionsAndBiometrics()
+		{
+			var info = _core.Connect();
+			var gate = RegistrationFunctions.Register(info, "HW-C1", "Gate", "Main Reception");
+			var hall = RegistrationFunctions.Register(info, "HW-C2", "Hall", "Sports Hall");
+			Assert.True(LockingFunctions.LockCoresByID(info, new[] { gate.ID }));
+			var cores = RegistrationFunctions.GetAllRegisteredCores(info).Where(c => c.HardwareID.StartsWith("HW-C")).OrderBy(c => c.Name);
+			Assert.Equal(new[] { ("Gate", "Main Reception", true), ("Hall", "Sports Hall", false) }, cores.Select(c => (c.Name, c.LocationName, c.Locked)));
+
+			CoreInstructionFunctions.AddCoreInstruction(info, new CoreInstruction { CoreId = gate.ID, InstructionType = "Evacuate", EventId = "E-9" });
+			CoreInstructionFunctions.AddCoreInstruction(info, new CoreInstruction { CoreId = gate.ID, InstructionType = "Restart" });
+			Assert.Equal(new[] { "Evacuate", "Restart" }, CoreInstructionFunctions.GetCoreInstructions(info, gate.ID).Select(i => i.InstructionType));
+			Assert.Empty(CoreInstructionFunctions.GetCoreInstructions(info, hall.ID));
+
+			Assert.True(BiometricFunctions.CoreRegistration(info, "HW-C2"));
+		}
+	}
+}

@@ -1,0 +1,52 @@
+using System.Collections.Generic;
+using System.Linq;
+using System.Net;
+using System.Threading.Tasks;
+using GallaLia.Exceptions;
+using GallaLia.Health;
+using Xunit;
+
+namespace GallaLia.Tests
+{
+	[Collection("Core")]
+	public class DeviceAndDirectoryTests
+	{
+		readonly CoreStandIn _core;
+		public DeviceAndDirectoryTests(CoreStandIn core) => _core = core;
+
+		[Fact]
+		public async Task PassportContactsQuickScansAndHealthDeclinesAreServed()
+		{
+			var info = _core.Connect();
+			var contacts = PassportFunctions.GetPupilAssociationDetailsForVisitor(info, "ruth.hart@home.example");
+			Assert.Equal(new[] { "P-1001", "P-1003" }, contacts.Select(c => c.PupilID));
+
+			await QuickScan.UpdateQuickscanRoom(info, "QS-A1", "Lab 3");
+			QuickScan.ApproveQuickScan(info, "QS-A1");
+			var approved = QuickScan.GetQuickScan(info, "QS-A1");
+			Assert.True(approved.DeviceApproved);
+			Assert.Equal("Lab 3", approved.LessonScanRooms);
+			Assert.False(QuickScan.GetQuickScan(info, "QS-B2").DeviceApproved);
+			QuickScan.RemoveQuickScan(info, "QS-B2");
+			Assert.Throws<DatastoreInternalException>(() => QuickScan.GetQuickScan(info, "QS-B2"));
+
+			Assert.Equal("OK", DeclarationFunctions.PrebookedHealthDeclineOnCore(info, "Reception", "PB-4001")["response"]);
+		}
+
+		[Fact]
+		public void DirectorySignInGivesATokenForUsersAndFieldMappings()
+		{
+			var info = _core.Connect();
+			Assert.Throws<WebException>(() => ActiveDirectory.PerformADAuth(_core.BaseUrl, "gokafor", "wrong"));
+			info.securityToken = ActiveDirectory.PerformADAuth(_core.BaseUrl, "gokafor", "Ad-Pass-1");
+
+			var users = ActiveDirectory.GetADUsers(info, "OU=Staff,DC=school,DC=example");
+			Assert.Equal(new[] { "Grace Okafor", "Tom Reyes" }, users.Select(u => u.DisplayName));
+
+			ClientFunctions.AddADMapping(info, "mail", "EmailAddress");
+			ClientFunctions.AddADMapping(info, "title", "StaffPosition");
+			ClientFunctions.DeleteADMapping(info, "title");
+			Assert.Equal(new Dictionary<string, string> { ["mail"] = "EmailAddress" }, ClientFunctions.ListADMappings(info));
+		}
+	}
+}

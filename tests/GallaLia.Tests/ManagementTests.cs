@@ -1,0 +1,161 @@
+using System;
+using System.Collections.Generic;
+using System.Linq;
+using System.Threading.Tasks;
+using GallaLia.Checkpoint;
+using GallaLia.LessonScan;
+using GallaLia.People;
+using GallaLia.Personnel;
+using SelvoNia;
+using SelvoNia.Checkpoint;
+using SelvoNia.LessonScan;
+using SelvoNia.Pupils;
+using SelvoNia.Structures;
+using Xunit;
+
+namespace GallaLia.Tests
+{
+	/// <summary>The management purposes: each writes two or more records through GallaLia and reads them back.</summary>
+	[Collection("Core")]
+	public class ManagementTests
+	{
+		readonly CoreStandIn _core;
+		public ManagementTests(CoreStandIn core) => _core = core;
+
+		[Fact]
+		public async Task OffsiteAssetsAndCheckpointDevicesAreListedUntilDeleted()
+		{
+			var info = _core.Connect();
+			await AssetFunctions.AddOffsiteAssetAsync(info, new OffsiteAsset { AssetId = Guid.NewGuid(), QRCode = "QR-1", IsOffsite = true, DateTaken = new DateTime(2026, 1, 5) });
+			await AssetFunctions.AddOffsiteAssetAsync(info, new OffsiteAsset { AssetId = Guid.NewGuid(), QRCode = "QR-2", IsOffsite = true, DateTaken = new DateTime(2026, 1, 6) });
+			var assets = (await AssetFunctions.GetOffsiteAssetsAsync(info)).ToList();
+			Assert.Equal(new[] { "QR-1", "QR-2" }, assets.Select(a => a.QRCode));
+			await AssetFunctions.DeleteOffsiteAssetAsync(info, assets[0].Id);
+			Assert.Equal(new[] { "QR-2" }, (await AssetFunctions.GetOffsiteAssetsAsync(info)).Select(a => a.QRCode));
+
+			var lab = new Device { CheckpointId = Guid.NewGuid(), CheckpointName = "Lab door", CheckpointLocation = "Science" };
+			DeviceFunctions.SaveCheckpointDevice(info, lab);
+			DeviceFunctions.SaveCheckpointDevice(info, new Device { CheckpointId = Guid.NewGuid(), CheckpointName = "Gym door", CheckpointLocation = "Sports Hall" });
+			lab.CheckpointLocation = "Science Block";
+			DeviceFunctions.SaveCheckpointDevice(info, lab);
+			Assert.Equal(new[] { "Sports Hall", "Science Block" }, DeviceFunctions.GetCheckpointDevices(info).Select(d => d.CheckpointLocation));
+			DeviceFunctions.DeleteCheckpointDevice(info, lab.CheckpointId);
+			Assert.Equal(new[] { "Gym door" }, DeviceFunctions.GetCheckpointDevices(info).Select(d => d.CheckpointName));
+		}
+
+		[Fact]
+		public void DepartmentsAbsencesHolidaysAndPersonnelBookingsAreKept()
+		{
+			var info = _core.Connect();
+			ClientFunctions.AddDepartment(info, new SelvoNia.Structures.Department { Name = "Science" });
+			ClientFunctions.AddDepartment(info, new SelvoNia.Structures.Department { Name = "Site" });
+			ClientFunctions.DeleteDepartment(info, ClientFunctions.ListDepartments(info)[0].ID);
+			Assert.Equal(new[] { "Site" }, ClientFunctions.ListDepartments(info).Select(d => d.Name));
+
+			ClientFunctions.AddAbsenceType(info, new AbsenceType { Name = "Sickness" });
+			var sickness = ClientFunctions.ListAbsenceType(info).Single();
+			ClientFunctions.AddAbsence(info, new Absence { DBSID = "S-2001", AbsenceTypeID = sickness.ID, StartDate = new DateTime(2026, 1, 6) });
+			ClientFunctions.AddAbsence(info, new Absence { DBSID = "S-2002", AbsenceTypeID = sickness.ID, StartDate = new DateTime(2026, 1, 7), EndDate = new DateTime(2026, 1, 9) });
+			Assert.Equal(new[] { "S-2001", "S-2002" }, ClientFunctions.ListAbsence(info).Select(a => a.DBSID));
+
+			ClientFunctions.AddHolidayAllowance(info, new HolidayAllowance { DBSID = "S-2001", Allowance = 25.5m });
+			ClientFunctions.AddHolidayAllowance(info, new HolidayAllowance { DBSID = "S-2002", Allowance = 30m });
+			Assert.Equal(25.5m, ClientFunctions.ListHolidayAllowance(info, "S-2001").Single().Allowance);
+
+			var link = Guid.NewGuid();
+			PersonnelBookingsFunctions.AddPersonnelPrebook(info, new PersonnelBookings { LinkID = link, Reason = "Interview", ExpectedDate = new DateTime(2026, 2, 3, 10, 0, 0) });
+			PersonnelBookingsFunctions.AddPersonnelPrebook(info, new PersonnelBookings { LinkID = link, Reason = "Training", ExpectedDate = new DateTime(2026, 3, 10, 9, 0, 0) });
+			var february = PersonnelBookingsFunctions.GetPersonnelPrebooks(info, link.ToString(), new DateTime(2026, 2, 1), new DateTime(2026, 2, 28));
+			Assert.Equal("Interview", february.Single().Reason);
+			PersonnelBookingsFunctions.DeletePersonnelPrebook(info, february[0].ID);
+			Assert.Empty(PersonnelBookingsFunctions.GetPersonnelPrebooks(info, link.ToString(), new DateTime(2026, 2, 1), new DateTime(2026, 2, 28)));
+		}
+
+		[Fact]
+		public async Task MarksLessonTimetablesAndRoomsAreKept()
+		{
+			var info = _core.Connect();
+			ClientFunctions.AddExternalMark(info, new ExternalMark { PupilID = "P-1001", MarkType = "AM", Mark = "/", MarkDate = DateTime.Today });
+			ClientFunctions.AddExternalMark(info, new ExternalMark { PupilID = "P-1002", MarkType = "PM", Mark = "L", MarkDate = DateTime.Today.AddDays(-1) });
+			Assert.Equal("/", ClientFunctions.GetTodaysMarksForPupil(info, "P-1001").Single().Mark);
+			Assert.Empty(ClientFunctions.GetTodaysMarksForPupil(info, "P-1002"));
+			ClientFunctions.DeleteExternalMark(info, int.Parse(ClientFunctions.GetExternalMarksByType(info, "PM").Single().ID));
+			Assert.Equal(new[] { "P-1001" }, ClientFunctions.GetExternalMarks(info).Select(m => m.PupilID));
+
+			Assert.True(ClientFunctions.WriteClassMarkSessionMarks(info, new List<ClassMarkSessionMark>
+			{
+				new ClassMarkSessionMark { FormID = "7A", PupilID = "P-1001", Session = "AM", Mark = "/" },
+				new ClassMarkSessionMark { FormID = "12B", PupilID = "P-1002", Session = "AM", Mark = "N" },
+			}));
+			Assert.Equal("P-1001", ClientFunctions.GetClassMarkSessionMarks(info, "7A").Single().PupilID);
+
+			Guid amelia = Guid.NewGuid(), oliver = Guid.NewGuid();
+			PupilFunctions.SaveLessonTimetable(info, new List<Timetable>
+			{
+				new Timetable { PupilId = amelia, LessonName = "Maths", StartDateTime = new DateTime(2026, 1, 6, 9, 0, 0) },
+				new Timetable { PupilId = amelia, LessonName = "Art", StartDateTime = new DateTime(2026, 1, 7, 9, 0, 0) },
+				new Timetable { PupilId = oliver, LessonName = "Physics", StartDateTime = new DateTime(2026, 1, 6, 9, 0, 0) },
+			});
+			Assert.Equal("Maths", PupilFunctions.GetLessonTimetables(info, new DateTime(2026, 1, 6), new DateTime(2026, 1, 6, 23, 59, 0), amelia).Single().LessonName);
+
+			await Rooms.SaveLessonScanRooms(info, new List<Room>
+			{
+				new Room { RoomId = Guid.NewGuid(), MISId = "R101", RoomName = "Lab 1", Enabled = true },
+				new Room { RoomId = Guid.NewGuid(), MISId = "R102", RoomName = "Lab 2", Enabled = false },
+			});
+			Assert.Equal(new[] { "R101", "R102" }, (await Rooms.GetLessonScanRooms(info, null, null)).Select(r => r.MISId));
+		}
+
+		[Fact]
+		public void FilesLogsSystemErrorsAndTranslationsAreKept()
+		{
+			var info = _core.Connect();
+			ClientFunctions.AddFile(info, new SelvoNia.Structures.FileInfo { Filename = "badge.png", UsedBy = "Badges", Content = "iVBORw0K" });
+			ClientFunctions.AddFile(info, new SelvoNia.Structures.FileInfo { Filename = "logo.gif", UsedBy = "", Content = "R0lGOD" });
+			var badge = ClientFunctions.ListFiles(info, "Badges", false).Single();
+			Assert.Null(badge.Content);
+			Assert.Equal("iVBORw0K", ClientFunctions.GetFile(info, badge.FileID, true).Content);
+			Assert.Equal("logo.gif", ClientFunctions.ListFiles(info, "", false).Single().Filename);
+			ClientFunctions.DeleteFile(info, badge.FileID);
+			Assert.Empty(ClientFunctions.ListFiles(info, "Badges", false));
+
+			Assert.Equal("OK", ClientFunctions.WriteLog(info, new LogEntry { LogType = "Info", LogMessage = "Badge printed" })["response"]);
+
+			ClientFunctions.AddSystemError(info, new SystemError { ErrorCode = 17, Message = "Printer offline", Image = "iVBORw0K" });
+			ClientFunctions.AddSystemError(info, new SystemError { ErrorCode = 42, Message = "Camera missing" });
+			var errors = ClientFunctions.GetUnactionedSystemErrors(info, false, 1, 100);
+			Assert.Equal(new[] { "Printer offline", "Camera missing" }, errors.Select(e => e.Message));
+			Assert.All(errors, e => Assert.Null(e.Image));
+			ClientFunctions.SetSystemErrorProcessed(info, int.Parse(errors[0].ID));
+			Assert.Equal(new[] { 42 }, ClientFunctions.GetUnactionedSystemErrors(info, false, 1, 100).Select(e => e.ErrorCode));
+
+			ClientFunctions.UpdateTranslation(info, new TranslatedPhrase { LangID = "fr", Phrase = "Sign in", Translation = "Se connecter" });
+			ClientFunctions.UpdateTranslation(info, new TranslatedPhrase { LangID = "fr", Phrase = "Sign out", Translation = "Se déconnecter" });
+			ClientFunctions.UpdateTranslation(info, new TranslatedPhrase { LangID = "de", Phrase = "Sign in", Translation = "Anmelden" });
+			Assert.Equal(new[] { "Se connecter", "Se déconnecter" }, ClientFunctions.GetFullTranslation(info, "fr").Select(t => t.Translation));
+			Assert.Equal("Anmelden", ClientFunctions.GetTranslation(info, new Translation { IsoCode = "de", PropertyType = "Sign in" }));
+		}
+
+		[Fact]
+		public void IncidentsAndChecksAreKept()
+		{
+			var info = _core.Connect();
+			ClientFunctions.AddIncident(info, new Incident { PersonID = "P-1001", IncidentType = "Bullying", IncidentDate = new DateTime(2026, 1, 12, 10, 0, 0), Details = "Playground" });
+			ClientFunctions.AddIncident(info, new Incident { PersonID = "P-1002", IncidentType = "Injury", IncidentDate = new DateTime(2026, 2, 2, 13, 0, 0), Details = "Fell on stairs" });
+			var january = ClientFunctions.GetIncidentsByDateRange(info, new DateTime(2026, 1, 1), new DateTime(2026, 1, 31));
+			Assert.Equal("Playground", january.Single().Details);
+			Assert.Equal("Injury", ClientFunctions.GetIncidentByPersonId(info, "P-1002").Single().IncidentType);
+			ClientFunctions.DeleteIncident(info, january[0].ID);
+			Assert.Equal(new[] { "Injury" }, ClientFunctions.IncidentTypes(info));
+
+			ClientFunctions.AddCheck(info, new Check { CheckName = "DBS Enhanced" });
+			ClientFunctions.AddCheck(info, new Check { CheckName = "First Aid" });
+			var checks = ClientFunctions.ListChecks(info);
+			ClientFunctions.AddDBSCheck(info, new DBSChecks { DBSID = "S-2001", CheckID = checks[0].CheckID, CheckDate = new DateTime(2025, 9, 1) });
+			ClientFunctions.AddDBSCheck(info, new DBSChecks { DBSID = "S-2002", CheckID = checks[1].CheckID, CheckDate = new DateTime(2025, 9, 2) });
+			ClientFunctions.DeleteCheck(info, checks[1].CheckID);
+			Assert.Equal(new[] { "DBS Enhanced" }, ClientFunctions.ListChecks(info).Select(c => c.CheckName));
+			Assert.Equal("S-2001", ClientFunctions.GetDbsChecks(info).Single().DBSID);
+		}
+	}
+}

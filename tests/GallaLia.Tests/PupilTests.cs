@@ -1,0 +1,67 @@
+using System;
+using System.Collections.Generic;
+using System.Linq;
+using SelvoNia.Structures;
+using Xunit;
+
+namespace GallaLia.Tests
+{
+	[Collection("Core")]
+	public class PupilTests
+	{
+		readonly CoreStandIn _core;
+		public PupilTests(CoreStandIn core) => _core = core;
+
+		static PupilRecord Pupil(string first) => new PupilRecord { PupilID = Guid.NewGuid().ToString(), FirstName = first, Surname = "Test", Form = "8D", RecordEnabled = true };
+
+		[Fact]
+		public void PupilEventsAreStoredByPupilAndDisabledPupilsLeaveTheList()
+		{
+			var info = _core.Connect();
+			var day = new DateTime(2030, 2, 3);
+			var lily = Pupil("Lily");
+			var max = Pupil("Max");
+
+			ClientFunctions.AddPupilRecord(info, lily);
+			ClientFunctions.AddPupilRecord(info, max);
+			ClientFunctions.AddPupilEvents(info, new List<PupilEvent>
+			{
+				new PupilEvent { PupilID = lily.PupilID, EventType = "IN", EventDateTime = day.AddHours(8.5), LocID = "Main Reception" },
+				new PupilEvent { PupilID = max.PupilID, EventType = "OUT", EventDateTime = day.AddHours(12), LocID = "Sixth Form Gate" },
+			});
+
+			Assert.Equal("IN", Assert.Single(ClientFunctions.GetPupilEvents(info, day, day, lily.PupilID, false)).EventType);
+			var left = ClientFunctions.GetPupil(info, max.PupilID);
+			Assert.Equal(("OUT", "Sixth Form Gate"), (left.LastActivity, left.LastActivityLocation));
+			ClientFunctions.DisablePupil(info, lily.PupilID);
+			var enabled = ClientFunctions.GetPupilList(info, false).Select(p => p.PupilID).ToList();
+			Assert.Contains(max.PupilID, enabled);
+			Assert.DoesNotContain(lily.PupilID, enabled);
+			Assert.Contains(lily.PupilID, ClientFunctions.GetPupilList(info, true).Select(p => p.PupilID));
+		}
+
+		[Fact]
+		public void ClubsGroupsDestinationsAndTripsAreAddedAndListed()
+		{
+			var info = _core.Connect();
+			var start = DateTime.Now;
+
+			var chessId = ClientFunctions.addClub(info, new Club { Name = "Chess Club B" })["ID"];
+			ClientFunctions.addClub(info, new Club { Name = "Robotics Club" });
+			var groupId = ClientFunctions.AddPupilGroup(info, new PupilGroup { Name = "Year 8 Trip", Enabled = true })["ID"];
+			ClientFunctions.AddPupilToGroup(info, "P-1001", groupId);
+			ClientFunctions.AddPupilToGroup(info, "P-1002", groupId);
+			var museumId = ClientFunctions.AddDestination(info, new Destination { Name = "Natural History Museum", Enabled = true })["ID"];
+			ClientFunctions.AddGroupTrackingActivity(info, new GroupTrackingActivity { ActivityName = "Museum visit", GroupID = groupId, DestinationID = museumId, StartDateTime = start });
+
+			var clubs = ClientFunctions.ListClubs(info, start.Date, start.Date.AddDays(1), false).Select(c => c.Name).ToList();
+			Assert.Contains("Robotics Club", clubs);
+			Assert.Equal("Chess Club B", ClientFunctions.GetClub(info, chessId).Name);
+			Assert.Contains("Year 8 Trip", ClientFunctions.ListPupilGroups(info, false).Select(g => g.Name));
+			Assert.Equal(new[] { "P-1001", "P-1002" }, ClientFunctions.ListPupilGroupMembers(info, groupId).Select(m => m.PupilID).OrderBy(id => id));
+			Assert.Contains("Natural History Museum", ClientFunctions.ListDestinations(info, false).Select(d => d.Name));
+			var trip = Assert.Single(ClientFunctions.ListGroupTrackingActivity(info, start.Date, start.AddMinutes(1), false), a => a.GroupID == groupId);
+			Assert.Equal(("Museum visit", museumId), (trip.ActivityName, trip.DestinationID));
+		}
+	}
+}

@@ -1,0 +1,59 @@
+using System;
+using System.Linq;
+using SelvoNia.Structures;
+using Xunit;
+
+namespace GallaLia.Tests
+{
+	[Collection("Core")]
+	public class VisitorTests
+	{
+		const string Site = "00000000-0000-0000-0000-000000000000";
+		readonly CoreStandIn _core;
+		public VisitorTests(CoreStandIn core) => _core = core;
+
+		[Fact]
+		public void SignedInVisitorsAreListedUntilTheySignOut()
+		{
+			var info = _core.Connect();
+			var from = DateTime.Now.AddSeconds(-1);
+			var kim = new ExtendedVisitorDetails { BasicDetails = new BasicVisitorDetails { VisitorID = Guid.NewGuid().ToString(), VisitorName = "Kim Lee", Visiting = "Grace Okafor" } };
+			var raj = new ExtendedVisitorDetails { BasicDetails = new BasicVisitorDetails { VisitorID = Guid.NewGuid().ToString(), VisitorName = "Raj Patel", CompanyName = "Lift Services Ltd" } };
+
+			ClientFunctions.SignInVisitor(info, kim);
+			ClientFunctions.SignInVisitor(info, raj);
+			raj.BasicDetails.LastLocation = "Side Gate";
+			ClientFunctions.SignVisitorOut(info, raj);
+
+			var signedIn = ClientFunctions.getCurrentlySignedInVisitors(info, false, false, Site).Select(v => v.BasicDetails.VisitorID).ToList();
+			Assert.Contains(kim.BasicDetails.VisitorID, signedIn);
+			Assert.DoesNotContain(raj.BasicDetails.VisitorID, signedIn);
+			var left = ClientFunctions.GetVisitorDetailsById(info, raj.BasicDetails.VisitorID, false, false).BasicDetails;
+			Assert.Equal(("OUT", "Side Gate", "Lift Services Ltd"), (left.LastActivity, left.LastLocation, left.CompanyName));
+			var changed = ClientFunctions.GetVisitorsChanged(info, from, DateTime.Now.AddSeconds(1)).Select(v => v.BasicDetails.VisitorName).ToList();
+			Assert.Contains("Kim Lee", changed);
+			Assert.Contains("Raj Patel", changed);
+		}
+
+		[Fact]
+		public void PrebookedVisitorsAreListedByDayWithTheirActivityAndDeleted()
+		{
+			var info = _core.Connect();
+			var day = new DateTime(2031, 3, 4);
+			var guest = new BasicPreBookedDetails { FirstName = "Nina", Surname = "Cole", DBSID = "S-2001", Expected = day.AddHours(10), DateOfInvitation = day.AddDays(-7) };
+			var attendee = new BasicPreBookedDetails { FirstName = "Owen", Surname = "Hale", EventName = "Open Evening", Expected = day.AddHours(18) };
+
+			var guestId = ClientFunctions.AddPrebookedVisitor(info, guest)["PreBookedID"];
+			var attendeeId = ClientFunctions.AddPrebookedVisitor(info, attendee)["PreBookedID"];
+			ClientFunctions.AddPrebookedAction(info, new VisitorActivity { PreBookedID = guestId, Action = "IN", ActionDateTime = day.AddHours(10.1), Location = "Main Reception" });
+
+			var guests = ClientFunctions.GetPrebookedVisitors(info, day, day, true, false, true, false);
+			var listed = Assert.Single(guests);
+			Assert.Equal(("Nina", "Main Reception"), (listed.BasicDetails.FirstName, listed.BasicDetails.LastLocation));
+			Assert.Equal("IN", Assert.Single(listed.Activity).Action);
+			Assert.Equal("Open Evening", ClientFunctions.GetPrebookDetailsById(info, attendeeId).BasicDetails.EventName);
+			ClientFunctions.DeletePrebookedVisitor(info, guestId);
+			Assert.Equal(attendeeId, Assert.Single(ClientFunctions.GetPrebookedVisitors(info, day, day, true, true, false, false)).BasicDetails.PreBookedID);
+		}
+	}
+}

@@ -1,0 +1,60 @@
+Imports System.Threading
+
+''' <summary>Starts the stand-ins in stubs/ as processes for the tests, each in a folder of its own, and stops them.</summary>
+Public Class StandInProcess
+    Implements IDisposable
+
+    Public Shared ReadOnly Root As String = FindRoot()
+
+    Public ReadOnly Folder As String
+    Public ReadOnly ReadyLine As String
+    Private ReadOnly _process As Process
+    Private ReadOnly _ownsFolder As Boolean
+
+    ''' <summary>Runs FileName with Arguments in a new folder (or the one given) until it prints a line containing ReadyText.</summary>
+    Public Sub New(fileName As String, arguments As String, readyText As String, Optional folder As String = Nothing)
+        _ownsFolder = folder Is Nothing
+        Me.Folder = If(folder, Path.Combine(Path.GetTempPath(), "standin-" & Guid.NewGuid().ToString("N")))
+        Directory.CreateDirectory(Me.Folder)
+        _process = Process.Start(New ProcessStartInfo(fileName, arguments) With {
+            .WorkingDirectory = Me.Folder, .UseShellExecute = False, .RedirectStandardOutput = True})
+        Dim line As String = _process.StandardOutput.ReadLine()
+        While line IsNot Nothing AndAlso Not line.Contains(readyText)
+            line = _process.StandardOutput.ReadLine()
+        End While
+        If line Is Nothing Then Throw New InvalidOperationException($"{fileName} {arguments} did not start")
+        ReadyLine = line
+        Dim drain As New Thread(Sub() _process.StandardOutput.ReadToEnd()) With {.IsBackground = True}
+        drain.Start()
+    End Sub
+
+    ''' <summary>The NorletraCore stand-in with its seed, on a free port; it writes the service's connection settings file into its folder.</summary>
+    Public Shared Function StartCore(Optional folder As String = Nothing, Optional extra As String = "") As StandInProcess
+        Dim stub = Path.Combine(Root, "stubs", "NorletraCore")
+        Return New StandInProcess("mono", $"""{Path.Combine(stub, "bin", "Debug", "net48", "NorletraCore.exe")}"" --port 0 --seed ""{Path.Combine(stub, "seed.json")}"" {extra}", " ready on ", folder)
+    End Function
+
+    Public ReadOnly Property Url As String
+        Get
+            Return ReadyLine.Substring(ReadyLine.IndexOf("http", StringComparison.Ordinal)).Trim()
+        End Get
+    End Property
+
+    Private Shared Function FindRoot() As String
+        Dim dir = AppDomain.CurrentDomain.BaseDirectory
+        While Not File.Exists(Path.Combine(dir, "BackEnd.sln"))
+            dir = Path.GetDirectoryName(dir.TrimEnd(Path.DirectorySeparatorChar))
+        End While
+        Return dir
+    End Function
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Try
+            _process.Kill()
+        Catch ex As InvalidOperationException
+        End Try
+        _process.WaitForExit(5000)
+        _process.Dispose()
+        If _ownsFolder Then Directory.Delete(Folder, True)
+    End Sub
+End Class
