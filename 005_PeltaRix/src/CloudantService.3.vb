@@ -217,6 +217,7 @@ Partial Public Class CloudantService
                         Else
                             computeSettings.EarlyLeaver = earlyLeaver
                             computeSettings.LateArrival = lateArrival
+                            computeSettings.PupilOnTrip = False
                             Dim pupilScancodesForActivePupil As List(Of String) = Nothing
                             ' A pupil with no scancodes gets an empty list rather than Nothing.
                             If (Not _localScancodes.TryGetValue(localPupil.PupilID, pupilScancodesForActivePupil)) Then
