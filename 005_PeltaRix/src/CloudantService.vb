@@ -155,9 +155,8 @@ Partial Public Class CloudantService
 
         Dim jsonData As String = IAGet("appUseCloudant", "?rt=json")
 
-        Dim parsedData As JObject = JObject.Parse(jsonData)
-
         Try
+            Dim parsedData As JObject = JObject.Parse(jsonData)
             If CInt(parsedData("use_cloudant")) = 1 Then
                 Return True
             End If

@@ -10,8 +10,7 @@ Imports Newtonsoft.Json.Linq
 
 ''' <summary>
 ''' Follows the site's continuous change feed, applies invitation and personnel changes locally, and
-''' writes acknowledgements back. Instances cannot be restarted: Stop cancels the single token
-''' source and _running is never cleared.
+''' writes acknowledgements back.
 ''' </summary>
 Public Class LongPoll
 
@@ -22,10 +21,9 @@ Public Class LongPoll
     Private ReadOnly _outerLog As EventLog
     Private ReadOnly _httpClient As HttpClient
     ''' <summary>
-    ''' One token source serves the instance's whole life, so cancelling it ends the polling loop
-    ''' for good.
+    ''' Cancelling it ends the polling loop; Stop puts a fresh one in its place for the next Start.
     ''' </summary>
-    Private ReadOnly _longPollCancellationTokenSource As New CancellationTokenSource()
+    Private _longPollCancellationTokenSource As New CancellationTokenSource()
     ''' <summary>
     ''' "now" makes the feed start from current changes; a stored sequence replaces it so a restart
     ''' resumes where processing stopped.
@@ -71,6 +69,8 @@ Public Class LongPoll
 
     Public Sub [Stop]()
         If _running Then _longPollCancellationTokenSource.Cancel()
+        _longPollCancellationTokenSource = New CancellationTokenSource()
+        _running = False
     End Sub
 
     ''' <summary>

@@ -28,7 +28,8 @@ Partial Public Class BehindLicence
     Private Const Flags As BindingFlags = BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.Public
 
     Public ReadOnly Folder As String = Path.Combine(Path.GetTempPath(), "behind-licence-" & Guid.NewGuid().ToString("N"))
-    Public ReadOnly Core As StandInProcess
+    ''' <summary>The NorletraCore stand-in, started afresh from its seed for each test by <see cref="NewService"/>.</summary>
+    Public Core As StandInProcess
     Public ReadOnly CloudantUrl As String
     Public ReadOnly AnywherePort As Integer
     Public ReadOnly CloudantDir As String = Path.Combine(Folder, "cloudant")
@@ -49,7 +50,6 @@ Partial Public Class BehindLicence
         Try
             Script("cloudant", "start.sh", $"{cloudantPort} {CloudantKey} {CloudantPassword} {Eid} ""{CloudantDir}""")
             Script("anywhere", "start.sh", $"{AnywherePort} ""{AnywhereDir}"" {Eid} {AnywhereUser} {AnywherePassword} {CloudantUrl} {CloudantKey} {CloudantPassword}")
-            Core = StandInProcess.StartCore(Nothing, $"--set ""<NorletraAnywhereHost>=127.0.0.1:{AnywherePort}""")
         Catch
             Dispose()
             Throw
@@ -57,21 +57,23 @@ Partial Public Class BehindLicence
         ' The service forces https:// onto the Anywhere host (here 127.0.0.1, reached directly); its
         ' fixed hosts, the node server and the station-key service, reach the stand-in through it as
         ' a proxy, as http_proxy would make them.
+        Environment.SetEnvironmentVariable("http_proxy", $"http://127.0.0.1:{AnywherePort}")
+        Environment.SetEnvironmentVariable("no_proxy", "127.0.0.1,localhost")
         WebRequest.DefaultWebProxy = New WebProxy($"http://127.0.0.1:{AnywherePort}", True, {"127\.0\.0\.1", "localhost"})
         ServicePointManager.DefaultConnectionLimit = 10
         ServicePointManager.Expect100Continue = True
         ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls Or SecurityProtocolType.Tls11 Or SecurityProtocolType.Tls12
-        Datastore = New DatastoreClient(Core.Url, CoreUser, CorePassword, CorePartner)
     End Sub
 
     ''' <summary>
-    ''' Resets the cloud side (Cloudant's evac_{eid} with its sitedetails and design document, the
-    ''' Anywhere state) and the datastore's Cloudant settings, stops the previous test's service, then
+    ''' Stops the previous test's service, resets the cloud side (Cloudant's evac_{eid} with its
+    ''' sitedetails and design document, the Anywhere state), starts the datastore afresh, then
     ''' makes a CloudantService and runs Start's steps up to the licence check: the event-log source,
     ''' the last sync times and the DatastoreClient (made directly, as CreateDatastoreClient makes it
-    ''' from the connection settings file the stand-in wrote).
+    ''' from the connection settings file the stand-in wrote). coreArguments go to the datastore
+    ''' stand-in, e.g. --set "&lt;Setting&gt;=value".
     ''' </summary>
-    Public Function NewService() As CloudantService
+    Public Function NewService(Optional coreArguments As String = "") As CloudantService
         StopService()
         Script("cloudant", "setup.sh", $"{CloudantUrl} {CloudantKey} {CloudantPassword} {Eid}")
         WriteAnywhere(New JObject From {
@@ -79,11 +81,13 @@ Partial Public Class BehindLicence
             {"cloudant_url", CloudantUrl}, {"cloudant_key", CloudantKey}, {"cloudant_password", CloudantPassword},
             {"site", Nothing}, {"places", New JArray()}, {"site_name", Nothing}, {"app_settings", Nothing},
             {"station_key", Nothing}, {"permissions", New JObject()}})
-        For Each setting In {"<CloudantUrl>", "<CloudantApiUser>", "<CloudantApiPassword>", "<CloudantLastSeq>"}
-            Datastore.SetSetting(setting, "")
-        Next
-        Datastore.SetSetting("<CloudantForgetDetails>", "0")
+        Core?.Dispose()
+        Core = StandInProcess.StartCore(Nothing, $"--set ""<NorletraAnywhereHost>=127.0.0.1:{AnywherePort}"" {coreArguments}")
+        Datastore = New DatastoreClient(Core.Url, CoreUser, CorePassword, CorePartner)
 
+        ' The service runs without a synchronization context, as under mono-service; under xunit's, an Async Sub
+        ' it starts (SyncManager's loop) would be an operation of the test, which xunit waits for.
+        Threading.SynchronizationContext.SetSynchronizationContext(Nothing)
         Service = New CloudantService()
         Field("_eventLog").Source = "NorletraAnywhereApp"
         Invoke("CreateLastSyncTimes")
@@ -156,14 +160,15 @@ Partial Public Class BehindLicence
         Throw New MissingFieldException(name)
     End Function
 
-    ''' <summary>A document of the site's Cloudant database, or Nothing when it is not there.</summary>
+    ''' <summary>A document of the site's Cloudant database (dates left as the strings stored), or Nothing when it is not there.</summary>
     Public Function CloudantGet(docPath As String) As JObject
         Using client As New HttpClient()
             client.DefaultRequestHeaders.Authorization = New AuthenticationHeaderValue("Basic", Convert.ToBase64String(Encoding.ASCII.GetBytes($"{CloudantKey}:{CloudantPassword}")))
             Using response = client.GetAsync($"{CloudantUrl}/evac_{Eid}/{docPath}").GetAwaiter().GetResult()
                 If response.StatusCode = HttpStatusCode.NotFound Then Return Nothing
                 response.EnsureSuccessStatusCode()
-                Return JObject.Parse(response.Content.ReadAsStringAsync().GetAwaiter().GetResult())
+                Return Newtonsoft.Json.JsonConvert.DeserializeObject(Of JObject)(response.Content.ReadAsStringAsync().GetAwaiter().GetResult(),
+                    New Newtonsoft.Json.JsonSerializerSettings With {.DateParseHandling = Newtonsoft.Json.DateParseHandling.None})
             End Using
         End Using
     End Function
@@ -197,7 +202,8 @@ Partial Public Class BehindLicence
         If Service Is Nothing Then Return
         For Each name In {"_changesSync", "_registerSync", "_cloudantLongPoll"}
             Dim running = FieldOf(Service, name)
-            If running IsNot Nothing Then Invoke(running, "Stop")
+            ' Off the test's thread: SyncManager.Stop is an Async Sub, which xunit would wait for.
+            If running IsNot Nothing Then Task.Run(Sub() Invoke(running, "Stop")).Wait()
         Next
         CType(FieldOf(Service, "_heartbeatTimer"), Timers.Timer)?.Stop()
         Service = Nothing
