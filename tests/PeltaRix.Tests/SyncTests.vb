@@ -137,9 +137,9 @@ Public Class SyncTests
 
     ''' <summary>
     ''' S9: the change feed, from the sequence stored before, brings into the datastore two prebooked
-    ''' visitors written to Cloudant together (then deletes one deleted there), and two remote staff
-    ''' sign-ins as staff events, each acknowledged on the personnel document and its SIP_ document;
-    ''' the last sequence seen is stored as &lt;CloudantLastSeq&gt;.
+    ''' visitors written to Cloudant together (then deletes one deleted there), but not the service's own
+    ''' prebook push, and two remote staff sign-ins as staff events, each acknowledged on the personnel
+    ''' document and its SIP_ document; the last sequence seen is stored as &lt;CloudantLastSeq&gt;.
     ''' </summary>
     <Fact>
     Public Sub ChangeFeedBringsPrebooksAndRemoteSignInsIntoTheDatastore()
@@ -153,6 +153,8 @@ Public Class SyncTests
         Site.Field("_cloudantLongPoll") = poll
         poll.Start()
 
+        ' The seed's prebook PB-4001, pushed by the service before the app's writes, does not come back.
+        Site.Invoke("PushPrebooked", Site.Datastore.GetPrebookedChanged(Date.Parse("1900-01-01")))
         Dim actionTime = Date.UtcNow.ToString("yyyy-MM-ddTHH:mm:ssZ")
         Dim written = Site.CloudantWrite(
             New JObject From {{"_id", "PB-9001"}, {"type", "prebookedVisitor"}, {"first_name", "Ivy"}, {"last_name", "Long"}, {"company", "Audit Co"}, {"visiting_guid", "S-2001"},
@@ -166,6 +168,8 @@ Public Class SyncTests
 
         Dim prebooks As Func(Of IEnumerable(Of String)) = Function() Site.Datastore.GetPrebookedChanged(Today).Select(Function(p) $"{p.PreBookedID} {p.FirstName} {p.DBSID}")
         Assert.True(BehindLicence.WaitUntil(Function() prebooks().Contains("PB-9001 Ivy S-2001") AndAlso prebooks().Contains("PB-9002 Raj S-2002")), "the prebooks did not reach the datastore")
+        Dim lena = Site.Datastore.GetPrebookedChanged(Date.Parse("1900-01-01")).Single(Function(p) p.PreBookedID = "PB-4001")
+        Assert.Equal({"False", "2026-01-02 10:00"}, {CStr(lena.SendInvite), lena.DateOfInvitation.ToString("yyyy-MM-dd HH:mm")})
         For Each person In {"S-2001|IN|Anywhere App|1.2km", "S-2002|OUT|Anywhere App|0.3km"}
             Dim id = person.Split("|"c)(0)
             Assert.True(BehindLicence.WaitUntil(Function() CStr(Site.CloudantGet("SIP_" & id)?("changed_source")) = "base_3719"), $"{id} was not acknowledged")
