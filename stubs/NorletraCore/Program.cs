@@ -167,7 +167,7 @@ namespace NorletraCore
 				}
 				else
 				{
-					var call = new Call { Args = path.Skip(1).ToArray(), Body = body.Trim().Length > 0 ? JToken.Parse(body) : null, Store = _store };
+					var call = new Call { Args = path.Skip(1).ToArray(), Query = request.QueryString, Body = body.Trim().Length > 0 ? JToken.Parse(body) : null, Store = _store };
 					lock (_store)
 						reply = JsonConvert.SerializeObject(route.Handler(call));
 				}

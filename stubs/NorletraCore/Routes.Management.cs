@@ -54,7 +54,10 @@ namespace NorletraCore
 			new Route("GET", "Pupils", 4, c => c.Store.Where(Part(c, "Timetables", "PupilTimetables"), "PupilId", c.Arg(3))
 				.Where(t => Store.InRange(Store.DateOf(t, "StartDateTime"), c.Date(1), c.Date(2)))),
 			new Route("PUT", "LessonScan", 1, c => SaveAll(c, Part(c, "Rooms", "Rooms"), "RoomId")),
-			new Route("GET", "LessonScan", 1, c => c.Store.All(Part(c, "Rooms", "Rooms"))),
+			// LessonScan/Rooms?RoomId={id}&RoomEnabled={True|False}: the rooms that match each filter given
+			new Route("GET", "LessonScan", 1, c => c.Store.All(Part(c, "Rooms", "Rooms"))
+				.Where(r => c.Query["RoomId"] == null || string.Equals((string)r["RoomId"], c.Query["RoomId"], StringComparison.OrdinalIgnoreCase))
+				.Where(r => c.Query["RoomEnabled"] == null || Store.Flag(r, "Enabled") == bool.Parse(c.Query["RoomEnabled"]))),
 
 			// Files (Content only when asked for; a UsedBy of "empty" means ""), system errors ({ID (int), ..., Actioned})
 			// and translated phrases ({LangID, Phrase, Translation})
@@ -102,7 +105,10 @@ namespace NorletraCore
 
 			// Active Directory: sign-in against the directory's users ({SamAccountName, Password, ...}) and field mappings
 			new Route("POST", "PerformADAuth", 0, PerformADAuth, Auth.None),
-			new Route("GET", "GetADUsers", 0, c => c.Store.All("ADUsers").Select(u => Without(u, "Password"))),
+			// GetADUsers?distinguishedNameFilterString={dn}: the users at or below that DN (all with none given)
+			new Route("GET", "GetADUsers", 0, c => c.Store.All("ADUsers")
+				.Where(u => string.IsNullOrEmpty(c.Query["distinguishedNameFilterString"]) || ((string)u["DistinguishedName"]).EndsWith(c.Query["distinguishedNameFilterString"], StringComparison.OrdinalIgnoreCase))
+				.Select(u => Without(u, "Password"))),
 			new Route("POST", "AddADMapping", 2, c => Save(c.Store, "ADMappings", "ADFieldName", new JObject { ["ADFieldName"] = c.Arg(0), ["DBSFieldName"] = c.Arg(1) }, null)),
 			new Route("GET", "ListADMappings", 0, c => c.Store.All("ADMappings").ToDictionary(m => (string)m["ADFieldName"], m => (string)m["DBSFieldName"])),
 			new Route("DELETE", "DeleteADMapping", 1, c => Delete(c.Store, "ADMappings", "ADFieldName", c.Arg(0))),

@@ -1,8 +1,9 @@
 // Stand-in for the NorletraCore API (the site's datastore server): its routes, one handler each,
 // sharing the store. To serve another route, add one line to the table below.
-// Paths are {route}/{arg}/...; dates in the path are yyyy-MM-dd[ HH:mm:ss[.fff]].
+// Paths are {route}/{arg}/...[?query]; dates in the path are yyyy-MM-dd[ HH:mm:ss[.fff]].
 using System;
 using System.Collections.Generic;
+using System.Collections.Specialized;
 using System.Linq;
 using Newtonsoft.Json.Linq;
 
@@ -10,10 +11,11 @@ namespace NorletraCore
 {
 	public enum Auth { Token, Credentials, None }
 
-	/// <summary>One request: its path arguments, JSON body and the shared store.</summary>
+	/// <summary>One request: its path arguments, query, JSON body and the shared store.</summary>
 	public class Call
 	{
 		public string[] Args;
+		public NameValueCollection Query;
 		public JToken Body;
 		public Store Store;
 

@@ -42,6 +42,7 @@ namespace GallaLia.Tests
 
 			var users = ActiveDirectory.GetADUsers(info, "OU=Staff,DC=school,DC=example");
 			Assert.Equal(new[] { "Grace Okafor", "Tom Reyes" }, users.Select(u => u.DisplayName));
+			Assert.Empty(ActiveDirectory.GetADUsers(info, "OU=Governors,DC=school,DC=example"));
 
 			ClientFunctions.AddADMapping(info, "mail", "EmailAddress");
 			ClientFunctions.AddADMapping(info, "title", "StaffPosition");

@@ -98,12 +98,15 @@ namespace GallaLia.Tests
 			});
 			Assert.Equal("Maths", PupilFunctions.GetLessonTimetables(info, new DateTime(2026, 1, 6), new DateTime(2026, 1, 6, 23, 59, 0), amelia).Single().LessonName);
 
+			Guid lab1 = Guid.NewGuid();
 			await Rooms.SaveLessonScanRooms(info, new List<Room>
 			{
-				new Room { RoomId = Guid.NewGuid(), MISId = "R101", RoomName = "Lab 1", Enabled = true },
+				new Room { RoomId = lab1, MISId = "R101", RoomName = "Lab 1", Enabled = true },
 				new Room { RoomId = Guid.NewGuid(), MISId = "R102", RoomName = "Lab 2", Enabled = false },
 			});
 			Assert.Equal(new[] { "R101", "R102" }, (await Rooms.GetLessonScanRooms(info, null, null)).Select(r => r.MISId));
+			Assert.Equal("R101", (await Rooms.GetLessonScanRooms(info, lab1, null)).Single().MISId);
+			Assert.Equal("R102", (await Rooms.GetLessonScanRooms(info, null, false)).Single().MISId);
 		}
 
 		[Fact]
