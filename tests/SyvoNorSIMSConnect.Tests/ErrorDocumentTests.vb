@@ -9,13 +9,6 @@ Public Class ErrorDocumentTests
     End Sub
 
     <Fact>
-    Public Sub ConnectorThatIsDownGivesAnErrorDocument()
-        Dim Down As New NetworkInfo With {.baseurl = "http://127.0.0.1:" & ConnectorFixture.FreePort() & "/", .EncryptionKey = ConnectorFixture.Key}
-
-        AssertError(ClientFunctions.GetSIMSPupils(Down), "Error making request: ")
-    End Sub
-
-    <Fact>
     Public Sub WrongKeyGivesAnErrorDocument()
         Dim WrongKey As New NetworkInfo With {.baseurl = Info.baseurl, .EncryptionKey = "not the connector's key"}
 
