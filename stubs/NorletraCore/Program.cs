@@ -41,7 +41,7 @@ namespace NorletraCore
 		static string _username, _password, _partnerId;
 		static Store _store;
 		static readonly HashSet<string> _tokens = new HashSet<string>();
-		static readonly Dictionary<string, Route> _routes = Routes.All.Concat(PeopleRoutes.All).Concat(SiteRoutes.All).Concat(ManagementRoutes.All).ToDictionary(r => r.Verb + " " + r.Name, StringComparer.OrdinalIgnoreCase);
+		static readonly Dictionary<string, Route> _routes = Routes.All.Concat(PeopleRoutes.All).Concat(SiteRoutes.All).Concat(ManagementRoutes.All).ToDictionary(r => $"{r.Verb} {r.Name} {r.ArgCount}", StringComparer.OrdinalIgnoreCase);
 
 		public static int Main(string[] args)
 		{
@@ -155,7 +155,7 @@ namespace NorletraCore
 				using (var reader = new StreamReader(request.InputStream, Encoding.UTF8))
 					body = reader.ReadToEnd();
 
-				if (path.Length == 0 || !_routes.TryGetValue(request.HttpMethod + " " + path[0], out var route) || path.Length - 1 != route.ArgCount)
+				if (path.Length == 0 || !_routes.TryGetValue($"{request.HttpMethod} {path[0]} {path.Length - 1}", out var route))
 				{
 					status = 404;
 					reply = Message($"No route {request.HttpMethod} {request.RawUrl}");

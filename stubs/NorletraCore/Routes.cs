@@ -1,6 +1,6 @@
 // Stand-in for the NorletraCore API (the site's datastore server): its routes, one handler each,
 // sharing the store. To serve another route, add one line to the table below.
-// Paths are {route}/{arg}/...[?query]; dates in the path are yyyy-MM-dd[ HH:mm:ss[.fff]].
+// Paths are {route}/{arg}/...[?query], found by verb, route and argument count; dates in the path are yyyy-MM-dd[ HH:mm:ss[.fff]].
 using System;
 using System.Collections.Generic;
 using System.Collections.Specialized;
