@@ -41,7 +41,7 @@ namespace NorletraCore
 		static string _username, _password, _partnerId;
 		static Store _store;
 		static readonly HashSet<string> _tokens = new HashSet<string>();
-		static readonly Dictionary<string, Route> _routes = Routes.All.Concat(PeopleRoutes.All).Concat(SiteRoutes.All).Concat(ManagementRoutes.All).ToDictionary(r => $"{r.Verb} {r.Name} {r.ArgCount}", StringComparer.OrdinalIgnoreCase);
+		static readonly Dictionary<string, Route> _routes = Routes.All.Concat(PeopleRoutes.All).Concat(SiteRoutes.All).Concat(ManagementRoutes.All).Concat(CentralRoutes.All).ToDictionary(r => $"{r.Verb} {r.Name} {r.ArgCount}", StringComparer.OrdinalIgnoreCase);
 
 		public static int Main(string[] args)
 		{
@@ -160,7 +160,7 @@ namespace NorletraCore
 					status = 404;
 					reply = Message($"No route {request.HttpMethod} {request.RawUrl}");
 				}
-				else if (!Authorised(route, request))
+				else if (!route.NoAuth.Contains(path.ElementAtOrDefault(1), StringComparer.OrdinalIgnoreCase) && !Authorised(route, request))
 				{
 					status = 401;
 					reply = Message("Unauthorized");

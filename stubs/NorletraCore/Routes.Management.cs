@@ -157,7 +157,7 @@ namespace NorletraCore
 			return Ok;
 		}
 
-		static object Mark(Store store, string table, string idField, string id, string field, JToken value)
+		internal static object Mark(Store store, string table, string idField, string id, string field, JToken value)
 		{
 			var row = store.Get(table, idField, id);
 			row.Data[field] = value;

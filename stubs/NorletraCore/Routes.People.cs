@@ -124,7 +124,7 @@ namespace NorletraCore
 		};
 
 		/// <summary>Stores the record, replacing the one with its id; a blank id is given one, and the answer names it.</summary>
-		static object Put(Call c, string table, string idField, JObject item)
+		internal static object Put(Call c, string table, string idField, JObject item)
 		{
 			if (string.IsNullOrEmpty((string)item[idField]))
 				item[idField] = Guid.NewGuid().ToString();

@@ -1,7 +1,7 @@
 // Stand-in for the NorletraCore API: the routes that GallaLia's tests call (Site group), one handler each, sharing the store.
 // Events and attendees, reports, notifications and messages, licences (every licence added or switched on
-// is refused), central sync, cores, door access, questionnaires, companies and trusts.
-// Routes whose path has a fixed prefix (NorleTraCentral/..., DoorAccess/..., Licence/..., Biometric/Core/Register)
+// is refused), cores, door access, questionnaires, companies and trusts (central sync: Routes.Central.cs).
+// Routes whose path has a fixed prefix (DoorAccess/..., Licence/..., Biometric/Core/Register)
 // are one route per verb, handed on by their first segment.
 using System;
 using System.Collections.Generic;
@@ -50,21 +50,6 @@ namespace NorletraCore
 			new Route("GET", "Licence", 1, Sub(("AutoUpdate", c => new Dictionary<string, string> { ["response"] = LicenceRefused }))),
 			new Route("PATCH", "EnableRFIDInUseCoresByIDAsync", 0, c => throw new StandInException(LicenceRefused)),
 			new Route("PATCH", "DisableRFIDInUseCoresByIDAsync", 0, c => SetCoreFlag(c, "RFIDInUse", false)),
-
-			// Central sync: messages (unprocessed until marked) and satellites
-			new Route("GET", "NorleTraCentral", 1, Sub(
-				("GetCentralMessages", c => c.Store.All("CentralMessages").Where(m => !Store.Flag(m, "Processed"))),
-				("GetAllSatelliteInfoAsync", c => c.Store.All("Satellites")))),
-			new Route("PUT", "NorleTraCentral", 1, Sub(
-				("CreateMessage", c => Each(c, m => c.Store.Add("CentralMessages", m)) > 0),
-				("SyncLocalSatelliteInfo", c => Each(c, s => Upsert(c.Store, "Satellites", "SatelliteID", s))))),
-			new Route("PATCH", "NorleTraCentral", 1, Sub(("MarkMessageProcessed", c =>
-			{
-				foreach (var id in (JArray)c.Body)
-					c.Store.Get("CentralMessages", "ID", (string)id).Data["Processed"] = true;
-				c.Store.Stamp("CentralMessages");
-				return true;
-			}))),
 
 			// Cores: registration by hardware ID, locking, instructions, biometric registration
 			new Route("PUT", "RegisterCore", 3, RegisterCore),
@@ -133,14 +118,14 @@ namespace NorletraCore
 		static Dictionary<string, string> Ok() => new Dictionary<string, string> { ["response"] = "OK" };
 
 		/// <summary>Hands the call on by its first path segment.</summary>
-		static Func<Call, object> Sub(params (string Name, Func<Call, object> Handler)[] routes) => c =>
+		internal static Func<Call, object> Sub(params (string Name, Func<Call, object> Handler)[] routes) => c =>
 			routes.FirstOrDefault(r => r.Name.Equals(c.Arg(0), StringComparison.OrdinalIgnoreCase)).Handler?.Invoke(c)
 			?? throw new StandInException("No route " + string.Join("/", c.Args));
 
 		static bool Blank(string id) => string.IsNullOrEmpty(id) || id == Guid.Empty.ToString();
 
 		/// <summary>Adds the record, or replaces the one with its id; a blank id is given one.</summary>
-		static string Upsert(Store store, string table, string idField, JObject item)
+		internal static string Upsert(Store store, string table, string idField, JObject item)
 		{
 			if (Blank((string)item[idField]))
 				item[idField] = Guid.NewGuid().ToString();
@@ -162,7 +147,7 @@ namespace NorletraCore
 		}
 
 		/// <summary>Runs the action on each record of the body's array and answers how many there were.</summary>
-		static int Each(Call c, Action<JObject> action)
+		internal static int Each(Call c, Action<JObject> action)
 		{
 			var items = c.Body as JArray ?? throw new StandInException("The request has no JSON array body");
 			foreach (JObject item in items)

@@ -31,6 +31,8 @@ namespace NorletraCore
 		public int ArgCount;
 		public Auth Auth;
 		public Func<Call, object> Handler;
+		/// <summary>First path arguments of a shared route that answer without a token (NorleTraCentral/Status).</summary>
+		public string[] NoAuth = new string[0];
 
 		public Route(string verb, string name, int argCount, Func<Call, object> handler, Auth auth = Auth.Token)
 		{
