@@ -115,7 +115,7 @@ namespace NorletraCore
 		};
 
 		/// <summary>The table behind a shared route's first argument, or a 500 for another resource.</summary>
-		static string Part(Call c, string name, string table) =>
+		internal static string Part(Call c, string name, string table) =>
 			string.Equals(c.Arg(0), name, StringComparison.OrdinalIgnoreCase) ? table : throw new StandInException($"No route for '{string.Join("/", c.Args)}'");
 
 		static JToken NewGuid(Store store, string table, string idField) => Guid.NewGuid().ToString();
@@ -126,7 +126,7 @@ namespace NorletraCore
 		static bool IsBlank(JToken id) => id == null || id.Type == JTokenType.Null || (string)id == "" || (string)id == "0" || (string)id == Guid.Empty.ToString();
 
 		/// <summary>Adds the record, or replaces the one with its id; a blank id is given one by newId (when there is one).</summary>
-		static object Save(Store store, string table, string idField, JObject item, Func<Store, string, string, JToken> newId)
+		internal static object Save(Store store, string table, string idField, JObject item, Func<Store, string, string, JToken> newId)
 		{
 			if (newId != null && IsBlank(item[idField]))
 				item[idField] = newId(store, table, idField);
@@ -150,14 +150,14 @@ namespace NorletraCore
 			return Ok;
 		}
 
-		static object Delete(Store store, string table, string idField, string id)
+		internal static object Delete(Store store, string table, string idField, string id)
 		{
 			store.Table(table).Remove(store.Get(table, idField, id));
 			store.Stamp(table);
 			return Ok;
 		}
 
-		static object Mark(Store store, string table, string idField, string id, string field, JToken value)
+		internal static object Mark(Store store, string table, string idField, string id, string field, JToken value)
 		{
 			var row = store.Get(table, idField, id);
 			row.Data[field] = value;
@@ -166,7 +166,7 @@ namespace NorletraCore
 			return Ok;
 		}
 
-		static JObject Without(JObject item, string field)
+		internal static JObject Without(JObject item, string field)
 		{
 			var copy = (JObject)item.DeepClone();
 			copy.Remove(field);

@@ -124,7 +124,7 @@ namespace NorletraCore
 		};
 
 		/// <summary>Stores the record, replacing the one with its id; a blank id is given one, and the answer names it.</summary>
-		static object Put(Call c, string table, string idField, JObject item)
+		internal static object Put(Call c, string table, string idField, JObject item)
 		{
 			if (string.IsNullOrEmpty((string)item[idField]))
 				item[idField] = Guid.NewGuid().ToString();
@@ -144,7 +144,7 @@ namespace NorletraCore
 			return Ok;
 		}
 
-		static void Touch(Call c, Row row, string table)
+		internal static void Touch(Call c, Row row, string table)
 		{
 			row.Updated = DateTime.Now;
 			c.Store.Stamp(table);
@@ -175,7 +175,7 @@ namespace NorletraCore
 			return new Dictionary<string, string> { ["response"] = "OK", ["VisitorID"] = (string)details["VisitorID"] };
 		}
 
-		static object AddDBSRecord(Call c)
+		internal static object AddDBSRecord(Call c)
 		{
 			var basic = (JObject)c.Json["BasicDetails"] ?? throw new StandInException("AddDBSRecord needs BasicDetails");
 			var answer = (Dictionary<string, string>)Put(c, "DBS", "ID", basic);
@@ -187,7 +187,7 @@ namespace NorletraCore
 			return answer;
 		}
 
-		static object AddPupilEvents(Call c)
+		internal static object AddPupilEvents(Call c)
 		{
 			foreach (JObject ev in c.Body as JArray ?? throw new StandInException("AddPupilEvents needs a list of events"))
 			{

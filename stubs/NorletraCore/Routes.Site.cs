@@ -140,7 +140,7 @@ namespace NorletraCore
 		static bool Blank(string id) => string.IsNullOrEmpty(id) || id == Guid.Empty.ToString();
 
 		/// <summary>Adds the record, or replaces the one with its id; a blank id is given one.</summary>
-		static string Upsert(Store store, string table, string idField, JObject item)
+		internal static string Upsert(Store store, string table, string idField, JObject item)
 		{
 			if (Blank((string)item[idField]))
 				item[idField] = Guid.NewGuid().ToString();
@@ -151,7 +151,7 @@ namespace NorletraCore
 			return (string)item[idField];
 		}
 
-		static Dictionary<string, string> Put(Call c, string table, string idField) =>
+		internal static Dictionary<string, string> Put(Call c, string table, string idField) =>
 			new Dictionary<string, string> { ["response"] = "OK", [idField] = Upsert(c.Store, table, idField, c.Json) };
 
 		static Dictionary<string, string> Delete(Call c, string table, string idField, int arg = 0)
@@ -162,7 +162,7 @@ namespace NorletraCore
 		}
 
 		/// <summary>Runs the action on each record of the body's array and answers how many there were.</summary>
-		static int Each(Call c, Action<JObject> action)
+		internal static int Each(Call c, Action<JObject> action)
 		{
 			var items = c.Body as JArray ?? throw new StandInException("The request has no JSON array body");
 			foreach (JObject item in items)
@@ -187,7 +187,7 @@ namespace NorletraCore
 		}
 
 		/// <summary>Stores each prebook and makes it a member of the event its EventName names.</summary>
-		static object AddEventVisitors(Call c)
+		internal static object AddEventVisitors(Call c)
 		{
 			Each(c, prebook =>
 			{

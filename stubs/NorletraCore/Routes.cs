@@ -145,7 +145,7 @@ namespace NorletraCore
 		}
 
 		/// <summary>Stores the event and carries it onto the staff record's last activity.</summary>
-		static object AddDBSEvent(Call c)
+		internal static object AddDBSEvent(Call c)
 		{
 			var ev = c.Json;
 			var record = c.Store.Get("DBS", "ID", (string)ev["DBSID"]);
