@@ -1,6 +1,8 @@
+using System;
 using System.Linq;
 using GallaLia.Core;
 using SelvoNia;
+using SelvoNia.Structures;
 using Xunit;
 
 namespace GallaLia.Tests
@@ -27,6 +29,17 @@ namespace GallaLia.Tests
 			Assert.Empty(CoreInstructionFunctions.GetCoreInstructions(info, hall.ID));
 
 			Assert.True(BiometricFunctions.CoreRegistration(info, "HW-C2"));
+		}
+
+		[Fact]
+		public void FaceDataIsListedFromItsDayOnceForEqualSamples()
+		{
+			var info = _core.Connect();
+			ClientFunctions.AddFaceData(info, new FaceData { UserID = "S-2001", Data = "face-a", DateAdded = new DateTime(2029, 1, 1) });
+			ClientFunctions.AddFaceData(info, new FaceData { UserID = "S-2002", Data = "face-b", DateAdded = new DateTime(2029, 6, 1) });
+			ClientFunctions.AddFaceData(info, new FaceData { UserID = "S-2002", Data = "face-b", DateAdded = new DateTime(2029, 6, 2) });
+
+			Assert.Equal(new[] { ("S-2002", new DateTime(2029, 6, 2)) }, ClientFunctions.GetAllFaceData(info, new DateTime(2029, 3, 1)).Select(f => (f.UserID, f.DateAdded)));
 		}
 	}
 }

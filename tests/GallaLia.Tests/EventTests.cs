@@ -32,5 +32,28 @@ namespace GallaLia.Tests
 			ClientFunctions.DeleteEvent(info, sports);
 			Assert.Empty(ClientFunctions.GetEventsByDate(info, new DateTime(2026, 4, 1), new DateTime(2026, 4, 30), false));
 		}
+
+		[Fact]
+		public void GroupsHoldTheirMembersAndEventsAndWalkInsCountAsPresent()
+		{
+			var info = _core.Connect();
+			var groupId = ClientFunctions.AddGroup(info, new GroupDetails { GroupName = "Governors" })["GroupID"];
+			ClientFunctions.AddGroupMembers(info, new List<GroupMember> { new GroupMember { GroupID = groupId, MemberID = "M-1" }, new GroupMember { GroupID = groupId, MemberID = "M-2" } });
+			var questions = new List<CustomQuestions> { new CustomQuestions { QuestionID = 7, Question = "Parking needed?" } };
+			var meeting = ClientFunctions.AddEvent(info, new EventDetails { EventName = "Governors Meeting", GroupID = groupId, StartDate = new DateTime(2026, 5, 4, 18, 0, 0), Questions = questions })["EventID"];
+			ClientFunctions.AddEventVisitors(info, new List<BasicPreBookedDetails> { new BasicPreBookedDetails { FirstName = "Vic", EventName = "Governors Meeting" } });
+			var walkIn = ClientFunctions.AddUnbookedAttendee(info, new ExtendedPrebookDetails
+			{
+				BasicDetails = new BasicPreBookedDetails { FirstName = "Uma", EventName = "Governors Meeting" },
+				Activity = new List<VisitorActivity> { new VisitorActivity { Action = "IN", ActionDateTime = DateTime.Now, Location = "Hall" } },
+			})["PreBookedID"];
+
+			Assert.Equal(new[] { "M-1", "M-2" }, ClientFunctions.GetGroupMembers(info, groupId).Select(m => m.MemberID).OrderBy(m => m));
+			Assert.Equal("Parking needed?", Assert.Single(ClientFunctions.GetEventQuestions(info, Assert.Single(ClientFunctions.GetEventsByGroup(info, groupId)).EventID)).Question);
+			Assert.Equal(new[] { "Uma", "Vic" }, ClientFunctions.GetEVentAttendeesByEventIDs(info, new List<string> { meeting }, false, false).Select(a => a.BasicDetails.FirstName).OrderBy(n => n));
+			Assert.Equal(1, ClientFunctions.CountEventAttendeesPresent(info, meeting));
+			Assert.True(ClientFunctions.WasEventAttended(info, meeting));
+			Assert.Equal("Hall", Assert.Single(ClientFunctions.GetEventAttendee(info, walkIn, true, false).Activity).Location);
+		}
 	}
 }

@@ -63,5 +63,20 @@ namespace GallaLia.Tests
 			var trip = Assert.Single(ClientFunctions.ListGroupTrackingActivity(info, start.Date, start.AddMinutes(1), false), a => a.GroupID == groupId);
 			Assert.Equal(("Museum visit", museumId), (trip.ActivityName, trip.DestinationID));
 		}
+
+		[Fact]
+		public void PupilEventsArePagedAndTheLastTripEventIsFound()
+		{
+			var info = _core.Connect();
+			var day = new DateTime(2030, 2, 4);
+			var ria = Pupil("Ria");
+			ClientFunctions.AddPupilRecord(info, ria);
+			ClientFunctions.AddPupilEvent(info, new PupilEvent { PupilID = ria.PupilID, EventType = "OUT", EventDateTime = day.AddHours(9), LocID = "Coach Bay", GroupTrackingID = "T-9" });
+			ClientFunctions.AddPupilEvent(info, new PupilEvent { PupilID = ria.PupilID, EventType = "IN", EventDateTime = day.AddHours(15), LocID = "Main Reception" });
+
+			Assert.Equal("T-9", ClientFunctions.LastPupilGroupEvent(info, ria.PupilID).GroupTrackingID);
+			Assert.Equal("Main Reception", ClientFunctions.CheckPupilEventStatus(info, ria.PupilID)["LastActivityLocation"]);
+			Assert.Equal("IN", Assert.Single(ClientFunctions.GetAllPupilEventsPaginated(info, day, day, false, 2, 1)).EventType);
+		}
 	}
 }

@@ -29,5 +29,18 @@ namespace GallaLia.Tests
 			Assert.DoesNotContain(card, all);
 			Assert.Contains("04D5E6F7", all);
 		}
+
+		[Fact]
+		public void ACoresScanCodeReplacesItsHoldersCodes()
+		{
+			var info = _core.Connect();
+			string holder = Guid.NewGuid().ToString(), other = Guid.NewGuid().ToString(), tag = holder.Substring(0, 8);
+			Assert.True(ClientFunctions.AddScancodes(info, new[] { new ScanInfo { ScanID = "A" + tag, SystemID = holder }, new ScanInfo { ScanID = "B" + tag, SystemID = holder } }));
+			ClientFunctions.AddScancodeCore(info, new ScanInfo { ScanID = "C" + tag, SystemID = holder }, true);
+			Assert.Equal(new[] { "C" + tag }, ClientFunctions.GetScanCodesByUserID(info, holder).Select(s => s.ScanID));
+
+			Assert.True(ClientFunctions.UpdateScanType(info, new ScanInfo { ScanID = "C" + tag, SystemID = other }));
+			Assert.Equal(other, ClientFunctions.IdentifyScanCode(info, "C" + tag).SystemID);
+		}
 	}
 }

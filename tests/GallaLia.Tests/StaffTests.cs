@@ -1,5 +1,6 @@
 using System;
 using System.Linq;
+using System.Threading.Tasks;
 using SelvoNia.Structures;
 using Xunit;
 
@@ -52,6 +53,28 @@ namespace GallaLia.Tests
 			Assert.DoesNotContain(outId, signedIn);
 			var left = ClientFunctions.GetBasicDBSRecord(info, outId);
 			Assert.Equal(("OUT", "Car Park", day.AddHours(16)), (left.LastActivity, left.LastEventLocation, left.LastActivityDate));
+		}
+
+		[Fact]
+		public async Task StaffAddedInBulkKeepTheirPhotoAndARepeatedEventNeedsTheOverride()
+		{
+			var info = _core.Connect();
+			var day = new DateTime(2030, 5, 7);
+			var lia = Person("Lia", true);
+			var mo = Person("Mo", true);
+			(lia.BasicDetails.ID, mo.BasicDetails.ID) = (Guid.NewGuid().ToString(), Guid.NewGuid().ToString());
+			Assert.True(await ClientFunctions.AddDBSRecordsAsync(info, new[] { lia, mo }));
+			ClientFunctions.ReplaceDBSImage(info, mo.BasicDetails.ID, "iVBORw0KGgoAAAANSUhEUgAAAAEAAAABCAYAAAAfFcSJAAAADUlEQVR42mNkYPhfDwAChwGA60e6kgAAAABJRU5ErkJggg==");
+			Assert.Null(ClientFunctions.GetDBSImage(info, lia.BasicDetails.ID));
+			Assert.Equal(1, ClientFunctions.GetDBSImage(info, mo.BasicDetails.ID).Width);
+
+			var signIn = new DBSEvent { DBSID = lia.BasicDetails.ID, EventType = "IN", EventDateTime = day.AddHours(8), Loc = "Staff Entrance" };
+			ClientFunctions.AddDBSEvent(info, signIn, false);
+			signIn.EventDateTime = day.AddHours(9);
+			Assert.Equal("Already IN", ClientFunctions.AddDBSEvent(info, signIn, false)["response"]);
+			ClientFunctions.AddDBSEvent(info, signIn, true);
+			Assert.Equal(2, (await ClientFunctions.GetDBSEventsAsync(info, lia.BasicDetails.ID, day, day.AddDays(1))).Count);
+			Assert.Equal("Staff Entrance", ClientFunctions.CheckDBSEventStatus(info, lia.BasicDetails.ID)["LastEventLocation"]);
 		}
 	}
 }

@@ -1,4 +1,5 @@
 using System;
+using System.Collections.Generic;
 using System.Linq;
 using SelvoNia.Structures;
 using Xunit;
@@ -54,6 +55,40 @@ namespace GallaLia.Tests
 			Assert.Equal("Open Evening", ClientFunctions.GetPrebookDetailsById(info, attendeeId).BasicDetails.EventName);
 			ClientFunctions.DeletePrebookedVisitor(info, guestId);
 			Assert.Equal(attendeeId, Assert.Single(ClientFunctions.GetPrebookedVisitors(info, day, day, true, true, false, false)).BasicDetails.PreBookedID);
+		}
+
+		[Fact]
+		public void VisitorSignaturesAreKeptByVisitorUntilDeleted()
+		{
+			var info = _core.Connect();
+			var ids = new[] { Guid.NewGuid().ToString(), Guid.NewGuid().ToString() };
+			foreach (var id in ids)
+				ClientFunctions.SignInVisitor(info, new ExtendedVisitorDetails { BasicDetails = new BasicVisitorDetails { VisitorID = id, VisitorName = "Signer" } });
+			ClientFunctions.AddVisitorSignature(info, ids[0], "c2lnbmVkMQ");
+			ClientFunctions.AddVisitorSignature(info, ids[1], "c2lnbmVkMg");
+
+			Assert.Equal("c2lnbmVkMQ", ClientFunctions.GetVisitorSignature(info, ids[0])["Signature"]);
+			ClientFunctions.DeleteVisitorSignature(info, ids[0]);
+			Assert.Equal(new[] { (ids[1], "c2lnbmVkMg") }, ClientFunctions.GetVisitorSignatures(info, ids.ToList()).Select(s => (s.ID, s.Signature)));
+			Assert.Equal("IN", ClientFunctions.GetLastVisitorActivity(info, ids[1])["LastActivity"]);
+		}
+
+		[Fact]
+		public void PrebookedVisitorsSignInTheFirstTimeWithTheirAnswersAndPhoto()
+		{
+			var info = _core.Connect();
+			var day = new DateTime(2031, 4, 5);
+			var id = ClientFunctions.AddPrebookedVisitor(info, new BasicPreBookedDetails { FirstName = "Pia", Surname = "Moss", Expected = day.AddHours(9) })["PreBookedID"];
+			ClientFunctions.AddPrebookedVisitor(info, new BasicPreBookedDetails { FirstName = "Rex", Surname = "Hart", Expected = day.AddHours(11) });
+			var pia = ClientFunctions.GetPrebookDetailsById(info, id);
+			(pia.BasicDetails.LastLocation, pia.Image) = ("Main Reception", "cGlh");
+			pia.Answers = new List<CustomAnswers> { new CustomAnswers { QuestionID = 1, Answer = "Yes" } };
+			ClientFunctions.SignInPrebookedFirstTime(info, pia);
+
+			Assert.Equal("Yes", Assert.Single(ClientFunctions.GetPrebookQuestionsById(info, id).Answers).Answer);
+			var listed = ClientFunctions.GetPrebookedVisitorsImg(info, day, day, true, false, true, false).OrderBy(p => p.BasicDetails.FirstName).ToList();
+			Assert.Equal(("cGlh", "IN", "Main Reception"), (listed[0].Image, Assert.Single(listed[0].Activity).Action, listed[0].Activity[0].Location));
+			Assert.Equal(("Rex", null), (listed[1].BasicDetails.FirstName, listed[1].Image));
 		}
 	}
 }
