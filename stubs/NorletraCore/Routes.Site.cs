@@ -136,7 +136,7 @@ namespace NorletraCore
 			return (string)item[idField];
 		}
 
-		static Dictionary<string, string> Put(Call c, string table, string idField) =>
+		internal static Dictionary<string, string> Put(Call c, string table, string idField) =>
 			new Dictionary<string, string> { ["response"] = "OK", [idField] = Upsert(c.Store, table, idField, c.Json) };
 
 		static Dictionary<string, string> Delete(Call c, string table, string idField, int arg = 0)
@@ -172,7 +172,7 @@ namespace NorletraCore
 		}
 
 		/// <summary>Stores each prebook and makes it a member of the event its EventName names.</summary>
-		static object AddEventVisitors(Call c)
+		internal static object AddEventVisitors(Call c)
 		{
 			Each(c, prebook =>
 			{
