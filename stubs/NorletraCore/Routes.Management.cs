@@ -21,7 +21,9 @@ namespace NorletraCore
 			new Route("DELETE", "DeleteOffsiteAsset", 1, c => Delete(c.Store, "OffsiteAssets", "Id", c.Arg(0))),
 			new Route("PUT", "checkpoint", 1, c => Save(c.Store, Part(c, "devices", "CheckpointDevices"), "CheckpointId", c.Json, NewGuid)),
 			new Route("GET", "checkpoint", 1, c => c.Store.All(Part(c, "devices", "CheckpointDevices"))),
-			new Route("DELETE", "checkpoint", 2, c => Delete(c.Store, Part(c, "devices", "CheckpointDevices"), "CheckpointId", c.Arg(1))),
+			new Route("DELETE", "checkpoint", 2, SiteRoutes.Sub(
+				("devices", c => Delete(c.Store, "CheckpointDevices", "CheckpointId", c.Arg(1))),
+				("action", c => Delete(c.Store, "CheckpointActions", "ActionId", c.Arg(1))))),
 
 			// Departments, absence types, absences, holiday allowances (by DBSID) and personnel bookings
 			new Route("POST", "AddDepartment", 0, c => Save(c.Store, "Departments", "ID", c.Json, NewGuid)),
@@ -115,10 +117,10 @@ namespace NorletraCore
 		};
 
 		/// <summary>The table behind a shared route's first argument, or a 500 for another resource.</summary>
-		static string Part(Call c, string name, string table) =>
+		internal static string Part(Call c, string name, string table) =>
 			string.Equals(c.Arg(0), name, StringComparison.OrdinalIgnoreCase) ? table : throw new StandInException($"No route for '{string.Join("/", c.Args)}'");
 
-		static JToken NewGuid(Store store, string table, string idField) => Guid.NewGuid().ToString();
+		internal static JToken NewGuid(Store store, string table, string idField) => Guid.NewGuid().ToString();
 
 		/// <summary>The next whole-number id of a table.</summary>
 		static JToken NextNumber(Store store, string table, string idField) => store.All(table).Select(r => (int)r[idField]).DefaultIfEmpty().Max() + 1;
@@ -126,7 +128,7 @@ namespace NorletraCore
 		static bool IsBlank(JToken id) => id == null || id.Type == JTokenType.Null || (string)id == "" || (string)id == "0" || (string)id == Guid.Empty.ToString();
 
 		/// <summary>Adds the record, or replaces the one with its id; a blank id is given one by newId (when there is one).</summary>
-		static object Save(Store store, string table, string idField, JObject item, Func<Store, string, string, JToken> newId)
+		internal static object Save(Store store, string table, string idField, JObject item, Func<Store, string, string, JToken> newId)
 		{
 			if (newId != null && IsBlank(item[idField]))
 				item[idField] = newId(store, table, idField);
@@ -150,14 +152,14 @@ namespace NorletraCore
 			return Ok;
 		}
 
-		static object Delete(Store store, string table, string idField, string id)
+		internal static object Delete(Store store, string table, string idField, string id)
 		{
 			store.Table(table).Remove(store.Get(table, idField, id));
 			store.Stamp(table);
 			return Ok;
 		}
 
-		static object Mark(Store store, string table, string idField, string id, string field, JToken value)
+		internal static object Mark(Store store, string table, string idField, string id, string field, JToken value)
 		{
 			var row = store.Get(table, idField, id);
 			row.Data[field] = value;
@@ -166,7 +168,7 @@ namespace NorletraCore
 			return Ok;
 		}
 
-		static JObject Without(JObject item, string field)
+		internal static JObject Without(JObject item, string field)
 		{
 			var copy = (JObject)item.DeepClone();
 			copy.Remove(field);

@@ -133,7 +133,7 @@ namespace NorletraCore
 		static Dictionary<string, string> Ok() => new Dictionary<string, string> { ["response"] = "OK" };
 
 		/// <summary>Hands the call on by its first path segment.</summary>
-		static Func<Call, object> Sub(params (string Name, Func<Call, object> Handler)[] routes) => c =>
+		internal static Func<Call, object> Sub(params (string Name, Func<Call, object> Handler)[] routes) => c =>
 			routes.FirstOrDefault(r => r.Name.Equals(c.Arg(0), StringComparison.OrdinalIgnoreCase)).Handler?.Invoke(c)
 			?? throw new StandInException("No route " + string.Join("/", c.Args));
 

@@ -72,10 +72,7 @@ namespace NorletraCore
 			new Route("GET", "GetExtendedDBSRecords", 3, c => c.Store.All("DBS")
 				.Where(d => ((bool?)d["MemberOfStaff"] == true ? c.Bool(0) : c.Bool(1)) && (c.Bool(2) || (bool?)d["EnableRecord"] != false))
 				.Select(d => new JObject { ["BasicDetails"] = d.DeepClone(), ["UserInfo"] = c.Store.Find("Users", "DBSID", (string)d["ID"])?.Data.DeepClone() })),
-			new Route("GET", "GetDBSEvents", 4, c => c.Store.All("DBSEvents")
-				.Where(e => c.Arg(0).Equals("ALL", StringComparison.OrdinalIgnoreCase) || (string)e["DBSID"] == c.Arg(0))
-				.Where(e => Store.InRange(Store.DateOf(e, "EventDateTime"), c.Date(1), c.Date(2)))
-				.Select(e => c.Bool(3) ? e : Store.WithoutImages(e))),
+			new Route("GET", "GetDBSEvents", 4, c => DBSEvents(c).Select(e => c.Bool(3) ? e : Store.WithoutImages(e))),
 			new Route("POST", "AddDBSEvent", 0, AddDBSEvent),
 
 			// Scan codes
@@ -133,6 +130,11 @@ namespace NorletraCore
 			new Route("POST", "GetLicences", 0, c => c.Store.All("Licences")),
 			new Route("POST", "WriteLog", 0, WriteLog),
 		};
+
+		/// <summary>GetDBSEvents/{dbsId|ALL}/{from}/{to}[/...]: the events of that record (or all) within the range.</summary>
+		internal static IEnumerable<JObject> DBSEvents(Call c) => c.Store.All("DBSEvents")
+			.Where(e => c.Arg(0).Equals("ALL", StringComparison.OrdinalIgnoreCase) || (string)e["DBSID"] == c.Arg(0))
+			.Where(e => Store.InRange(Store.DateOf(e, "EventDateTime"), c.Date(1), c.Date(2)));
 
 		static object SetSetting(Call c)
 		{
