@@ -21,6 +21,7 @@ namespace GallaLia.Tests
 			CompanyFunctions.AddCompany(info, new SelvoNia.Company { CompanyName = "Old Caterers", Enabled = false });
 			Assert.Equal(new[] { "Lift Services Ltd" }, CompanyFunctions.GetCompanyList(info, false).Select(c => c.CompanyName));
 			Assert.Equal(2, CompanyFunctions.GetCompanyList(info, true).Count());
+			Assert.Contains("04812345", ClientFunctions.SearchCompaniesHouse(info, "lift services"));
 
 			CompanyFunctions.AddDbsRecordToCompany(info, lifts, "S-2003");
 			Assert.Equal(new[] { "Priya" }, (await CompanyFunctions.GetCompanyPersonnel(info, lifts)).Select(d => d.FirstName));

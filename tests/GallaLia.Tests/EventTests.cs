@@ -32,5 +32,16 @@ namespace GallaLia.Tests
 			ClientFunctions.DeleteEvent(info, sports);
 			Assert.Empty(ClientFunctions.GetEventsByDate(info, new DateTime(2026, 4, 1), new DateTime(2026, 4, 30), false));
 		}
+
+		[Fact]
+		public void RecurringEventsAreAddedListedAndFoundById()
+		{
+			var info = _core.Connect();
+			var choir = ClientFunctions.AddRecurringEvent(info, new RecurringEventDetails { ShortName = "Choir", StartDate = new DateTime(2026, 9, 7), StartTime = "15:30", Duration = 60, DaysOfWeek = new List<DayOfWeek> { DayOfWeek.Monday } })["ID"];
+			ClientFunctions.AddRecurringEvent(info, new RecurringEventDetails { ShortName = "PTA", StartDate = new DateTime(2026, 9, 1), WeeksOfMonth = new List<int> { 1 } });
+			Assert.Equal(DayOfWeek.Monday, Assert.Single(ClientFunctions.GetRecurringEvent(info, choir).DaysOfWeek));
+			Assert.Equal(new[] { "Choir", "PTA" }, ClientFunctions.GetRecurringEvents(info).Select(e => e.ShortName));
+			Assert.Null(ClientFunctions.GetRecurringEvent(info, "no-such-event"));
+		}
 	}
 }

@@ -20,6 +20,7 @@ namespace GallaLia.Tests
 			var held = ClientFunctions.GetLicences(info);
 			Assert.Contains(held, l => l.Description == "NorleTra Advanced Trip Management" && l.ExpiryDate < DateTime.Today);
 			Assert.DoesNotContain(held, l => l.Description == "NorleTra Anywhere");
+			Assert.False(ClientFunctions.IsNorletraOne(info));
 
 			Assert.Contains("Refused", ClientFunctions.ImportLicences(info, "NorleTra Anywhere until 2099-12-31\nNorleTra RFID until 2099-12-31"));
 			Assert.StartsWith("Refused", LicenceUpdates.UpdateLicences(info).Result["response"]);

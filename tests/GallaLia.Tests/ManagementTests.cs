@@ -3,6 +3,7 @@ using System.Collections.Generic;
 using System.Linq;
 using System.Threading.Tasks;
 using GallaLia.Checkpoint;
+using GallaLia.Exceptions;
 using GallaLia.LessonScan;
 using GallaLia.People;
 using GallaLia.Personnel;
@@ -44,6 +45,35 @@ namespace GallaLia.Tests
 		}
 
 		[Fact]
+		public async Task BookableAssetsCheckpointActionsAndAssociatedDevicesAreKept()
+		{
+			var info = _core.Connect();
+			Guid lee = Guid.Parse(ClientFunctions.AddDBSRecord(info, new DBSExtendedRecord { BasicDetails = new DBSRecord { FirstName = "Lee", Surname = "Ward", MemberOfStaff = true } })["ID"]),
+				mia = Guid.Parse(ClientFunctions.AddDBSRecord(info, new DBSExtendedRecord { BasicDetails = new DBSRecord { FirstName = "Mia", Surname = "Ford", MemberOfStaff = true } })["ID"]);
+			var ipad = (await AssetFunctions.GetAssetsAsync(info)).Single();
+			Assert.Null(ipad.Photo);
+			Assert.StartsWith("iVBOR", (await AssetFunctions.GetAssetPhotoAsync(info, ipad.Id)).Photo);
+			var lab = Guid.NewGuid();
+			await AssetFunctions.UpdateAssetAsync(info, ipad.Id, lee, lab);
+			await AssetFunctions.UpdateAssetAsync(info, ipad.Id, mia);
+			var moved = (await AssetFunctions.GetAssetsAsync(info)).Single();
+			Assert.Equal((mia, "Mia Ford", lab), (moved.OwnerId, moved.OwnerName, moved.LocationId));
+
+			var types = ActionFunctions.GetActionTypes(info);
+			var open = Guid.Parse(ActionFunctions.SaveAction(info, new SelvoNia.Checkpoint.Action { ActionName = "Lab door", ActionType = "3", ActionData = "relay 1" })["ActionId"]);
+			var gate = Guid.Parse(ActionFunctions.SaveAction(info, new SelvoNia.Checkpoint.Action { ActionName = "Gate", ActionType = "1" })["ActionId"]);
+			Assert.Equal("Open door", types[int.Parse(ActionFunctions.GetAction(info, open)["ActionType"])]);
+			ActionFunctions.DeleteAction(info, gate);
+			Assert.Throws<DatastoreInternalException>(() => ActionFunctions.GetAction(info, gate));
+			Assert.Equal("relay 1", ActionFunctions.GetAction(info, open)["ActionData"]);
+
+			var reader = Guid.Parse(DeviceFunctions.AssociateDevice(info, "5307", "Gate reader")["CheckpointId"]);
+			DeviceFunctions.AssociateDevice(info, "5307", "Front gate reader");
+			Assert.Equal("Front gate reader", DeviceFunctions.GetCheckpointDevices(info).Single(d => d.CheckpointId == reader).CheckpointName);
+			DeviceFunctions.DeleteCheckpointDevice(info, reader);
+		}
+
+		[Fact]
 		public void DepartmentsAbsencesHolidaysAndPersonnelBookingsAreKept()
 		{
 			var info = _core.Connect();
@@ -61,6 +91,8 @@ namespace GallaLia.Tests
 			ClientFunctions.AddHolidayAllowance(info, new HolidayAllowance { DBSID = "S-2001", Allowance = 25.5m });
 			ClientFunctions.AddHolidayAllowance(info, new HolidayAllowance { DBSID = "S-2002", Allowance = 30m });
 			Assert.Equal(25.5m, ClientFunctions.ListHolidayAllowance(info, "S-2001").Single().Allowance);
+			ClientFunctions.DeleteHolidayAllowance(info, "S-2002");
+			Assert.Empty(ClientFunctions.ListHolidayAllowance(info, "S-2002"));
 
 			var link = Guid.NewGuid();
 			PersonnelBookingsFunctions.AddPersonnelPrebook(info, new PersonnelBookings { LinkID = link, Reason = "Interview", ExpectedDate = new DateTime(2026, 2, 3, 10, 0, 0) });
@@ -117,6 +149,7 @@ namespace GallaLia.Tests
 			ClientFunctions.AddFile(info, new SelvoNia.Structures.FileInfo { Filename = "logo.gif", UsedBy = "", Content = "R0lGOD" });
 			var badge = ClientFunctions.ListFiles(info, "Badges", false).Single();
 			Assert.Null(badge.Content);
+			Assert.Equal(badge.FileID, ClientFunctions.GetFileByName(info, "badge.png", "Badges").Single().FileID);
 			Assert.Equal("iVBORw0K", ClientFunctions.GetFile(info, badge.FileID, true).Content);
 			Assert.Equal("logo.gif", ClientFunctions.ListFiles(info, "", false).Single().Filename);
 			ClientFunctions.DeleteFile(info, badge.FileID);
@@ -129,6 +162,7 @@ namespace GallaLia.Tests
 			var errors = ClientFunctions.GetUnactionedSystemErrors(info, false, 1, 100);
 			Assert.Equal(new[] { "Printer offline", "Camera missing" }, errors.Select(e => e.Message));
 			Assert.All(errors, e => Assert.Null(e.Image));
+			Assert.Equal("iVBORw0K", ClientFunctions.GetErrorImage(info, int.Parse(errors[0].ID)));
 			ClientFunctions.SetSystemErrorProcessed(info, int.Parse(errors[0].ID));
 			Assert.Equal(new[] { 42 }, ClientFunctions.GetUnactionedSystemErrors(info, false, 1, 100).Select(e => e.ErrorCode));
 
@@ -137,6 +171,21 @@ namespace GallaLia.Tests
 			ClientFunctions.UpdateTranslation(info, new TranslatedPhrase { LangID = "de", Phrase = "Sign in", Translation = "Anmelden" });
 			Assert.Equal(new[] { "Se connecter", "Se déconnecter" }, ClientFunctions.GetFullTranslation(info, "fr").Select(t => t.Translation));
 			Assert.Equal("Anmelden", ClientFunctions.GetTranslation(info, new Translation { IsoCode = "de", PropertyType = "Sign in" }));
+			ClientFunctions.SetLanguageInUse(info, "cy", true);
+			Assert.Equal(new[] { "English", "Welsh" }, ClientFunctions.getLanguages(info, false).Select(l => l.Name));
+			Assert.Equal(3, ClientFunctions.getLanguages(info, true).Count);
+		}
+
+		[Fact]
+		public void BitmapsAreWrittenBelowTheDatastoreAndListedAsApplicationFiles()
+		{
+			var info = _core.Connect();
+			Assert.True(ClientFunctions.ExportBitmapToFilePath(info, new BitmapExport { Bitmap = "AAEC", FilePath = @"C:\Applications\Kiosk\logo.bmp" }));
+			Assert.True(ClientFunctions.ExportBitmapToFilePath(info, new BitmapExport { Bitmap = "AwQF", FilePath = @"C:\Applications\Kiosk\images\badge.bmp" }));
+			Assert.Equal("AAEC", ClientFunctions.ReturnApplicationFiles(info, "Kiosk")["logo.bmp"]);
+			ClientFunctions.DeleteFileAtPath(info, new Uri("Applications/Kiosk/logo.bmp", UriKind.Relative));
+			Assert.Equal(new[] { "images/badge.bmp" }, ClientFunctions.ReturnAppFileList(info, "Kiosk").Keys);
+			Assert.InRange(ClientFunctions.GetDatastoreLastStartUp(info), DateTime.Now.AddHours(-1), DateTime.Now);
 		}
 
 		[Fact]

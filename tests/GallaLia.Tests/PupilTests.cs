@@ -63,5 +63,31 @@ namespace GallaLia.Tests
 			var trip = Assert.Single(ClientFunctions.ListGroupTrackingActivity(info, start.Date, start.AddMinutes(1), false), a => a.GroupID == groupId);
 			Assert.Equal(("Museum visit", museumId), (trip.ActivityName, trip.DestinationID));
 		}
+
+		[Fact]
+		public void ClubMembersAreListedAndTripSummariesFollowThePupilsEvents()
+		{
+			var info = _core.Connect();
+			var now = DateTime.Now;
+			var zoe = Pupil("Zoe");
+			var yan = Pupil("Yan");
+			ClientFunctions.AddPupilRecord(info, zoe);
+			ClientFunctions.AddPupilRecord(info, yan);
+			var clubId = ClientFunctions.addClub(info, new Club { Name = "Coding Club" })["ID"];
+			ClientFunctions.AddClubMember(info, new ClubMember { ClubID = clubId, PupilID = zoe.PupilID });
+			ClientFunctions.AddClubMember(info, new ClubMember { ClubID = clubId, PupilID = yan.PupilID });
+			Assert.Equal(new[] { zoe.PupilID, yan.PupilID }.OrderBy(id => id), ClientFunctions.ListClubMembers(info, clubId).Select(m => m.PupilID).OrderBy(id => id));
+
+			var trip = ClientFunctions.AddGroupTrackingActivity(info, new GroupTrackingActivity { ActivityName = "Zoo visit", GroupID = "PG-1", DestinationID = "D-1", StartDateTime = now })["ActivityID"];
+			ClientFunctions.AddPupilEvents(info, new List<PupilEvent>
+			{
+				new PupilEvent { PupilID = zoe.PupilID, EventType = "OUT", EventDateTime = now.AddMinutes(1), GroupTrackingID = trip },
+				new PupilEvent { PupilID = yan.PupilID, EventType = "OUT", EventDateTime = now.AddMinutes(1), GroupTrackingID = trip },
+				new PupilEvent { PupilID = yan.PupilID, EventType = "IN", EventDateTime = now.AddMinutes(2), GroupTrackingID = trip },
+			});
+			Assert.Equal(now.AddMinutes(2), ClientFunctions.PupilGroupActivityStatusSummary(info, trip)[yan.PupilID], TimeSpan.FromSeconds(1));
+			var summary = ClientFunctions.TodaysGroupTrackingSummaryController(info).Single(s => s.ActivityID == trip);
+			Assert.Equal((1, 1), (summary.SignedOut, summary.SignedIn));
+		}
 	}
 }

@@ -28,6 +28,7 @@ namespace GallaLia.Tests
 			Assert.Contains(badge, all);
 			Assert.DoesNotContain(card, all);
 			Assert.Contains("04D5E6F7", all);
+			Assert.Equal((true, false), (ClientFunctions.CheckIfScancodeExistsByScanId(info, badge), ClientFunctions.CheckIfScancodeExistsByScanId(info, card)));
 		}
 	}
 }

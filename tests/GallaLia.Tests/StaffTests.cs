@@ -1,5 +1,6 @@
 using System;
 using System.Linq;
+using System.Threading.Tasks;
 using SelvoNia.Structures;
 using Xunit;
 
@@ -52,6 +53,24 @@ namespace GallaLia.Tests
 			Assert.DoesNotContain(outId, signedIn);
 			var left = ClientFunctions.GetBasicDBSRecord(info, outId);
 			Assert.Equal(("OUT", "Car Park", day.AddHours(16)), (left.LastActivity, left.LastEventLocation, left.LastActivityDate));
+		}
+
+		[Fact]
+		public async Task EventsAreListedByKindAndSiteAndEvacAssistanceIsSet()
+		{
+			var info = _core.Connect();
+			var day = new DateTime(2031, 6, 2);
+			var teacher = ClientFunctions.AddDBSRecord(info, Person("Lia", true))["ID"];
+			var guest = ClientFunctions.AddDBSRecord(info, Person("Mo", false))["ID"];
+			ClientFunctions.AddDBSEvent(info, new DBSEvent { DBSID = teacher, EventType = "IN", EventDateTime = day.AddHours(8) });
+			ClientFunctions.AddDBSEvent(info, new DBSEvent { DBSID = teacher, EventType = "OUT", EventDateTime = day.AddHours(9), Site = Guid.NewGuid().ToString() });
+			ClientFunctions.AddDBSEvent(info, new DBSEvent { DBSID = guest, EventType = "IN", EventDateTime = day.AddHours(10) });
+
+			Assert.Equal(new[] { "IN" }, ClientFunctions.GetAllDbsEvents(info, day, day.AddDays(1), true, false, false, false).Select(e => e.EventType));
+			Assert.Equal(3, (await ClientFunctions.GetAllDbsEventsAsync(info, day, day.AddDays(1), true, true, false, true)).Count);
+			Assert.Equal(new[] { guest }, (await ClientFunctions.GetDbsEvents(info, day, day.AddDays(1), guest)).Select(e => e.DBSID));
+			Assert.True(await ClientFunctions.UpdateEvacAssistForDBSRecord(info, guest, true));
+			Assert.True(ClientFunctions.GetBasicDBSRecord(info, guest).EvacAssistance);
 		}
 	}
 }

@@ -36,6 +36,25 @@ namespace GallaLia.Tests
 		}
 
 		[Fact]
+		public void FeedbackDetailsAreKeptAndListedForTheQuickPick()
+		{
+			var info = _core.Connect();
+			var from = DateTime.Now.AddSeconds(-1);
+			var eve = new BasicVisitorDetails { VisitorID = Guid.NewGuid().ToString(), VisitorName = "Eve Stone", CompanyName = "Stone Glazing" };
+			ClientFunctions.SignInVisitor(info, new ExtendedVisitorDetails { BasicDetails = eve });
+			ClientFunctions.SignInVisitor(info, new ExtendedVisitorDetails { BasicDetails = new BasicVisitorDetails { VisitorID = Guid.NewGuid().ToString(), VisitorName = "Finn Ray", CompanyName = "Ray Roofing" } });
+			Assert.True(ClientFunctions.UpdateVisitorFeedbackDetails(info, new BasicVisitorDetails { VisitorID = eve.VisitorID, CompanyName = "Stone & Sons" }));
+
+			var to = DateTime.Now.AddSeconds(1);
+			var companies = ClientFunctions.GetVisitorCompanyList(info, from, to);
+			Assert.Contains("Ray Roofing", companies);
+			Assert.Contains("Stone & Sons", companies);
+			Assert.DoesNotContain("Stone Glazing", companies);
+			Assert.Contains(ClientFunctions.GetVisitorNameList(info, from, to), q => q.VisitorName == "Eve Stone" && q.CompanyName == "Stone & Sons");
+			Assert.Equal("IN", ClientFunctions.GetVisitorDetailsById(info, eve.VisitorID, false, false).BasicDetails.LastActivity);
+		}
+
+		[Fact]
 		public void PrebookedVisitorsAreListedByDayWithTheirActivityAndDeleted()
 		{
 			var info = _core.Connect();
