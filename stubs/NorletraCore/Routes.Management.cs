@@ -21,7 +21,9 @@ namespace NorletraCore
 			new Route("DELETE", "DeleteOffsiteAsset", 1, c => Delete(c.Store, "OffsiteAssets", "Id", c.Arg(0))),
 			new Route("PUT", "checkpoint", 1, c => Save(c.Store, Part(c, "devices", "CheckpointDevices"), "CheckpointId", c.Json, NewGuid)),
 			new Route("GET", "checkpoint", 1, c => c.Store.All(Part(c, "devices", "CheckpointDevices"))),
-			new Route("DELETE", "checkpoint", 2, c => Delete(c.Store, Part(c, "devices", "CheckpointDevices"), "CheckpointId", c.Arg(1))),
+			new Route("DELETE", "checkpoint", 2, SiteRoutes.Sub(
+				("devices", c => Delete(c.Store, "CheckpointDevices", "CheckpointId", c.Arg(1))),
+				("action", c => Delete(c.Store, "CheckpointActions", "ActionId", c.Arg(1))))),
 
 			// Departments, absence types, absences, holiday allowances (by DBSID) and personnel bookings
 			new Route("POST", "AddDepartment", 0, c => Save(c.Store, "Departments", "ID", c.Json, NewGuid)),
@@ -118,7 +120,7 @@ namespace NorletraCore
 		internal static string Part(Call c, string name, string table) =>
 			string.Equals(c.Arg(0), name, StringComparison.OrdinalIgnoreCase) ? table : throw new StandInException($"No route for '{string.Join("/", c.Args)}'");
 
-		static JToken NewGuid(Store store, string table, string idField) => Guid.NewGuid().ToString();
+		internal static JToken NewGuid(Store store, string table, string idField) => Guid.NewGuid().ToString();
 
 		/// <summary>The next whole-number id of a table.</summary>
 		static JToken NextNumber(Store store, string table, string idField) => store.All(table).Select(r => (int)r[idField]).DefaultIfEmpty().Max() + 1;
