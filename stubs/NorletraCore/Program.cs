@@ -41,7 +41,7 @@ namespace NorletraCore
 		static string _username, _password, _partnerId;
 		static Store _store;
 		static readonly HashSet<string> _tokens = new HashSet<string>();
-		static readonly Dictionary<string, Route> _routes = Routes.All.Concat(PeopleRoutes.All).Concat(SiteRoutes.All).Concat(ManagementRoutes.All).ToDictionary(r => $"{r.Verb} {r.Name} {r.ArgCount}", StringComparer.OrdinalIgnoreCase);
+		static readonly Dictionary<string, Route> _routes = Routes.All.Concat(PeopleRoutes.All).Concat(SiteRoutes.All).Concat(ManagementRoutes.All).Concat(AccessRoutes.All).ToDictionary(r => $"{r.Verb} {r.Name} {r.ArgCount}", StringComparer.OrdinalIgnoreCase);
 
 		public static int Main(string[] args)
 		{
@@ -167,7 +167,7 @@ namespace NorletraCore
 				}
 				else
 				{
-					var call = new Call { Args = path.Skip(1).ToArray(), Query = request.QueryString, Body = body.Trim().Length > 0 ? JToken.Parse(body) : null, Store = _store };
+					var call = new Call { Args = path.Skip(1).ToArray(), Query = request.QueryString, Body = body.Trim().Length > 0 ? JToken.Parse(body) : null, Store = _store, Request = request };
 					lock (_store)
 						reply = JsonConvert.SerializeObject(route.Handler(call));
 				}

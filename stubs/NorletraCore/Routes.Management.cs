@@ -121,12 +121,12 @@ namespace NorletraCore
 		static JToken NewGuid(Store store, string table, string idField) => Guid.NewGuid().ToString();
 
 		/// <summary>The next whole-number id of a table.</summary>
-		static JToken NextNumber(Store store, string table, string idField) => store.All(table).Select(r => (int)r[idField]).DefaultIfEmpty().Max() + 1;
+		internal static JToken NextNumber(Store store, string table, string idField) => store.All(table).Select(r => (int)r[idField]).DefaultIfEmpty().Max() + 1;
 
 		static bool IsBlank(JToken id) => id == null || id.Type == JTokenType.Null || (string)id == "" || (string)id == "0" || (string)id == Guid.Empty.ToString();
 
 		/// <summary>Adds the record, or replaces the one with its id; a blank id is given one by newId (when there is one).</summary>
-		static object Save(Store store, string table, string idField, JObject item, Func<Store, string, string, JToken> newId)
+		internal static object Save(Store store, string table, string idField, JObject item, Func<Store, string, string, JToken> newId)
 		{
 			if (newId != null && IsBlank(item[idField]))
 				item[idField] = newId(store, table, idField);
@@ -157,7 +157,7 @@ namespace NorletraCore
 			return Ok;
 		}
 
-		static object Mark(Store store, string table, string idField, string id, string field, JToken value)
+		internal static object Mark(Store store, string table, string idField, string id, string field, JToken value)
 		{
 			var row = store.Get(table, idField, id);
 			row.Data[field] = value;

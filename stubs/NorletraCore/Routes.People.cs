@@ -144,7 +144,7 @@ namespace NorletraCore
 			return Ok;
 		}
 
-		static void Touch(Call c, Row row, string table)
+		internal static void Touch(Call c, Row row, string table)
 		{
 			row.Updated = DateTime.Now;
 			c.Store.Stamp(table);

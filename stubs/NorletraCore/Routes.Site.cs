@@ -93,24 +93,32 @@ namespace NorletraCore
 				return true;
 			}),
 
-			// Door access: user associations
-			new Route("GET", "DoorAccess", 1, Sub(("GetDoorAccessUserAssociations", c => c.Store.All("DoorAccessUserAssociations")))),
+			// Door access: user associations; doors, readers, departments, access levels, door users and listeners (AccessRoutes)
+			new Route("GET", "DoorAccess", 1, Sub(("GetDoorAccessUserAssociations", c => c.Store.All("DoorAccessUserAssociations")),
+				("GetDoors", c => c.Store.All("Doors")),
+				("GetDoorReaders", c => c.Store.All("DoorReaders")),
+				("GetDepartments", c => c.Store.All("DoorDepartments")),
+				("GetAccessLevels", c => c.Store.All("AccessLevels")),
+				("GetVisitorAccounts", c => c.Store.Where("DoorUsers", "RecordType", "Visitor")),
+				("GetDoorListeners", c => c.Store.All("DoorListeners")),
+				("CreateDoorAccessUsersFromPersonnelAndPupils", AccessRoutes.CreateDoorUsers))),
 			new Route("PUT", "DoorAccess", 1, Sub(
+				("AddDoorListener", c => Put(c, "DoorListeners", "ID")),
 				("AddDoorAccessUserAssociation", c => Put(c, "DoorAccessUserAssociations", "ID")),
 				("UpdateDoorAccessUserAssociation", c =>
 				{
 					c.Store.Get("DoorAccessUserAssociations", "ID", (string)c.Json["ID"]);
 					return Put(c, "DoorAccessUserAssociations", "ID");
 				}))),
-			new Route("DELETE", "DoorAccess", 2, Sub(("DeleteDoorAccessUserAssociation", c => Delete(c, "DoorAccessUserAssociations", "ID", 1)))),
+			new Route("DELETE", "DoorAccess", 2, Sub(("DeleteDoorAccessUserAssociation", c => Delete(c, "DoorAccessUserAssociations", "ID", 1)),
+				("DeleteDoorListener", c => Delete(c, "DoorListeners", "ID", 1)))),
 
 			// Questionnaires, listed by what they are linked to (a staff record or a company); outstanding
 			// while not completed, or once expired
 			new Route("PUT", "AddQuestionnaire", 0, c => Put(c, "Questionnaires", "Id")),
 			new Route("GET", "GetQuestionnaires", 1, c => c.Store.Where("Questionnaires", "LinkId", c.Arg(0))),
 			new Route("DELETE", "DeleteQuestionnaire", 1, c => Delete(c, "Questionnaires", "Id")),
-			new Route("GET", "CheckForOutstandingQuestionnairesAgainstPersonnel", 1, c => c.Store.Where("Questionnaires", "LinkId", c.Arg(0))
-				.Any(q => !Store.Flag(q, "Completed") || (Store.Flag(q, "Expires") && Store.DateOf(q, "ExpiryDate") < DateTime.Now))),
+			new Route("GET", "CheckForOutstandingQuestionnairesAgainstPersonnel", 1, c => c.Store.Where("Questionnaires", "LinkId", c.Arg(0)).Any(Outstanding)),
 
 			// Companies, their personnel ({CompanyID, DBSID} links) and trusts
 			new Route("PUT", "AddCompany", 0, c => Put(c, "Companies", "CompanyID")),
@@ -130,17 +138,20 @@ namespace NorletraCore
 			new Route("DELETE", "DeleteTrust", 1, c => Delete(c, "Trusts", "ID")),
 		};
 
-		static Dictionary<string, string> Ok() => new Dictionary<string, string> { ["response"] = "OK" };
+		internal static Dictionary<string, string> Ok() => new Dictionary<string, string> { ["response"] = "OK" };
 
 		/// <summary>Hands the call on by its first path segment.</summary>
-		static Func<Call, object> Sub(params (string Name, Func<Call, object> Handler)[] routes) => c =>
+		internal static Func<Call, object> Sub(params (string Name, Func<Call, object> Handler)[] routes) => c =>
 			routes.FirstOrDefault(r => r.Name.Equals(c.Arg(0), StringComparison.OrdinalIgnoreCase)).Handler?.Invoke(c)
 			?? throw new StandInException("No route " + string.Join("/", c.Args));
+
+		/// <summary>A questionnaire not completed, or completed and expired.</summary>
+		internal static bool Outstanding(JObject q) => !Store.Flag(q, "Completed") || (Store.Flag(q, "Expires") && Store.DateOf(q, "ExpiryDate") < DateTime.Now);
 
 		static bool Blank(string id) => string.IsNullOrEmpty(id) || id == Guid.Empty.ToString();
 
 		/// <summary>Adds the record, or replaces the one with its id; a blank id is given one.</summary>
-		static string Upsert(Store store, string table, string idField, JObject item)
+		internal static string Upsert(Store store, string table, string idField, JObject item)
 		{
 			if (Blank((string)item[idField]))
 				item[idField] = Guid.NewGuid().ToString();
@@ -151,10 +162,10 @@ namespace NorletraCore
 			return (string)item[idField];
 		}
 
-		static Dictionary<string, string> Put(Call c, string table, string idField) =>
+		internal static Dictionary<string, string> Put(Call c, string table, string idField) =>
 			new Dictionary<string, string> { ["response"] = "OK", [idField] = Upsert(c.Store, table, idField, c.Json) };
 
-		static Dictionary<string, string> Delete(Call c, string table, string idField, int arg = 0)
+		internal static Dictionary<string, string> Delete(Call c, string table, string idField, int arg = 0)
 		{
 			c.Store.Table(table).Remove(c.Store.Get(table, idField, c.Arg(arg)));
 			c.Store.Stamp(table);
@@ -162,7 +173,7 @@ namespace NorletraCore
 		}
 
 		/// <summary>Runs the action on each record of the body's array and answers how many there were.</summary>
-		static int Each(Call c, Action<JObject> action)
+		internal static int Each(Call c, Action<JObject> action)
 		{
 			var items = c.Body as JArray ?? throw new StandInException("The request has no JSON array body");
 			foreach (JObject item in items)

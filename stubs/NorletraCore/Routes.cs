@@ -5,19 +5,21 @@ using System;
 using System.Collections.Generic;
 using System.Collections.Specialized;
 using System.Linq;
+using System.Net;
 using Newtonsoft.Json.Linq;
 
 namespace NorletraCore
 {
 	public enum Auth { Token, Credentials, None }
 
-	/// <summary>One request: its path arguments, query, JSON body and the shared store.</summary>
+	/// <summary>One request: its path arguments, query, JSON body, the shared store and the request itself (its addresses).</summary>
 	public class Call
 	{
 		public string[] Args;
 		public NameValueCollection Query;
 		public JToken Body;
 		public Store Store;
+		public HttpListenerRequest Request;
 
 		public string Arg(int i) => Args[i];
 		public bool Bool(int i) => bool.TryParse(Args[i], out var value) ? value : throw new StandInException($"'{Args[i]}' is not True or False");
