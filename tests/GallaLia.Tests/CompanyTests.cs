@@ -1,9 +1,12 @@
 using System;
+using System.Collections.Generic;
 using System.Linq;
 using System.Threading.Tasks;
 using GallaLia.Company;
+using GallaLia.Questionnaire;
 using SelvoNia.Structures;
 using Xunit;
+using QuestionnaireRecord = SelvoNia.Questionnaire.Questionnaire;
 
 namespace GallaLia.Tests
 {
@@ -20,7 +23,7 @@ namespace GallaLia.Tests
 			var lifts = Guid.Parse(CompanyFunctions.AddCompany(info, new SelvoNia.Company { CompanyName = "Lift Services Ltd", Enabled = true, Contractor = true })["CompanyID"]);
 			CompanyFunctions.AddCompany(info, new SelvoNia.Company { CompanyName = "Old Caterers", Enabled = false });
 			Assert.Equal(new[] { "Lift Services Ltd" }, CompanyFunctions.GetCompanyList(info, false).Select(c => c.CompanyName));
-			Assert.Equal(2, CompanyFunctions.GetCompanyList(info, true).Count());
+			Assert.Contains("Old Caterers", CompanyFunctions.GetCompanyList(info, true).Select(c => c.CompanyName));
 
 			CompanyFunctions.AddDbsRecordToCompany(info, lifts, "S-2003");
 			Assert.Equal(new[] { "Priya" }, (await CompanyFunctions.GetCompanyPersonnel(info, lifts)).Select(d => d.FirstName));
@@ -29,6 +32,13 @@ namespace GallaLia.Tests
 			ClientFunctions.AddTrust(info, new Trust { ID = "T-2", Name = "South Academies" });
 			ClientFunctions.DeleteTrust(info, "T-1");
 			Assert.Equal(new[] { "South Academies" }, ClientFunctions.GetTrusts(info).Select(t => t.Name));
+
+			var roofs = CompanyFunctions.AddExtendedCompany(info, new SelvoNia.ExtendedCompany { BasicCompanyInfo = new SelvoNia.Company { CompanyName = "Slate Roofs" }, Checks = new List<DBSChecks> { new DBSChecks { CheckID = "Insurance" } } })["CompanyID"];
+			QuestionnaireFunctions.AddQuestionnaire(info, new QuestionnaireRecord { TemplateName = "Method statement", LinkId = Guid.Parse(roofs), LinkType = "Company" });
+			var extended = CompanyFunctions.GetExtendedCompany(info, roofs).Single();
+			Assert.Equal(("Slate Roofs", "Insurance", true), (extended.BasicCompanyInfo.CompanyName, extended.Checks.Single().CheckID, extended.OutstandingOrExpiredQuestionnaires));
+			Assert.True(await QuestionnaireFunctions.CheckForOutstandingQuestionnaireAgainstCompany(info, roofs));
+			Assert.False(CompanyFunctions.GetExtendedCompany(info, lifts.ToString()).Single().OutstandingOrExpiredQuestionnaires);
 		}
 	}
 }

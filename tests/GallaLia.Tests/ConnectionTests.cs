@@ -1,3 +1,4 @@
+using System.Threading.Tasks;
 using GallaLia.Exceptions;
 using Xunit;
 
@@ -10,7 +11,7 @@ namespace GallaLia.Tests
 		public ConnectionTests(CoreStandIn core) => _core = core;
 
 		[Fact]
-		public void TokenIsIssuedForTheSiteCredentialsAndIsValid()
+		public async Task TokenIsIssuedForTheSiteCredentialsAndIsValid()
 		{
 			var info = _core.Connect();
 
@@ -18,6 +19,7 @@ namespace GallaLia.Tests
 			Assert.True(ClientFunctions.isUp(info));
 			Assert.True(ClientFunctions.IsTokenValid(info, info.securityToken));
 			Assert.False(ClientFunctions.IsTokenValid(info, "not-a-token"));
+			Assert.True(ClientFunctions.IsTokenValid(info, (await SystemFunctions.GetStoreLoginToken(info))["Token"]));
 		}
 
 		[Fact]

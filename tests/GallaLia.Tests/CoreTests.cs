@@ -1,5 +1,7 @@
+using System.Collections.Generic;
 using System.Linq;
 using GallaLia.Core;
+using GallaLia.System;
 using SelvoNia;
 using Xunit;
 
@@ -27,6 +29,12 @@ namespace GallaLia.Tests
 			Assert.Empty(CoreInstructionFunctions.GetCoreInstructions(info, hall.ID));
 
 			Assert.True(BiometricFunctions.CoreRegistration(info, "HW-C2"));
+
+			var datastore = NetworkFunctions.GetDatastoreAddress(info);
+			Assert.Equal(new[] { _core.BaseUrl }, datastore["Urls"]);
+			Assert.Equal(new[] { NetworkFunctions.GetExternalAddress(info) }, datastore["Addresses"]);
+			Assert.True(RegistrationFunctions.IsMasterMachine(info, datastore["Addresses"]));
+			Assert.False(RegistrationFunctions.IsMasterMachine(info, new List<string> { "hall-core" }));
 		}
 	}
 }

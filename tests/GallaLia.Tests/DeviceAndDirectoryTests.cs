@@ -29,6 +29,8 @@ namespace GallaLia.Tests
 			Assert.False(QuickScan.GetQuickScan(info, "QS-B2").DeviceApproved);
 			QuickScan.RemoveQuickScan(info, "QS-B2");
 			Assert.Throws<DatastoreInternalException>(() => QuickScan.GetQuickScan(info, "QS-B2"));
+			QuickScan.SetQuestionsEnabled(info, "QS-A1", true);
+			Assert.Equal(new[] { ("QS-A1", true) }, QuickScan.GetQuickScans(info).Select(q => (q.HardwareId, q.QuestionsEnabled)));
 
 			Assert.Equal("OK", DeclarationFunctions.PrebookedHealthDeclineOnCore(info, "Reception", "PB-4001")["response"]);
 		}

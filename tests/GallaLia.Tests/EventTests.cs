@@ -2,6 +2,7 @@ using System;
 using System.Collections.Generic;
 using System.Linq;
 using SelvoNia.Structures;
+using GallaLia.Events;
 using Xunit;
 
 namespace GallaLia.Tests
@@ -28,6 +29,10 @@ namespace GallaLia.Tests
 			var attendees = ClientFunctions.GetAttendees(info, concert, false, false);
 			Assert.Equal(new[] { "Ada", "Ben" }, attendees.Select(a => a.BasicDetails.FirstName).OrderBy(n => n));
 			Assert.Equal("Spring Concert", ClientFunctions.GetEventsByMember(info, attendees[1].BasicDetails.PreBookedID).Single().EventName);
+
+			var breakfast = ClientFunctions.AddEvent(info, new EventDetails { EventName = "Breakfast Club", StartDate = new DateTime(2026, 9, 7, 7, 45, 0) })["EventID"];
+			Assert.True(PermanentEventFunctions.IsPermanentEvent(info, Guid.Parse(breakfast)));
+			Assert.False(PermanentEventFunctions.IsPermanentEvent(info, Guid.Parse(concert)));
 
 			ClientFunctions.DeleteEvent(info, sports);
 			Assert.Empty(ClientFunctions.GetEventsByDate(info, new DateTime(2026, 4, 1), new DateTime(2026, 4, 30), false));
