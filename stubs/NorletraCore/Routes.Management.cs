@@ -123,7 +123,7 @@ namespace NorletraCore
 		internal static JToken NewGuid(Store store, string table, string idField) => Guid.NewGuid().ToString();
 
 		/// <summary>The next whole-number id of a table.</summary>
-		static JToken NextNumber(Store store, string table, string idField) => store.All(table).Select(r => (int)r[idField]).DefaultIfEmpty().Max() + 1;
+		internal static JToken NextNumber(Store store, string table, string idField) => store.All(table).Select(r => (int)r[idField]).DefaultIfEmpty().Max() + 1;
 
 		static bool IsBlank(JToken id) => id == null || id.Type == JTokenType.Null || (string)id == "" || (string)id == "0" || (string)id == Guid.Empty.ToString();
 

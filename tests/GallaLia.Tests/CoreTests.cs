@@ -1,6 +1,8 @@
 using System;
+using System.Collections.Generic;
 using System.Linq;
 using GallaLia.Core;
+using GallaLia.System;
 using SelvoNia;
 using SelvoNia.Structures;
 using Xunit;
@@ -29,6 +31,12 @@ namespace GallaLia.Tests
 			Assert.Empty(CoreInstructionFunctions.GetCoreInstructions(info, hall.ID));
 
 			Assert.True(BiometricFunctions.CoreRegistration(info, "HW-C2"));
+
+			var datastore = NetworkFunctions.GetDatastoreAddress(info);
+			Assert.Equal(new[] { _core.BaseUrl }, datastore["Urls"]);
+			Assert.Equal(new[] { NetworkFunctions.GetExternalAddress(info) }, datastore["Addresses"]);
+			Assert.True(RegistrationFunctions.IsMasterMachine(info, datastore["Addresses"]));
+			Assert.False(RegistrationFunctions.IsMasterMachine(info, new List<string> { "hall-core" }));
 		}
 
 		[Fact]
