@@ -40,8 +40,12 @@ namespace NorletraCore
 
 		static string _username, _password, _partnerId;
 		static Store _store;
-		static readonly HashSet<string> _tokens = new HashSet<string>();
-		static readonly Dictionary<string, Route> _routes = Routes.All.Concat(PeopleRoutes.All).Concat(SiteRoutes.All).Concat(ManagementRoutes.All).ToDictionary(r => $"{r.Verb} {r.Name} {r.ArgCount}", StringComparer.OrdinalIgnoreCase);
+		static readonly Dictionary<string, string> _tokens = new Dictionary<string, string>();
+		static readonly Dictionary<string, Route> _routes = Routes.All.Concat(PeopleRoutes.All).Concat(SiteRoutes.All).Concat(ManagementRoutes.All).Concat(ClientRoutes.All).ToDictionary(r => $"{r.Verb} {r.Name} {r.ArgCount}", StringComparer.OrdinalIgnoreCase);
+
+		/// <summary>The stand-in's own URL, and the name of the seed file its store was loaded from.</summary>
+		public static string BaseUrl { get; private set; }
+		public static string DatabaseName { get; private set; }
 
 		public static int Main(string[] args)
 		{
@@ -66,13 +70,14 @@ namespace NorletraCore
 				port = FreePort();
 
 			_store = Store.Load(seed);
+			DatabaseName = Path.GetFileNameWithoutExtension(seedPath);
 			foreach (var setting in settings)
 			{
 				int eq = setting.IndexOf('=');
 				_store.Settings[setting.Substring(0, eq)] = setting.Substring(eq + 1);
 			}
 
-			var baseUrl = $"http://127.0.0.1:{port}/";
+			var baseUrl = BaseUrl = $"http://127.0.0.1:{port}/";
 			var listener = new HttpListener();
 			listener.Prefixes.Add(baseUrl);
 			listener.Start();
@@ -116,18 +121,26 @@ namespace NorletraCore
 				new XmlSerializer(typeof(EncryptedConnectionSettings)).Serialize(writer, settings);
 		}
 
-		public static string IssueToken()
+		/// <summary>A new token for the user (the site's API user when none is named).</summary>
+		public static string IssueToken(string user = null)
 		{
 			var token = Guid.NewGuid().ToString("N");
 			lock (_tokens)
-				_tokens.Add(token);
+				_tokens.Add(token, user ?? _username);
 			return token;
 		}
 
 		public static bool IsTokenValid(string token)
 		{
 			lock (_tokens)
-				return token != null && _tokens.Contains(token);
+				return token != null && _tokens.ContainsKey(token);
+		}
+
+		/// <summary>The user name the token was issued to.</summary>
+		public static string TokenUser(string token)
+		{
+			lock (_tokens)
+				return token != null && _tokens.TryGetValue(token, out var user) ? user : throw new StandInException("Unknown token");
 		}
 
 		static bool Authorised(Route route, HttpListenerRequest request)
@@ -167,7 +180,7 @@ namespace NorletraCore
 				}
 				else
 				{
-					var call = new Call { Args = path.Skip(1).ToArray(), Query = request.QueryString, Body = body.Trim().Length > 0 ? JToken.Parse(body) : null, Store = _store };
+					var call = new Call { Args = path.Skip(1).ToArray(), Query = request.QueryString, Token = request.Headers["SecurityToken"], Body = body.Trim().Length > 0 ? JToken.Parse(body) : null, Store = _store };
 					lock (_store)
 						reply = JsonConvert.SerializeObject(route.Handler(call));
 				}

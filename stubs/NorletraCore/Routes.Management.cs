@@ -115,10 +115,10 @@ namespace NorletraCore
 		};
 
 		/// <summary>The table behind a shared route's first argument, or a 500 for another resource.</summary>
-		static string Part(Call c, string name, string table) =>
+		internal static string Part(Call c, string name, string table) =>
 			string.Equals(c.Arg(0), name, StringComparison.OrdinalIgnoreCase) ? table : throw new StandInException($"No route for '{string.Join("/", c.Args)}'");
 
-		static JToken NewGuid(Store store, string table, string idField) => Guid.NewGuid().ToString();
+		internal static JToken NewGuid(Store store, string table, string idField) => Guid.NewGuid().ToString();
 
 		/// <summary>The next whole-number id of a table.</summary>
 		static JToken NextNumber(Store store, string table, string idField) => store.All(table).Select(r => (int)r[idField]).DefaultIfEmpty().Max() + 1;
@@ -126,7 +126,7 @@ namespace NorletraCore
 		static bool IsBlank(JToken id) => id == null || id.Type == JTokenType.Null || (string)id == "" || (string)id == "0" || (string)id == Guid.Empty.ToString();
 
 		/// <summary>Adds the record, or replaces the one with its id; a blank id is given one by newId (when there is one).</summary>
-		static object Save(Store store, string table, string idField, JObject item, Func<Store, string, string, JToken> newId)
+		internal static object Save(Store store, string table, string idField, JObject item, Func<Store, string, string, JToken> newId)
 		{
 			if (newId != null && IsBlank(item[idField]))
 				item[idField] = newId(store, table, idField);
@@ -150,14 +150,14 @@ namespace NorletraCore
 			return Ok;
 		}
 
-		static object Delete(Store store, string table, string idField, string id)
+		internal static object Delete(Store store, string table, string idField, string id)
 		{
 			store.Table(table).Remove(store.Get(table, idField, id));
 			store.Stamp(table);
 			return Ok;
 		}
 
-		static object Mark(Store store, string table, string idField, string id, string field, JToken value)
+		internal static object Mark(Store store, string table, string idField, string id, string field, JToken value)
 		{
 			var row = store.Get(table, idField, id);
 			row.Data[field] = value;
@@ -241,12 +241,15 @@ namespace NorletraCore
 			}
 		}
 
-		static object HealthDecline(Call c)
+		/// <summary>HealthDeclaration/Core/Decline/{coreName}[/{prebookedId}]: a visitor, or that prebooked visitor, declined on the core.</summary>
+		internal static object HealthDecline(Call c)
 		{
 			if (c.Arg(0) != "Core" || c.Arg(1) != "Decline")
 				throw new StandInException($"No route for '{string.Join("/", c.Args)}'");
-			c.Store.Get("Prebooked", "PreBookedID", c.Arg(3));
-			c.Store.Add("HealthDeclines", new JObject { ["CoreName"] = c.Arg(2), ["PreBookedID"] = c.Arg(3), ["DeclinedAt"] = DateTime.Now });
+			var prebook = c.Args.ElementAtOrDefault(3);
+			if (prebook != null)
+				c.Store.Get("Prebooked", "PreBookedID", prebook);
+			c.Store.Add("HealthDeclines", new JObject { ["CoreName"] = c.Arg(2), ["PreBookedID"] = prebook, ["DeclinedAt"] = DateTime.Now });
 			return Ok;
 		}
 
@@ -256,7 +259,7 @@ namespace NorletraCore
 			var user = c.Store.Find("ADUsers", "SamAccountName", (string)c.Json["ADUsername"]);
 			if (user == null || (string)user.Data["Password"] != (string)c.Json["ADPassword"])
 				throw new StandInException("Active Directory sign-in refused for " + c.Json["ADUsername"]);
-			return Program.IssueToken();
+			return Program.IssueToken((string)user.Data["SamAccountName"]);
 		}
 	}
 }

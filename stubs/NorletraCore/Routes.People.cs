@@ -124,7 +124,7 @@ namespace NorletraCore
 		};
 
 		/// <summary>Stores the record, replacing the one with its id; a blank id is given one, and the answer names it.</summary>
-		static object Put(Call c, string table, string idField, JObject item)
+		internal static object Put(Call c, string table, string idField, JObject item)
 		{
 			if (string.IsNullOrEmpty((string)item[idField]))
 				item[idField] = Guid.NewGuid().ToString();
@@ -137,14 +137,14 @@ namespace NorletraCore
 		}
 
 		/// <summary>Removes the record whose field equals the first path argument.</summary>
-		static object Remove(Call c, string table, string field)
+		internal static object Remove(Call c, string table, string field)
 		{
 			c.Store.Table(table).Remove(c.Store.Get(table, field, c.Arg(0)));
 			c.Store.Stamp(table);
 			return Ok;
 		}
 
-		static void Touch(Call c, Row row, string table)
+		internal static void Touch(Call c, Row row, string table)
 		{
 			row.Updated = DateTime.Now;
 			c.Store.Stamp(table);

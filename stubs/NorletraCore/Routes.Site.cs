@@ -133,14 +133,14 @@ namespace NorletraCore
 		static Dictionary<string, string> Ok() => new Dictionary<string, string> { ["response"] = "OK" };
 
 		/// <summary>Hands the call on by its first path segment.</summary>
-		static Func<Call, object> Sub(params (string Name, Func<Call, object> Handler)[] routes) => c =>
+		internal static Func<Call, object> Sub(params (string Name, Func<Call, object> Handler)[] routes) => c =>
 			routes.FirstOrDefault(r => r.Name.Equals(c.Arg(0), StringComparison.OrdinalIgnoreCase)).Handler?.Invoke(c)
 			?? throw new StandInException("No route " + string.Join("/", c.Args));
 
 		static bool Blank(string id) => string.IsNullOrEmpty(id) || id == Guid.Empty.ToString();
 
 		/// <summary>Adds the record, or replaces the one with its id; a blank id is given one.</summary>
-		static string Upsert(Store store, string table, string idField, JObject item)
+		internal static string Upsert(Store store, string table, string idField, JObject item)
 		{
 			if (Blank((string)item[idField]))
 				item[idField] = Guid.NewGuid().ToString();

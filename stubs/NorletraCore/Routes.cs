@@ -16,6 +16,7 @@ namespace NorletraCore
 	{
 		public string[] Args;
 		public NameValueCollection Query;
+		public string Token;
 		public JToken Body;
 		public Store Store;
 
@@ -69,9 +70,7 @@ namespace NorletraCore
 			new Route("GET", "ObtainDBSRecordsByLastUpdated", 2, c => c.Store.Table("DBS")
 				.Where(r => Store.InRange(r.Updated, c.Date(0), c.Date(1))).Select(r => r.Data)),
 			new Route("GET", "GetBasicDBSRecord", 1, c => c.Store.Get("DBS", "ID", c.Arg(0)).Data),
-			new Route("GET", "GetExtendedDBSRecords", 3, c => c.Store.All("DBS")
-				.Where(d => ((bool?)d["MemberOfStaff"] == true ? c.Bool(0) : c.Bool(1)) && (c.Bool(2) || (bool?)d["EnableRecord"] != false))
-				.Select(d => new JObject { ["BasicDetails"] = d.DeepClone(), ["UserInfo"] = c.Store.Find("Users", "DBSID", (string)d["ID"])?.Data.DeepClone() })),
+			new Route("GET", "GetExtendedDBSRecords", 3, ExtendedDBSRecords),
 			new Route("GET", "GetDBSEvents", 4, c => c.Store.All("DBSEvents")
 				.Where(e => c.Arg(0).Equals("ALL", StringComparison.OrdinalIgnoreCase) || (string)e["DBSID"] == c.Arg(0))
 				.Where(e => Store.InRange(Store.DateOf(e, "EventDateTime"), c.Date(1), c.Date(2)))
@@ -144,8 +143,17 @@ namespace NorletraCore
 			return new Dictionary<string, string> { ["SettingValue"] = c.Store.Settings[name] };
 		}
 
+		/// <summary>Staff records of the kinds asked for ({staff}/{nonStaff}/{disabled}), each with its user.</summary>
+		internal static object ExtendedDBSRecords(Call c) => StaffOfKind(c.Store.All("DBS"), c.Bool(0), c.Bool(1), c.Bool(2)).Select(d => ExtendedDBS(c.Store, d));
+
+		internal static IEnumerable<JObject> StaffOfKind(IEnumerable<JObject> records, bool staff, bool nonStaff, bool disabled) =>
+			records.Where(d => ((bool?)d["MemberOfStaff"] == true ? staff : nonStaff) && (disabled || (bool?)d["EnableRecord"] != false));
+
+		internal static JObject ExtendedDBS(Store store, JObject d) =>
+			new JObject { ["BasicDetails"] = d.DeepClone(), ["UserInfo"] = store.Find("Users", "DBSID", (string)d["ID"])?.Data.DeepClone() };
+
 		/// <summary>Stores the event and carries it onto the staff record's last activity.</summary>
-		static object AddDBSEvent(Call c)
+		internal static object AddDBSEvent(Call c)
 		{
 			var ev = c.Json;
 			var record = c.Store.Get("DBS", "ID", (string)ev["DBSID"]);

@@ -58,6 +58,13 @@ namespace NorletraCore
 
 		public IEnumerable<JObject> All(string table) => Table(table).Select(r => r.Data);
 
+		/// <summary>The settings and every table, in the seed file's shape (a backup).</summary>
+		public JObject ToJson() => new JObject
+		{
+			["Settings"] = JObject.FromObject(Settings),
+			["Tables"] = new JObject(_tables.Select(t => new JProperty(t.Key, new JArray(t.Value.Select(r => r.Data.DeepClone()))))),
+		};
+
 		/// <summary>Update times the service reads that change with another table's writes.</summary>
 		static readonly Dictionary<string, string> Companion = new Dictionary<string, string>(StringComparer.OrdinalIgnoreCase)
 		{
