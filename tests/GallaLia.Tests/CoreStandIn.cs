@@ -14,6 +14,8 @@ namespace GallaLia.Tests
 		readonly Process _process;
 		readonly string _folder;
 		public string BaseUrl { get; }
+		/// <summary>The stand-in's working directory, below which it writes backups.</summary>
+		public string Folder => _folder;
 
 		public CoreStandIn()
 		{

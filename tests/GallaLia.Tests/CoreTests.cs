@@ -20,6 +20,7 @@ namespace GallaLia.Tests
 			Assert.True(LockingFunctions.LockCoresByID(info, new[] { gate.ID }));
 			var cores = RegistrationFunctions.GetAllRegisteredCores(info).Where(c => c.HardwareID.StartsWith("HW-C")).OrderBy(c => c.Name);
 			Assert.Equal(new[] { ("Gate", "Main Reception", true), ("Hall", "Sports Hall", false) }, cores.Select(c => (c.Name, c.LocationName, c.Locked)));
+			Assert.Equal((false, true), (ClientFunctions.CheckCore(info, gate.ID.ToString()), ClientFunctions.CheckCore(info, hall.ID.ToString())));
 
 			CoreInstructionFunctions.AddCoreInstruction(info, new CoreInstruction { CoreId = gate.ID, InstructionType = "Evacuate", EventId = "E-9" });
 			CoreInstructionFunctions.AddCoreInstruction(info, new CoreInstruction { CoreId = gate.ID, InstructionType = "Restart" });

@@ -4,6 +4,8 @@ using System.Net;
 using System.Threading.Tasks;
 using GallaLia.Exceptions;
 using GallaLia.Health;
+using GallaLia.Visitors;
+using SelvoNia.Passport;
 using Xunit;
 
 namespace GallaLia.Tests
@@ -31,6 +33,14 @@ namespace GallaLia.Tests
 			Assert.Throws<DatastoreInternalException>(() => QuickScan.GetQuickScan(info, "QS-B2"));
 
 			Assert.Equal("OK", DeclarationFunctions.PrebookedHealthDeclineOnCore(info, "Reception", "PB-4001")["response"]);
+			Assert.Equal("OK", DeclarationFunctions.VisitorHealthDeclineOnCore(info, "Reception")["response"]);
+
+			await PassportFunctions.SendPassportInvitationEmail(info, RecordType.PupilContact, "k.benn@home.example");
+			var invited = (await PassportFunctions.GetPupilContactsInvitationStatus(info)).ToLookup(s => s.Sent, s => s.PupilName);
+			Assert.Equal(new[] { "Oliver Benn" }, invited[true]);
+			Assert.Equal(new[] { "Amelia Hart", "Isla Moor" }, invited[false]);
+			Assert.Equal("Lena Frost", VisitorFunctions.ValidateNhsCovidPass(info, "HC1:NCFOXN%TS3DH3ZSUZK+.V0ETD%65NL-AH-R6IOO6+IDOEZLDX0K/TUVM7SQ76+7")["Name"]);
+			Assert.Equal("False", VisitorFunctions.ValidateNhsCovidPass(info, "HC1:6BFOXN%TSMAHN-HWWK2RL99TEZP3Z9M52N651WGRJPTWG%E5EM5K:3")["Valid"]);
 		}
 
 		[Fact]
@@ -39,6 +49,9 @@ namespace GallaLia.Tests
 			var info = _core.Connect();
 			Assert.Throws<WebException>(() => ActiveDirectory.PerformADAuth(_core.BaseUrl, "gokafor", "wrong"));
 			info.securityToken = ActiveDirectory.PerformADAuth(_core.BaseUrl, "gokafor", "Ad-Pass-1");
+			Assert.Equal("gokafor", ClientFunctions.GetUserNameFromToken(info));
+			Assert.Equal("S-2001", ClientFunctions.GetUser(info).DBSID);
+			Assert.Equal(new[] { "OU=Staff,DC=school,DC=example" }, ClientFunctions.GetOrganisationalUnits(info));
 
 			var users = ActiveDirectory.GetADUsers(info, "OU=Staff,DC=school,DC=example");
 			Assert.Equal(new[] { "Grace Okafor", "Tom Reyes" }, users.Select(u => u.DisplayName));

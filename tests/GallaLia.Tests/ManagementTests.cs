@@ -1,5 +1,6 @@
 using System;
 using System.Collections.Generic;
+using System.IO;
 using System.Linq;
 using System.Threading.Tasks;
 using GallaLia.Checkpoint;
@@ -98,6 +99,14 @@ namespace GallaLia.Tests
 			});
 			Assert.Equal("Maths", PupilFunctions.GetLessonTimetables(info, new DateTime(2026, 1, 6), new DateTime(2026, 1, 6, 23, 59, 0), amelia).Single().LessonName);
 
+			DateTime lesson = new DateTime(2026, 1, 6, 9, 0, 0), day = lesson.Date.AddDays(1);
+			var maths = PupilFunctions.SaveLessonMark(info, new SelvoNia.Pupils.LessonMark { PupilId = amelia, MarkDateTime = lesson, Mark = "/", Status = "Sent" })["LessonMarkId"];
+			PupilFunctions.SaveLessonMark(info, new SelvoNia.Pupils.LessonMark { PupilId = oliver, MarkDateTime = lesson, Mark = "L", Status = "Pending" });
+			Assert.Equal(new[] { "/", "L" }, PupilFunctions.GetLessonMarks(info, lesson.Date, day).Values.OrderBy(m => m));
+			Assert.Equal("L", PupilFunctions.GetLessonMarks(info, lesson.Date, day, "Pending").Single().Value);
+			PupilFunctions.DeleteLessonMark(info, Guid.Parse(maths));
+			Assert.Empty(PupilFunctions.GetLessonMarks(info, lesson.Date, day, amelia));
+
 			Guid lab1 = Guid.NewGuid();
 			await Rooms.SaveLessonScanRooms(info, new List<Room>
 			{
@@ -137,6 +146,18 @@ namespace GallaLia.Tests
 			ClientFunctions.UpdateTranslation(info, new TranslatedPhrase { LangID = "de", Phrase = "Sign in", Translation = "Anmelden" });
 			Assert.Equal(new[] { "Se connecter", "Se déconnecter" }, ClientFunctions.GetFullTranslation(info, "fr").Select(t => t.Translation));
 			Assert.Equal("Anmelden", ClientFunctions.GetTranslation(info, new Translation { IsoCode = "de", PropertyType = "Sign in" }));
+		}
+
+		[Fact]
+		public void BackupsWriteTheStoreBelowTheDatastoresFolder()
+		{
+			var info = _core.Connect();
+			Assert.True(ClientFunctions.BackupDatabase(info, @"C:\Backups\Night", false));
+			Assert.True(ClientFunctions.BackupDatabase(info));
+			Assert.False(ClientFunctions.IsDatabaseBackupRunning(info));
+			var night = Assert.Single(Directory.GetFiles(Path.Combine(_core.Folder, "Backups", "Night")));
+			Assert.Contains("\"Amelia\"", File.ReadAllText(night));
+			Assert.Equal("\"seed\"", ClientFunctions.GetCurrentDatabaseName(info));
 		}
 
 		[Fact]

@@ -1,6 +1,7 @@
 using System;
 using System.Collections.Generic;
 using System.Linq;
+using GallaLia.People;
 using SelvoNia.Structures;
 using Xunit;
 
@@ -62,6 +63,24 @@ namespace GallaLia.Tests
 			Assert.Contains("Natural History Museum", ClientFunctions.ListDestinations(info, false).Select(d => d.Name));
 			var trip = Assert.Single(ClientFunctions.ListGroupTrackingActivity(info, start.Date, start.AddMinutes(1), false), a => a.GroupID == groupId);
 			Assert.Equal(("Museum visit", museumId), (trip.ActivityName, trip.DestinationID));
+		}
+
+		[Fact]
+		public void APupilsDietMedicalConditionsAndContactsAreAddedAndDeleted()
+		{
+			var info = _core.Connect();
+			var diet = ExtendedPupilFunctions.AddDietaryRequirement(info, new DietaryRequirements { PersonID = "5002", Description = "Vegetarian" })["DietaryID"];
+			ExtendedPupilFunctions.AddMedicalCondition(info, new MedicalCondition { MisID = "M-77", PersonID = "5002", ConditionName = "Hay fever" });
+			var kit = ExtendedPupilFunctions.AddEmergencyContact(info, new EmergencyContact { PersonID = "5002", ContactName = "Kit Benn" })["ContactID"];
+			ExtendedPupilFunctions.AddEmergencyContact(info, new EmergencyContact { PersonID = "5002", ContactName = "Lou Benn" });
+
+			ExtendedPupilFunctions.DeleteDietaryRequirement(info, diet, "5002");
+			ExtendedPupilFunctions.DeleteEmergencyContact(info, kit, "5002");
+			Assert.Throws<Exceptions.DatastoreInternalException>(() => ExtendedPupilFunctions.DeleteMedicalCondition(info, "M-77", "5001"));
+			Assert.Empty(ExtendedPupilFunctions.GetDietaryRequirements(info, "5002"));
+			Assert.Equal("Hay fever", Assert.Single(ExtendedPupilFunctions.GetMedicalConditions(info, "5002")).ConditionName);
+			Assert.Equal("Lou Benn", Assert.Single(ExtendedPupilFunctions.GetEmergencyContacts(info, "5002")).ContactName);
+			Assert.Equal("Nut allergy", Assert.Single(ExtendedPupilFunctions.GetDietaryRequirements(info, "5001")).Description);
 		}
 	}
 }

@@ -19,6 +19,8 @@ namespace GallaLia.Tests
 			ClientFunctions.AddReport(info, new NorleTraReport { ID = "R-2", Name = "Fire roll", Report = "<report/>" });
 			ClientFunctions.DeleteReport(info, "R-1");
 			Assert.Equal(new[] { "Fire roll" }, ClientFunctions.GetAllReports(info).Select(r => r.Name));
+			var evac = ClientFunctions.CreateEvacID(info);
+			Assert.Contains(evac, ClientFunctions.GetEvacReports(info));
 
 			ClientFunctions.AddNotification(info, new Notification { ID = "N-1", Name = "Fire drill", Message = "Drill at 10:00" });
 			ClientFunctions.AddNotificationHistory(info, new NotificationHistory { NotificationID = "N-1", SentDate = new DateTime(2026, 2, 2, 9, 0, 0), Details = "Sent to staff" });

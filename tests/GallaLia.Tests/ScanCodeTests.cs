@@ -1,5 +1,6 @@
 using System;
 using System.Linq;
+using System.Threading.Tasks;
 using SelvoNia.Structures;
 using Xunit;
 
@@ -12,7 +13,7 @@ namespace GallaLia.Tests
 		public ScanCodeTests(CoreStandIn core) => _core = core;
 
 		[Fact]
-		public void ScanCodesAreAddedIdentifiedListedAndDeleted()
+		public async Task ScanCodesAreAddedIdentifiedListedAndDeleted()
 		{
 			var info = _core.Connect();
 			var holder = Guid.NewGuid().ToString();
@@ -28,6 +29,11 @@ namespace GallaLia.Tests
 			Assert.Contains(badge, all);
 			Assert.DoesNotContain(card, all);
 			Assert.Contains("04D5E6F7", all);
+
+			ClientFunctions.ChangeScanCode(info, holder, card);
+			Assert.Equal(new[] { card }, ClientFunctions.GetScanCodesByUserID(info, holder).Select(s => s.ScanID));
+			Assert.True(await ClientFunctions.DeleteScancodesAsync(info, new[] { card, "04D5E6F7" }));
+			Assert.DoesNotContain(ClientFunctions.ListAllScanCodes(info), s => s.ScanID == card || s.ScanID == "04D5E6F7");
 		}
 	}
 }

@@ -45,5 +45,22 @@ namespace GallaLia.Tests
 			ClientFunctions.SuspendUser(info, ada, false);
 			Assert.False(ClientFunctions.GetUserByID(info, ada.DBSID).Suspended);
 		}
+
+		[Fact]
+		public void APasswordResetTakesOnlyTheCodeSentToThatUser()
+		{
+			var info = _core.Connect();
+			var cy = new NorleTraUser { DBSID = Guid.NewGuid().ToString(), UserName = "cyreset", Email = "cy@school.example" };
+			ClientFunctions.AddUser(info, cy);
+			ClientFunctions.AddUser(info, new NorleTraUser { DBSID = Guid.NewGuid().ToString(), UserName = "direset", Email = "di@school.example" });
+
+			Assert.True(ClientFunctions.SendPasswordReset(info, "cyreset", "481516"));
+			Assert.False(ClientFunctions.CheckPasswordReset(info, "direset", "481516"));
+			Assert.True(ClientFunctions.CheckPasswordReset(info, "cyreset", "481516"));
+			Assert.False(ClientFunctions.ResetPassword(info, "cyreset", "pw-1", "000000"));
+			Assert.True(ClientFunctions.ResetPassword(info, "cyreset", "pw-1", "481516"));
+			Assert.Equal("pw-1", ClientFunctions.GetUserByID(info, cy.DBSID).Password);
+			Assert.False(ClientFunctions.CheckPasswordReset(info, "cyreset", "481516"));
+		}
 	}
 }

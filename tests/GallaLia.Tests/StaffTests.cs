@@ -1,5 +1,7 @@
 using System;
 using System.Linq;
+using System.Threading.Tasks;
+using GallaLia.People;
 using SelvoNia.Structures;
 using Xunit;
 
@@ -52,6 +54,28 @@ namespace GallaLia.Tests
 			Assert.DoesNotContain(outId, signedIn);
 			var left = ClientFunctions.GetBasicDBSRecord(info, outId);
 			Assert.Equal(("OUT", "Car Park", day.AddHours(16)), (left.LastActivity, left.LastEventLocation, left.LastActivityDate));
+		}
+
+		[Fact]
+		public async Task FingerprintsIdentifyTheirOwnerAndPersonnelFlagsAreSet()
+		{
+			var info = _core.Connect();
+			var ann = ClientFunctions.AddDBSRecord(info, Person("Ann", true))["ID"];
+			var bo = ClientFunctions.AddDBSRecord(info, Person("Bo", false))["ID"];
+
+			ClientFunctions.AddFingerPrint(info, new FingerPrintInfo { UserID = ann, FPData = "ann-left" });
+			ClientFunctions.AddFingerPrint(info, new FingerPrintInfo { UserID = ann, FPData = "ann-right" });
+			ClientFunctions.AddFingerPrint(info, new FingerPrintInfo { UserID = bo, FPData = "bo-left" });
+			Assert.Equal(bo, ClientFunctions.IdentifyUserBasedOnFingerPrint(info, "bo-left").UserID);
+			Assert.Equal(2, ClientFunctions.ListFingerprints(info, ann).Count);
+			ClientFunctions.DeleteFingerPrint(info, ann);
+			Assert.False(ClientFunctions.IdentifyUserBasedOnFingerPrint(info, "ann-right").Identified);
+
+			await PersonnelUserFunctions.TogglePersonnelRecordEnabledValue(info, Guid.Parse(bo), false);
+			var enabled = ClientFunctions.GetBasicDBSDetails(info, true, true, false, false).Select(d => d.ID).ToList();
+			Assert.Contains(ann, enabled);
+			Assert.DoesNotContain(bo, enabled);
+			Assert.Contains(bo, ClientFunctions.ObtainExtendedDBSRecordsByDateLastModified(info, false, true, DateTime.Today).Select(r => r.BasicDetails.ID));
 		}
 	}
 }

@@ -1,5 +1,9 @@
 using System;
+using System.Collections.Generic;
 using System.Linq;
+using System.Threading.Tasks;
+using GallaLia.People;
+using GallaLia.Visitors;
 using SelvoNia.Structures;
 using Xunit;
 
@@ -54,6 +58,45 @@ namespace GallaLia.Tests
 			Assert.Equal("Open Evening", ClientFunctions.GetPrebookDetailsById(info, attendeeId).BasicDetails.EventName);
 			ClientFunctions.DeletePrebookedVisitor(info, guestId);
 			Assert.Equal(attendeeId, Assert.Single(ClientFunctions.GetPrebookedVisitors(info, day, day, true, true, false, false)).BasicDetails.PreBookedID);
+		}
+
+		[Fact]
+		public void VisitorsAreFoundByNameSignedBackInAndDeletedWithTheirPhotos()
+		{
+			var info = _core.Connect();
+			var from = DateTime.Now.AddSeconds(-1);
+			string uma = Guid.NewGuid().ToString(), vic = Guid.NewGuid().ToString();
+			ClientFunctions.SignInVisitor(info, new ExtendedVisitorDetails { BasicDetails = new BasicVisitorDetails { VisitorID = uma, VisitorName = "Uma Quill" } });
+			ClientFunctions.SignInVisitor(info, new ExtendedVisitorDetails { BasicDetails = new BasicVisitorDetails { VisitorID = vic, VisitorName = "Vic Quill" } });
+			ClientFunctions.addVisitorPhoto(info, new VisitorImage { VisitorID = uma, Image = "dW1h" });
+			ClientFunctions.DeleteVisitorActivity(info, vic);
+			ClientFunctions.SignVisitorInAgain(info, vic, "Side Gate", Site);
+
+			Assert.Equal(new[] { "Uma Quill", "Vic Quill" }, ClientFunctions.VisitorsNamed(info, "quill").Select(v => v.VisitorName).OrderBy(n => n));
+			Assert.Equal("dW1h", Assert.Single(ClientFunctions.GetVisitorPhotos(info, new getVisitorPhotosRequest { VisitorIDs = new List<string> { uma, vic } })).Image);
+			var newest = ClientFunctions.getVisitorDetailsByDate(info, from, DateTime.Now.AddSeconds(1), false, false, true, Site).First().BasicDetails;
+			Assert.Equal((vic, "IN", "Side Gate"), (newest.VisitorID, newest.LastActivity, newest.LastLocation));
+			ClientFunctions.DeleteVisitor(info, uma);
+			Assert.Equal(new[] { "Vic Quill" }, ClientFunctions.VisitorsNamed(info, "quill").Select(v => v.VisitorName));
+		}
+
+		[Fact]
+		public async Task PrebooksTakeAnswersCommentsAndKnowTheirSignIns()
+		{
+			var info = _core.Connect();
+			var guestId = ClientFunctions.AddPrebookedVisitor(info, new BasicPreBookedDetails { FirstName = "Pia", Surname = "Roe", EMailAddress = "pia@roe.example", Expected = DateTime.Today })["PreBookedID"];
+			var otherId = ClientFunctions.AddPrebookedVisitor(info, new BasicPreBookedDetails { FirstName = "Ray", Surname = "Roe", Expected = DateTime.Today })["PreBookedID"];
+			ClientFunctions.AddPrebookedAction(info, new VisitorActivity { PreBookedID = guestId, Action = "IN", ActionDateTime = DateTime.Now, Location = "Main Reception" });
+
+			Assert.Equal(new[] { 2 }, ClientFunctions.GetQuestions(info, false, false).Select(q => q.QuestionID));
+			Assert.Equal(new[] { 1, 2 }, ClientFunctions.GetQuestions(info, true, false).Select(q => q.QuestionID));
+			ClientFunctions.AddAnswer(info, new CustomAnswers { QuestionID = 1, LinkID = guestId, Answer = "Yes" });
+			ClientFunctions.UpdateComments(info, guestId, "Bring ID");
+			var guest = ClientFunctions.GetPrebookDetailsById(info, guestId);
+			Assert.Equal(("Yes", "Bring ID"), (Assert.Single(guest.Answers).Answer, guest.BasicDetails.Comments));
+			Assert.True(await PrebookVisitorFunctions.HasPreviousSignIns(info, Guid.Parse(guestId)));
+			Assert.False(await PrebookVisitorFunctions.HasPreviousSignIns(info, Guid.Parse(otherId)));
+			Assert.Equal("OK", VisitorFunctions.SendPrebookCovidApprovalNotification(info, guestId)["response"]);
 		}
 	}
 }
