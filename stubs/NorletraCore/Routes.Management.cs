@@ -243,12 +243,15 @@ namespace NorletraCore
 			}
 		}
 
-		static object HealthDecline(Call c)
+		/// <summary>HealthDeclaration/Core/Decline/{coreName}[/{prebookedId}]: a visitor, or that prebooked visitor, declined on the core.</summary>
+		internal static object HealthDecline(Call c)
 		{
 			if (c.Arg(0) != "Core" || c.Arg(1) != "Decline")
 				throw new StandInException($"No route for '{string.Join("/", c.Args)}'");
-			c.Store.Get("Prebooked", "PreBookedID", c.Arg(3));
-			c.Store.Add("HealthDeclines", new JObject { ["CoreName"] = c.Arg(2), ["PreBookedID"] = c.Arg(3), ["DeclinedAt"] = DateTime.Now });
+			var prebook = c.Args.ElementAtOrDefault(3);
+			if (prebook != null)
+				c.Store.Get("Prebooked", "PreBookedID", prebook);
+			c.Store.Add("HealthDeclines", new JObject { ["CoreName"] = c.Arg(2), ["PreBookedID"] = prebook, ["DeclinedAt"] = DateTime.Now });
 			return Ok;
 		}
 
@@ -258,7 +261,7 @@ namespace NorletraCore
 			var user = c.Store.Find("ADUsers", "SamAccountName", (string)c.Json["ADUsername"]);
 			if (user == null || (string)user.Data["Password"] != (string)c.Json["ADPassword"])
 				throw new StandInException("Active Directory sign-in refused for " + c.Json["ADUsername"]);
-			return Program.IssueToken();
+			return Program.IssueToken((string)user.Data["SamAccountName"]);
 		}
 	}
 }

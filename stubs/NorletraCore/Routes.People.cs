@@ -137,7 +137,7 @@ namespace NorletraCore
 		}
 
 		/// <summary>Removes the record whose field equals the first path argument.</summary>
-		static object Remove(Call c, string table, string field)
+		internal static object Remove(Call c, string table, string field)
 		{
 			c.Store.Table(table).Remove(c.Store.Get(table, field, c.Arg(0)));
 			c.Store.Stamp(table);

@@ -1,6 +1,7 @@
 using System;
 using System.Collections.Generic;
 using System.Linq;
+using GallaLia.People;
 using SelvoNia.Structures;
 using Xunit;
 
@@ -103,6 +104,24 @@ namespace GallaLia.Tests
 			Assert.Equal(now.AddMinutes(2), ClientFunctions.PupilGroupActivityStatusSummary(info, trip)[yan.PupilID], TimeSpan.FromSeconds(1));
 			var summary = ClientFunctions.TodaysGroupTrackingSummaryController(info).Single(s => s.ActivityID == trip);
 			Assert.Equal((1, 1), (summary.SignedOut, summary.SignedIn));
+		}
+
+		[Fact]
+		public void APupilsDietMedicalConditionsAndContactsAreAddedAndDeleted()
+		{
+			var info = _core.Connect();
+			var diet = ExtendedPupilFunctions.AddDietaryRequirement(info, new DietaryRequirements { PersonID = "5002", Description = "Vegetarian" })["DietaryID"];
+			ExtendedPupilFunctions.AddMedicalCondition(info, new MedicalCondition { MisID = "M-77", PersonID = "5002", ConditionName = "Hay fever" });
+			var kit = ExtendedPupilFunctions.AddEmergencyContact(info, new EmergencyContact { PersonID = "5002", ContactName = "Kit Benn" })["ContactID"];
+			ExtendedPupilFunctions.AddEmergencyContact(info, new EmergencyContact { PersonID = "5002", ContactName = "Lou Benn" });
+
+			ExtendedPupilFunctions.DeleteDietaryRequirement(info, diet, "5002");
+			ExtendedPupilFunctions.DeleteEmergencyContact(info, kit, "5002");
+			Assert.Throws<Exceptions.DatastoreInternalException>(() => ExtendedPupilFunctions.DeleteMedicalCondition(info, "M-77", "5001"));
+			Assert.Empty(ExtendedPupilFunctions.GetDietaryRequirements(info, "5002"));
+			Assert.Equal("Hay fever", Assert.Single(ExtendedPupilFunctions.GetMedicalConditions(info, "5002")).ConditionName);
+			Assert.Equal("Lou Benn", Assert.Single(ExtendedPupilFunctions.GetEmergencyContacts(info, "5002")).ContactName);
+			Assert.Equal("Nut allergy", Assert.Single(ExtendedPupilFunctions.GetDietaryRequirements(info, "5001")).Description);
 		}
 	}
 }

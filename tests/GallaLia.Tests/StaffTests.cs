@@ -1,6 +1,7 @@
 using System;
 using System.Linq;
 using System.Threading.Tasks;
+using GallaLia.People;
 using SelvoNia.Structures;
 using Xunit;
 
@@ -93,6 +94,28 @@ namespace GallaLia.Tests
 			Assert.Equal(new[] { guest }, (await ClientFunctions.GetDbsEvents(info, day, day.AddDays(1), guest)).Select(e => e.DBSID));
 			Assert.True(await ClientFunctions.UpdateEvacAssistForDBSRecord(info, guest, true));
 			Assert.True(ClientFunctions.GetBasicDBSRecord(info, guest).EvacAssistance);
+		}
+
+		[Fact]
+		public async Task FingerprintsIdentifyTheirOwnerAndPersonnelFlagsAreSet()
+		{
+			var info = _core.Connect();
+			var ann = ClientFunctions.AddDBSRecord(info, Person("Ann", true))["ID"];
+			var bo = ClientFunctions.AddDBSRecord(info, Person("Bo", false))["ID"];
+
+			ClientFunctions.AddFingerPrint(info, new FingerPrintInfo { UserID = ann, FPData = "ann-left" });
+			ClientFunctions.AddFingerPrint(info, new FingerPrintInfo { UserID = ann, FPData = "ann-right" });
+			ClientFunctions.AddFingerPrint(info, new FingerPrintInfo { UserID = bo, FPData = "bo-left" });
+			Assert.Equal(bo, ClientFunctions.IdentifyUserBasedOnFingerPrint(info, "bo-left").UserID);
+			Assert.Equal(2, ClientFunctions.ListFingerprints(info, ann).Count);
+			ClientFunctions.DeleteFingerPrint(info, ann);
+			Assert.False(ClientFunctions.IdentifyUserBasedOnFingerPrint(info, "ann-right").Identified);
+
+			await PersonnelUserFunctions.TogglePersonnelRecordEnabledValue(info, Guid.Parse(bo), false);
+			var enabled = ClientFunctions.GetBasicDBSDetails(info, true, true, false, false).Select(d => d.ID).ToList();
+			Assert.Contains(ann, enabled);
+			Assert.DoesNotContain(bo, enabled);
+			Assert.Contains(bo, ClientFunctions.ObtainExtendedDBSRecordsByDateLastModified(info, false, true, DateTime.Today).Select(r => r.BasicDetails.ID));
 		}
 	}
 }
