@@ -50,6 +50,8 @@ namespace NorletraCore
 			new Route("GET", "Licence", 1, Sub(("AutoUpdate", c => new Dictionary<string, string> { ["response"] = LicenceRefused }))),
 			new Route("PATCH", "EnableRFIDInUseCoresByIDAsync", 0, c => throw new StandInException(LicenceRefused)),
 			new Route("PATCH", "DisableRFIDInUseCoresByIDAsync", 0, c => SetCoreFlag(c, "RFIDInUse", false)),
+			new Route("PATCH", "EnableBarcodeInUseCoresByIDAsync", 0, c => throw new StandInException(LicenceRefused)),
+			new Route("PATCH", "DisableBarcodeInUseCoresByIDAsync", 0, c => SetCoreFlag(c, "BarcodeInUse", false)),
 
 			// Cores: registration by hardware ID, locking, instructions, biometric registration
 			new Route("PUT", "RegisterCore", 3, RegisterCore),
@@ -57,6 +59,12 @@ namespace NorletraCore
 			new Route("GET", "GetAllRegisteredCores", 0, c => c.Store.All("RegisteredCores")),
 			new Route("PATCH", "LockCoresByID", 0, c => SetCoreFlag(c, "Locked", true)),
 			new Route("PATCH", "UnlockCoresByID", 0, c => SetCoreFlag(c, "Locked", false)),
+			new Route("PATCH", "LockPupilsForCoresByID", 0, c => SetCoreFlag(c, "PupilLocked", true)),
+			new Route("PATCH", "UnlockPupilsForCoresByID", 0, c => SetCoreFlag(c, "PupilLocked", false)),
+			new Route("PATCH", "LockPersonnelForCoresByID", 0, c => SetCoreFlag(c, "PersonnelLocked", true)),
+			new Route("PATCH", "UnlockPersonnelForCoresByID", 0, c => SetCoreFlag(c, "PersonnelLocked", false)),
+			new Route("PATCH", "EnablePupilsForSingleUseForCoresByID", 0, c => SetCoreFlag(c, "PupilUnlockSingleUse", true)),
+			new Route("PATCH", "DisablePupilsForSingleUseForCoresByID", 0, c => SetCoreFlag(c, "PupilUnlockSingleUse", false)),
 			new Route("PUT", "AddCoreInstruction", 0, c =>
 			{
 				c.Store.Get("RegisteredCores", "ID", (string)c.Json["CoreId"]);

@@ -25,6 +25,9 @@ namespace GallaLia.Tests
 			var cores = RegistrationFunctions.GetAllRegisteredCores(info).Where(c => c.HardwareID.StartsWith("HW-C")).OrderBy(c => c.Name);
 			Assert.Equal(new[] { ("Gate", "Main Reception", true), ("Hall", "Sports Hall", false) }, cores.Select(c => (c.Name, c.LocationName, c.Locked)));
 			Assert.Equal((false, true), (ClientFunctions.CheckCore(info, gate.ID.ToString()), ClientFunctions.CheckCore(info, hall.ID.ToString())));
+			Assert.True(LockingFunctions.LockPupilsForCoresByID(info, new[] { gate.ID, hall.ID }) && LockingFunctions.UnlockPupilsForCoresByID(info, new[] { hall.ID }));
+			Assert.True(LockingFunctions.LockPersonnelForCoresByID(info, new[] { hall.ID }) && LockingFunctions.EnablePupilsForSingleUseForCoresByID(info, new[] { gate.ID }));
+			Assert.Equal(new[] { (true, false, true), (false, true, false) }, new[] { gate.ID, hall.ID }.Select(id => RegistrationFunctions.GetRegisteredCoreByID(info, id)).Select(c => (c.PupilLocked, c.PersonnelLocked, c.PupilUnlockSingleUse)));
 
 			CoreInstructionFunctions.AddCoreInstruction(info, new CoreInstruction { CoreId = gate.ID, InstructionType = "Evacuate", EventId = "E-9" });
 			CoreInstructionFunctions.AddCoreInstruction(info, new CoreInstruction { CoreId = gate.ID, InstructionType = "Restart" });

@@ -28,8 +28,9 @@ namespace GallaLia.Tests
 
 			var cores = new[] { RegistrationFunctions.Register(info, "HW-L1", "Gate", "Main Reception").ID, RegistrationFunctions.Register(info, "HW-L2", "Hall", "Sports Hall").ID };
 			Assert.Throws<WebException>(() => LicencingFunctions.EnableRFIDInUseCoresByIDAsync(info, cores));
-			Assert.True(LicencingFunctions.DisableRFIDInUseCoresByIDAsync(info, cores));
-			Assert.All(cores, id => Assert.False(RegistrationFunctions.GetRegisteredCoreByID(info, id).RFIDInUse));
+			Assert.Throws<WebException>(() => LicencingFunctions.EnableBarcodeInUseCoresByIDAsync(info, cores));
+			Assert.True(LicencingFunctions.DisableRFIDInUseCoresByIDAsync(info, cores) && LicencingFunctions.DisableBarcodeInUseCoresByIDAsync(info, cores));
+			Assert.All(cores.Select(id => RegistrationFunctions.GetRegisteredCoreByID(info, id)), core => Assert.Equal(((bool?)false, (bool?)false), (core.RFIDInUse, core.BarcodeInUse)));
 		}
 	}
 }
