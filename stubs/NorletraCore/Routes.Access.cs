@@ -80,7 +80,7 @@ namespace NorletraCore
 			new Route("GET", "DatastoreAddress", 0, c => new Dictionary<string, List<string>>
 			{
 				["Addresses"] = new List<string> { OwnAddress(c) },
-				["Urls"] = new List<string> { c.Request.Url.GetLeftPart(UriPartial.Authority) + "/" },
+				["Urls"] = new List<string> { Program.BaseUrl },
 			}),
 			new Route("GET", "System", 1, SiteRoutes.Sub(("GetStoreLoginToken", c => new Dictionary<string, string> { ["response"] = "OK", ["Token"] = Program.IssueToken() }))),
 
@@ -210,11 +210,8 @@ namespace NorletraCore
 			questionnaire.Data["SurveySent"] = true;
 			questionnaire.Data["DateSent"] = DateTime.Now;
 			PeopleRoutes.Touch(c, questionnaire, "Questionnaires");
-			c.Store.Add("QuestionnaireEmails", new JObject
-			{
-				["QuestionnaireId"] = questionnaire.Data["Id"], ["SentAt"] = DateTime.Now,
-				["ToAddress"] = c.Store.Find("DBS", "ID", link)?.Data["EmailAddress"] ?? c.Store.Find("Companies", "CompanyID", link)?.Data["CompanyEMail"],
-			});
+			ClientRoutes.Email(c.Store, (string)(c.Store.Find("DBS", "ID", link)?.Data["EmailAddress"] ?? c.Store.Find("Companies", "CompanyID", link)?.Data["CompanyEMail"]),
+				"Questionnaire", $"Please complete the questionnaire {questionnaire.Data["Id"]}", "Questionnaire");
 		}
 
 		/// <summary>The company's (Arg 0) link to the member template (Arg 1), if any.</summary>

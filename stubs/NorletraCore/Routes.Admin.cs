@@ -207,7 +207,7 @@ namespace NorletraCore
 		}
 
 		/// <summary>A caller's path (Windows, file: URI or relative) as the same path below the working directory.</summary>
-		static string BelowHere(string path)
+		internal static string BelowHere(string path)
 		{
 			if (string.IsNullOrEmpty(path))
 				throw new StandInException("No file path sent");

@@ -104,7 +104,7 @@ namespace NorletraCore
 			}),
 			new Route("POST", "UpdateComments", 2, c => ManagementRoutes.Mark(c.Store, "Prebooked", "PreBookedID", c.Arg(0), "Comments", c.Arg(1))),
 			// Custom questions (seeded) listed by {activeForVisitors}/{retired}; an answer to a prebook goes to PrebookAnswers, to a visitor to VisitorAnswers
-			new Route("GET", "GetQuestions", 2, c => c.Store.All("Questions").Where(q => (c.Bool(0) || !Store.Flag(q, "ActiveForVisitors")) && (c.Bool(1) || !Store.Flag(q, "Retired")))),
+			new Route("GET", "GetQuestions", 2, c => c.Store.All("CustomQuestions").Where(q => (c.Bool(0) || !Store.Flag(q, "ActiveForVisitors")) && (c.Bool(1) || !Store.Flag(q, "Retired")))),
 			new Route("POST", "AddAnswer", 0, AddAnswer),
 			// PrebookedVisitor/{id}/HasPreviousSignIns: whether the prebook's activity holds an IN
 			new Route("GET", "PrebookedVisitor", 2, c => c.Arg(1) == "HasPreviousSignIns" && c.Store.Get("Prebooked", "PreBookedID", c.Arg(0)) != null
@@ -184,7 +184,7 @@ namespace NorletraCore
 			}))),
 		};
 
-		static Dictionary<string, string> Email(Store store, string to, string subject, string body, string kind)
+		internal static Dictionary<string, string> Email(Store store, string to, string subject, string body, string kind)
 		{
 			store.Add("Emails", new JObject { ["ToAddress"] = to, ["Subject"] = subject, ["Body"] = body, ["Kind"] = kind, ["Sent"] = DateTime.Now });
 			return Ok;
@@ -207,10 +207,7 @@ namespace NorletraCore
 		/// <summary>Writes the store as JSON in the folder (a Windows or relative path) below the working directory.</summary>
 		static bool Backup(Store store, string folder, bool sendEmail)
 		{
-			var root = Path.GetFullPath(Directory.GetCurrentDirectory());
-			var dir = Path.GetFullPath(Path.Combine(root, Regex.Replace(folder, "^[A-Za-z]:", "").Replace('\\', '/').TrimStart('/')));
-			if (!dir.StartsWith(root, StringComparison.Ordinal))
-				throw new StandInException($"'{folder}' is not below the datastore's folder");
+			var dir = AdminRoutes.BelowHere(folder);
 			var backup = new JObject { ["Path"] = Path.Combine(dir, $"NorletraCore-{DateTime.Now:yyyyMMdd-HHmmss-fff}.json"), ["SendEmail"] = sendEmail, ["Started"] = DateTime.Now, ["Completed"] = null };
 			store.Add("Backups", backup);
 			Directory.CreateDirectory(dir);
@@ -292,7 +289,7 @@ namespace NorletraCore
 		static object AddAnswer(Call c)
 		{
 			var answer = c.Json;
-			c.Store.Get("Questions", "QuestionID", (string)answer["QuestionID"]);
+			c.Store.Get("CustomQuestions", "QuestionID", (string)answer["QuestionID"]);
 			var link = (string)answer["LinkID"];
 			if (c.Store.Find("Prebooked", "PreBookedID", link) != null)
 			{
