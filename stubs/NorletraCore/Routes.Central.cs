@@ -64,7 +64,7 @@ namespace NorletraCore
 				("CreateMessage", c => SiteRoutes.Each(c, m => c.Store.Add("CentralMessages", m)) > 0),
 				("SyncLocalSatelliteInfo", c => SiteRoutes.Each(c, s => SiteRoutes.Upsert(c.Store, "Satellites", "SatelliteID", s))),
 				// The site: disables its records by id (answers how many); creates its satellite info once, by name
-				("DisableLocalRecordsByIds", c => Ids(c).Select(id => ManagementRoutes.Mark(c.Store, "DBS", "ID", id, "EnableRecord", false)).Count()),
+				("DisableLocalRecordsByIds", c => c.Ids.Select(id => ManagementRoutes.Mark(c.Store, "DBS", "ID", id, "EnableRecord", false)).Count()),
 				("CreateLocalSatelliteInfo", c =>
 				{
 					if (Own(c) != null)
@@ -85,11 +85,11 @@ namespace NorletraCore
 			// CollectSignInEvents/{satelliteId} with [{Key: DBSID, Value: last activity}]: later events other satellites sent;
 			// SyncDisabledRecordIDs/{satelliteId} with [ids]: the records that satellite disabled (answers how many)
 			new Route("PUT", "NorleTraCentral", 2, SiteRoutes.Sub(
-				("CollectSignInEvents", c => Array(c).SelectMany(p => c.Store.Where("CentralDBSEvents", "DBSID", (string)p["Key"])
+				("CollectSignInEvents", c => c.Array.SelectMany(p => c.Store.Where("CentralDBSEvents", "DBSID", (string)p["Key"])
 					.Where(e => Store.DateOf(e, "EventDateTime") > Store.DateOf((JObject)p, "Value") && !Same(e["SatelliteID"], c.Arg(1)))).ToList()),
 				("SyncDisabledRecordIDs", c =>
 				{
-					var ids = Ids(c);
+					var ids = c.Ids;
 					ids.ForEach(id => c.Store.Add("CentralDisabledRecords", new JObject { ["SatelliteID"] = c.Arg(1), ["ID"] = id }));
 					return ids.Count;
 				}))),
@@ -101,15 +101,15 @@ namespace NorletraCore
 					return true;
 				}),
 				("InsertCentralRejectedRecords", c => SiteRoutes.Each(c, r => SiteRoutes.Upsert(c.Store, "CentralRejectedRecords", "CentralID", r)) > 0),
-				("ResolveCentralRejectedRecords", c => Ids(c).Select(id => ManagementRoutes.Mark(c.Store, "CentralRejectedRecords", "CentralID", id, "Resolved", true)).Count() + " resolved"),
+				("ResolveCentralRejectedRecords", c => c.Ids.Select(id => ManagementRoutes.Mark(c.Store, "CentralRejectedRecords", "CentralID", id, "Resolved", true)).Count() + " resolved"),
 				("DisableAndTransferCentralDuplicateRecord", Transfer))),
 			// CollectRecordsToDisableLocally/{satelliteId} with [ids]: those another satellite disabled
-			new Route("POST", "NorleTraCentral", 2, SiteRoutes.Sub(("CollectRecordsToDisableLocally", c => Ids(c)
+			new Route("POST", "NorleTraCentral", 2, SiteRoutes.Sub(("CollectRecordsToDisableLocally", c => c.Ids
 				.Where(id => c.Store.Where("CentralDisabledRecords", "ID", id).Any(d => !Same(d["SatelliteID"], c.Arg(1)))).ToList()))),
 			// CollectDbsRecordsForIds/{satelliteToExclude}/{since} with [ids]
 			new Route("POST", "NorleTraCentral", 3, SiteRoutes.Sub(("CollectDbsRecordsForIds", c =>
 			{
-				var ids = Ids(c);
+				var ids = c.Ids;
 				return Sent(c, "CentralDBSRecords", c.Date(2), c.Arg(1)).Where(r => ids.Contains((string)r.SelectToken("BasicDetails.ID"), StringComparer.OrdinalIgnoreCase)).ToList();
 			}))),
 			new Route("PATCH", "NorleTraCentral", 1, SiteRoutes.Sub(("MarkMessageProcessed", c =>
@@ -128,7 +128,7 @@ namespace NorletraCore
 			new Route("DELETE", "NorleTraCentral", 2, SiteRoutes.Sub(("DeleteScaninfo", c =>
 			{
 				var codes = c.Store.Table("CentralScanCodes");
-				foreach (var id in Ids(c))
+				foreach (var id in c.Ids)
 					codes.Remove(codes.FirstOrDefault(r => (string)r.Data["ScanID"] == id && Same(r.Data["SatelliteID"], c.Arg(1)))
 						?? throw new StandInException($"No scan code '{id}' from satellite {c.Arg(1)}"));
 				c.Store.Stamp("CentralScanCodes");
@@ -140,10 +140,6 @@ namespace NorletraCore
 		static string Own(Call c) => (string)c.Store.All("LocalSatellite").FirstOrDefault()?["SatelliteID"];
 
 		static bool Same(JToken id, string other) => string.Equals((string)id, other, StringComparison.OrdinalIgnoreCase);
-
-		static JArray Array(Call c) => c.Body as JArray ?? throw new StandInException("The request has no JSON array body");
-
-		static List<string> Ids(Call c) => Array(c).Select(id => (string)id).ToList();
 
 		/// <summary>The ids that are GUIDs: the answer's shape (List&lt;Guid&gt;) cannot carry another id.</summary>
 		static List<string> Guids(IEnumerable<string> ids) => ids.Where(id => Guid.TryParse(id, out _)).ToList();
@@ -208,7 +204,7 @@ namespace NorletraCore
 		/// <summary>Each duplicate FromID is disabled and its scan codes and sign-in events move onto ToID.</summary>
 		static object Transfer(Call c)
 		{
-			var transfers = Array(c).Cast<JObject>().ToList();
+			var transfers = c.Array.Cast<JObject>().ToList();
 			foreach (var transfer in transfers)
 			{
 				string from = (string)transfer["FromID"], to = (string)transfer["ToID"];

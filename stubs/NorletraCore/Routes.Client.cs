@@ -120,7 +120,7 @@ namespace NorletraCore
 			}),
 			new Route("DELETE", "DeleteScancodes", 0, c =>
 			{
-				foreach (var id in c.Body as JArray ?? throw new StandInException("The request has no JSON array body"))
+				foreach (var id in c.Array)
 					ManagementRoutes.Delete(c.Store, "ScanCodes", "ScanID", (string)id);
 				return true;
 			}),

@@ -34,7 +34,7 @@ namespace NorletraCore
 				? Routes.AddDBSEvent(c) : new Dictionary<string, string> { ["response"] = "Already " + c.Json["EventType"] }),
 			new Route("GET", "CheckDBSEventStatus", 1, c => Last(c.Store.Get("DBS", "ID", c.Arg(0)).Data, "LastActivity", "LastActivityDate", "LastEventLocation")),
 			// GetDBSEventsModern with [dbsId, from, to] as body: GetDBSEvents without images
-			new Route("PUT", "GetDBSEventsModern", 0, c => Answer(Routes.All, "GetDBSEvents", With(c, null, Ids(c).Concat(new[] { "False" }).ToArray()))),
+			new Route("PUT", "GetDBSEventsModern", 0, c => Answer(Routes.All, "GetDBSEvents", With(c, null, c.Ids.Concat(new[] { "False" }).ToArray()))),
 			// Staff photos ({DBSID, Image, TakePhoto} in DBSImages): a base64 string, "" when none is held
 			new Route("GET", "GetDBSImage", 1, c =>
 			{
@@ -55,7 +55,7 @@ namespace NorletraCore
 				c.Store.Get("Visitors", "BasicDetails.VisitorID", c.Arg(0));
 				return new Dictionary<string, string>(Ok) { ["Signature"] = (string)c.Store.Find("VisitorSignatures", "ID", c.Arg(0))?.Data["Signature"] };
 			}),
-			new Route("POST", "GetVisitorSignatures", 0, c => Ids(c).Select(id => c.Store.Find("VisitorSignatures", "ID", id)?.Data).Where(s => s != null)),
+			new Route("POST", "GetVisitorSignatures", 0, c => c.Ids.Select(id => c.Store.Find("VisitorSignatures", "ID", id)?.Data).Where(s => s != null)),
 			new Route("DELETE", "DeleteVisitorSignature", 1, c => ManagementRoutes.Delete(c.Store, "VisitorSignatures", "ID", c.Arg(0))),
 			new Route("DELETE", "DeleteVisitorPhoto", 1, c => ManagementRoutes.Delete(c.Store, "VisitorPhotos", "VisitorID", c.Arg(0))),
 			// Visitors/TurnOffVisitorQuickPickConsent/{visitorId}: the visitor's QuickPickConsent becomes false
@@ -85,7 +85,7 @@ namespace NorletraCore
 			// Events' questions and attendees (the prebooks in the event's Members; present while their last action is IN)
 			new Route("GET", "GetEventQuestions", 1, c => c.Store.Get("Events", "EventID", c.Arg(0)).Data["Questions"] ?? new JArray()),
 			new Route("GET", "GetEventAttendee", 3, c => Extended(c, c.Store.Get("Prebooked", "PreBookedID", c.Arg(0)).Data, c.Bool(1), c.Bool(2))),
-			new Route("POST", "GetEVentAttendeesByEventIDs", 2, c => Ids(c).SelectMany(id => Members(c, id)).Select(p => Extended(c, p, c.Bool(0), c.Bool(1))).ToList()),
+			new Route("POST", "GetEVentAttendeesByEventIDs", 2, c => c.Ids.SelectMany(id => Members(c, id)).Select(p => Extended(c, p, c.Bool(0), c.Bool(1))).ToList()),
 			new Route("GET", "CountEventAttendeesPresent", 1, c => Members(c, c.Arg(0)).Count(p => (string)Activity(c, p).LastOrDefault()?["Action"] == "IN")),
 			new Route("GET", "WasEventAttended", 1, c => Members(c, c.Arg(0)).Any(p => Activity(c, p).Any(a => (string)a["Action"] == "IN"))),
 			new Route("POST", "AddUnbookedAttendee", 0, AddUnbookedAttendee),
@@ -151,7 +151,7 @@ namespace NorletraCore
 
 		/// <summary>The same call with another body (and path arguments), to hand one record to another route's handler.</summary>
 		static Call With(Call c, JToken body, params string[] args) =>
-			new Call { Args = args.Length > 0 ? args : c.Args, Query = c.Query, Body = body, Store = c.Store };
+			new Call { Args = args.Length > 0 ? args : c.Args, Query = c.Query, Token = c.Token, Body = body, Store = c.Store, Request = c.Request };
 
 		/// <summary>The answer of a route of the table, with this call's argument count, to the call.</summary>
 		static object Answer(List<Route> table, string name, Call c) => table.Single(r => r.Name == name && r.ArgCount == c.Args.Length).Handler(c);
@@ -162,9 +162,6 @@ namespace NorletraCore
 			SiteRoutes.Each(c, action);
 			return answer;
 		}
-
-		static IEnumerable<string> Ids(Call c) =>
-			(c.Body as JArray ?? throw new StandInException("The request has no JSON array body")).Select(id => (string)id).ToList();
 
 		/// <summary>The record's last-activity fields as text, after "response": "OK".</summary>
 		static Dictionary<string, string> Last(JObject item, params string[] fields)

@@ -168,7 +168,7 @@ namespace NorletraCore
 		/// <summary>Runs the action on each record of the body's array and answers how many there were.</summary>
 		internal static int Each(Call c, Action<JObject> action)
 		{
-			var items = c.Body as JArray ?? throw new StandInException("The request has no JSON array body");
+			var items = c.Array;
 			foreach (JObject item in items)
 				action(item);
 			return items.Count;

@@ -26,6 +26,8 @@ namespace NorletraCore
 		public bool Bool(int i) => bool.TryParse(Args[i], out var value) ? value : throw new StandInException($"'{Args[i]}' is not True or False");
 		public DateTime Date(int i) => Store.ParseDate(Args[i]);
 		public JObject Json => Body as JObject ?? throw new StandInException("The request has no JSON object body");
+		public JArray Array => Body as JArray ?? throw new StandInException("The request has no JSON array body");
+		public List<string> Ids => Array.Select(id => (string)id).ToList();
 	}
 
 	public class Route
