@@ -56,7 +56,7 @@ namespace NorletraCore
 			// CollectLocalDBSRecords/{includeStaff}/{includeNonStaff}/{lastSyncDate}: the site's records changed since
 			new Route("GET", "NorleTraCentral", 4, SiteRoutes.Sub(("CollectLocalDBSRecords", c => c.Store.Table("DBS")
 				.Where(r => r.Updated >= c.Date(3) && ((bool?)r.Data["MemberOfStaff"] == true ? c.Bool(1) : c.Bool(2)))
-				.Select(r => new JObject { ["BasicDetails"] = r.Data.DeepClone(), ["UserInfo"] = c.Store.Find("Users", "DBSID", (string)r.Data["ID"])?.Data.DeepClone() })))),
+				.Select(r => Routes.ExtendedDBS(c.Store, r.Data))))),
 			// CollectDBSRecordIDs/{satelliteId}: the ids of the records that satellite sent
 			new Route("GET", "NorleTraCentral", 2, SiteRoutes.Sub(("CollectDBSRecordIDs", c => Guids(c.Store.Where("CentralDBSRecords", "SatelliteID", c.Arg(1))
 				.Select(r => (string)r.SelectToken("BasicDetails.ID")))))),
