@@ -50,6 +50,9 @@ namespace GallaLia.Tests
 			Assert.Empty(await ServerFunctions.CollectDBSRecordsAsync(info, since, Guid.Parse(own.SatelliteID)));
 			await Central.ClientFunctions.GetDbsRecordAsync(info, ids[0], true);
 			Assert.Equal("Ann", ClientFunctions.GetExtendedDBSRecord(info, ids[0]).BasicDetails.FirstName);
+			Assert.Equal(new[] { Guid.Parse(ids[0]) }, await Central.ClientFunctions.CollectLocalDbsIdsAsync(info, createdLocally: false));
+			ClientFunctions.AddScanCode(info, new ScanInfo { ScanID = "C" + ids[0], SystemID = ids[0] });
+			Assert.Contains("C" + ids[0], (await Central.ClientFunctions.CollectLocalScaninfoAsync(info, scancodeCreatedFrom: since)).Select(s => s.ScanID));
 		}
 
 		[Fact]
