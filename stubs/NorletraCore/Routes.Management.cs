@@ -142,7 +142,7 @@ namespace NorletraCore
 		/// <summary>Saves each record of an array body (replacing by idField when one is given).</summary>
 		static object SaveAll(Call c, string table, string idField)
 		{
-			foreach (JObject item in c.Body as JArray ?? throw new StandInException("The request has no JSON array body"))
+			foreach (JObject item in c.Array)
 			{
 				var old = idField == null ? null : c.Store.Find(table, idField, (string)item[idField]);
 				if (old != null)
@@ -186,7 +186,7 @@ namespace NorletraCore
 		/// <summary>Each mark replaces the one for the same form, pupil and session; answers a bare true.</summary>
 		static object WriteClassMarkSessionMarks(Call c)
 		{
-			foreach (JObject mark in c.Body as JArray ?? throw new StandInException("The request has no JSON array body"))
+			foreach (JObject mark in c.Array)
 			{
 				c.Store.Table("ClassMarkSessionMarks").RemoveAll(r => new[] { "FormID", "PupilID", "Session" }.All(f => (string)r.Data[f] == (string)mark[f]));
 				c.Store.Add("ClassMarkSessionMarks", mark);
