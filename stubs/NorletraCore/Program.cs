@@ -41,7 +41,7 @@ namespace NorletraCore
 		static string _username, _password, _partnerId;
 		static Store _store;
 		static readonly Dictionary<string, string> _tokens = new Dictionary<string, string>();
-		static readonly Dictionary<string, Route> _routes = Routes.All.Concat(PeopleRoutes.All).Concat(SiteRoutes.All).Concat(ManagementRoutes.All).Concat(CentralRoutes.All).Concat(RecordRoutes.All).Concat(AdminRoutes.All).Concat(AccessRoutes.All).Concat(ClientRoutes.All).ToDictionary(r => $"{r.Verb} {r.Name} {r.ArgCount}", StringComparer.OrdinalIgnoreCase);
+		static readonly Dictionary<string, Route> _routes = Routes.All.Concat(PeopleRoutes.All).Concat(SiteRoutes.All).Concat(ManagementRoutes.All).Concat(CentralRoutes.All).Concat(RecordRoutes.All).Concat(AdminRoutes.All).Concat(AccessRoutes.All).Concat(ClientRoutes.All).Concat(PupilRoutes.All).Concat(DashboardRoutes.All).Concat(ClubRoutes.All).Concat(OrderRoutes.All).ToDictionary(r => $"{r.Verb} {r.Name} {r.ArgCount}", StringComparer.OrdinalIgnoreCase);
 
 		/// <summary>The stand-in's own URL, and the name of the seed file its store was loaded from.</summary>
 		public static string BaseUrl { get; private set; }
