@@ -36,7 +36,7 @@ namespace NorletraCore
 			new Route("POST", "SignInVisitor", 0, SignInVisitor),
 			new Route("POST", "SignVisitorOut", 0, c =>
 			{
-				var sent = (JObject)c.Json["BasicDetails"];
+				var sent = c.Json["BasicDetails"] as JObject;
 				var row = c.Store.Get("Visitors", "BasicDetails.VisitorID", (string)sent?["VisitorID"]);
 				var details = (JObject)row.Data["BasicDetails"];
 				details["LastActivity"] = "OUT";
@@ -163,7 +163,7 @@ namespace NorletraCore
 		static object SignInVisitor(Call c)
 		{
 			var visitor = c.Json;
-			var details = (JObject)visitor["BasicDetails"] ?? throw new StandInException("SignInVisitor needs BasicDetails");
+			var details = visitor["BasicDetails"] as JObject ?? throw new StandInException("SignInVisitor needs BasicDetails");
 			details["LastActivity"] = "IN";
 			details["LastActivityTime"] = DateTime.Now;
 			if (string.IsNullOrEmpty((string)details["VisitorID"]))
@@ -177,7 +177,7 @@ namespace NorletraCore
 
 		internal static object AddDBSRecord(Call c)
 		{
-			var basic = (JObject)c.Json["BasicDetails"] ?? throw new StandInException("AddDBSRecord needs BasicDetails");
+			var basic = c.Json["BasicDetails"] as JObject ?? throw new StandInException("AddDBSRecord needs BasicDetails");
 			var answer = (Dictionary<string, string>)Put(c, "DBS", "ID", basic);
 			if (c.Json["UserInfo"] is JObject user)
 			{
