@@ -103,8 +103,10 @@ namespace NorletraCore
 				return PeopleRoutes.Remove(c, "Visitors", "BasicDetails.VisitorID");
 			}),
 			new Route("POST", "UpdateComments", 2, c => ManagementRoutes.Mark(c.Store, "Prebooked", "PreBookedID", c.Arg(0), "Comments", c.Arg(1))),
-			// Custom questions (seeded) listed by {activeForVisitors}/{retired}; an answer to a prebook goes to PrebookAnswers, to a visitor to VisitorAnswers
-			new Route("GET", "GetQuestions", 2, c => c.Store.All("CustomQuestions").Where(q => (c.Bool(0) || !Store.Flag(q, "ActiveForVisitors")) && (c.Bool(1) || !Store.Flag(q, "Retired")))),
+			// Custom questions listed by {activeForVisitors}/{retired} in their QuestionIndex order (those without one after);
+			// an answer to a prebook goes to PrebookAnswers, to a visitor to VisitorAnswers
+			new Route("GET", "GetQuestions", 2, c => c.Store.All("CustomQuestions").Where(q => (c.Bool(0) || !Store.Flag(q, "ActiveForVisitors")) && (c.Bool(1) || !Store.Flag(q, "Retired")))
+				.OrderBy(q => (int?)c.Store.Find("QuestionIndex", "QuestionID", (string)q["QuestionID"])?.Data["Index"] ?? int.MaxValue)),
 			new Route("POST", "AddAnswer", 0, AddAnswer),
 			// PrebookedVisitor/{id}/HasPreviousSignIns: whether the prebook's activity holds an IN
 			new Route("GET", "PrebookedVisitor", 2, c => c.Arg(1) == "HasPreviousSignIns" && c.Store.Get("Prebooked", "PreBookedID", c.Arg(0)) != null
