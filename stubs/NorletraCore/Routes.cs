@@ -137,9 +137,11 @@ namespace NorletraCore
 		};
 
 		/// <summary>GetDBSEvents/{dbsId|ALL}/{from}/{to}[/...]: the events of that record (or all) within the range.</summary>
-		internal static IEnumerable<JObject> DBSEvents(Call c) => c.Store.All("DBSEvents")
+		internal static IEnumerable<JObject> DBSEvents(Call c) => DBSEvents(c, c.Date(1), c.Date(2));
+
+		internal static IEnumerable<JObject> DBSEvents(Call c, DateTime from, DateTime to) => c.Store.All("DBSEvents")
 			.Where(e => c.Arg(0).Equals("ALL", StringComparison.OrdinalIgnoreCase) || (string)e["DBSID"] == c.Arg(0))
-			.Where(e => Store.InRange(Store.DateOf(e, "EventDateTime"), c.Date(1), c.Date(2)));
+			.Where(e => Store.InRange(Store.DateOf(e, "EventDateTime"), from, to));
 
 		static object SetSetting(Call c)
 		{
