@@ -41,5 +41,20 @@ namespace GallaLia.Tests
 			Assert.True(await QuestionnaireFunctions.CheckForOutstandingQuestionnaireAgainstCompany(info, roofs));
 			Assert.False(CompanyFunctions.GetExtendedCompany(info, lifts.ToString()).Single().OutstandingOrExpiredQuestionnaires);
 		}
+
+		[Fact]
+		public void CheckNamesAndTheCustomFieldsOfEnabledOrAllCompaniesAreListed()
+		{
+			var info = _core.Connect();
+			CompanyFunctions.AddExtendedCompany(info, new SelvoNia.ExtendedCompany
+			{
+				BasicCompanyInfo = new SelvoNia.Company { CompanyName = "Closed Vans", Enabled = false },
+				CustomFields = new List<DBSCustomField> { new DBSCustomField { FieldName = "Van reg", FieldValue = "AB12 CDE" }, new DBSCustomField { FieldName = "Insurer", FieldValue = "Acme" } },
+			});
+			var all = ClientFunctions.GetAllUniqueCustomFields(info);
+			Assert.Equal(new[] { "Insurer", "Van reg" }, all.Where(f => f == "Insurer" || f == "Van reg"));
+			Assert.DoesNotContain("Van reg", ClientFunctions.GetUniqueCustomFields(info));
+			Assert.Equal(ClientFunctions.ListChecks(info).Select(c => c.CheckName).Distinct().OrderBy(n => n), ClientFunctions.GetUniqueChecks(info));
+		}
 	}
 }

@@ -230,5 +230,29 @@ namespace GallaLia.Tests
 			Assert.Equal(new[] { "DBS Enhanced" }, ClientFunctions.ListChecks(info).Select(c => c.CheckName));
 			Assert.Equal("S-2001", ClientFunctions.GetDbsChecks(info).Single().DBSID);
 		}
+
+		[Fact]
+		public void SitesAreAddedRenamedListedAndDeleted()
+		{
+			var info = _core.Connect();
+			var north = ClientFunctions.AddSite(info, new SiteInfo { Name = "North Campus" })["SiteID"];
+			var south = ClientFunctions.AddSite(info, new SiteInfo { Name = "South Campus" })["SiteID"];
+			ClientFunctions.AddSite(info, new SiteInfo { SiteID = north, Name = "North Annexe" });
+			Assert.Equal("North Annexe", ClientFunctions.GetSite(info, north).Name);
+			ClientFunctions.DeleteSite(info, south);
+			var names = ClientFunctions.GetSites(info).Select(s => s.Name).ToList();
+			Assert.Contains("Example Academy", names);
+			Assert.Equal(new[] { "North Annexe" }, names.Where(n => n.Contains("Campus") || n.Contains("Annexe")));
+		}
+
+		[Fact]
+		public void MISRulesAreAddedListedAndDeleted()
+		{
+			var info = _core.Connect();
+			var late = ClientFunctions.AddMISRule(info, new MISRule { Name = "Late", Rule = "IN after 09:00 => L" })["ID"];
+			ClientFunctions.AddMISRule(info, new MISRule { Name = "Present", Rule = "IN before 09:00 => /" });
+			ClientFunctions.DeleteMISRule(info, late);
+			Assert.Equal(new[] { "Present" }, ClientFunctions.GetMISRules(info).Select(r => r.Name));
+		}
 	}
 }

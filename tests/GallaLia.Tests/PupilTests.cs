@@ -1,6 +1,7 @@
 using System;
 using System.Collections.Generic;
 using System.Linq;
+using System.Net;
 using GallaLia.People;
 using SelvoNia.Structures;
 using Xunit;
@@ -122,6 +123,51 @@ namespace GallaLia.Tests
 			Assert.Equal("Hay fever", Assert.Single(ExtendedPupilFunctions.GetMedicalConditions(info, "5002")).ConditionName);
 			Assert.Equal("Lou Benn", Assert.Single(ExtendedPupilFunctions.GetEmergencyContacts(info, "5002")).ContactName);
 			Assert.Equal("Nut allergy", Assert.Single(ExtendedPupilFunctions.GetDietaryRequirements(info, "5001")).Description);
+		}
+
+		[Fact]
+		public void PupilsAreChangedPhotographedAndDeleted()
+		{
+			var info = _core.Connect();
+			var ada = Pupil("Ada");
+			var ben = Pupil("Ben");
+			ClientFunctions.AddPupilLastActivityInformation(info, new List<PupilRecord> { ada, ben });
+			ada.Form = "9E";
+			ClientFunctions.ChangePupil(info, ada);
+			ClientFunctions.ReplacePupilImage(info, ben.PupilID, "YmVu");
+
+			Assert.Equal("9E", ClientFunctions.GetPupil(info, ada.PupilID).Form);
+			Assert.Equal(("YmVu", ""), (ClientFunctions.GetPupilImage(info, ben.PupilID), ClientFunctions.GetPupilImage(info, ada.PupilID)));
+			ClientFunctions.DeletePupil(info, ben.PupilID);
+			Assert.Throws<WebException>(() => ClientFunctions.GetPupilImage(info, ben.PupilID));
+			var left = ClientFunctions.GetPupilList(info, true).Select(p => p.PupilID).ToList();
+			Assert.Contains(ada.PupilID, left);
+			Assert.DoesNotContain(ben.PupilID, left);
+		}
+
+		[Fact]
+		public void PupilEventsAreUpdatedAndReadWithTheirPupilsAndAsSessionMarks()
+		{
+			var info = _core.Connect();
+			var day = new DateTime(2030, 3, 4);
+			var cy = Pupil("Cy");
+			var di = Pupil("Di");
+			(cy.PersonID, cy.Year, cy.AMMark, di.PersonID, di.Year, di.PMMark) = ("7-" + cy.PupilID, "Year 7", "/", "12-" + di.PupilID, "Year 12", "L");
+			ClientFunctions.AddPupilLastActivityInformation(info, new List<PupilRecord> { cy, di });
+			ClientFunctions.AddPupilEvents(info, new List<PupilEvent>
+			{
+				new PupilEvent { PupilID = cy.PupilID, EventType = "IN", EventDateTime = day.AddHours(8.5), LocID = "Gate" },
+				new PupilEvent { PupilID = di.PupilID, EventType = "IN", EventDateTime = day.AddHours(13), LocID = "Sixth Form Gate" },
+			});
+			ClientFunctions.UpdatePupilEvents(info, new List<PupilEvent> { new PupilEvent { PupilID = cy.PupilID, EventType = "IN", EventDateTime = day.AddHours(8.5), LocID = "Main Reception" } });
+
+			var withEvents = ClientFunctions.GetPupilsWithEvents(info, day, day, false, false);
+			Assert.Equal("Main Reception", Assert.Single(withEvents.Single(p => p.Pupil.PupilID == cy.PupilID).Events).LocID);
+			var lower = ClientFunctions.GetPupilExtended(info, day, day.AddDays(1), "ALL", "IN", true, false);
+			Assert.Equal(("AM", "/"), lower.Where(m => m.PersonID == cy.PersonID).Select(m => (m.Session, m.Mark)).Single());
+			Assert.DoesNotContain(lower, m => m.PersonID == di.PersonID);
+			var sixth = Assert.Single(ClientFunctions.GetPupilExtended(info, day, day.AddDays(1), di.PupilID, "ALL", false, true));
+			Assert.Equal(("PM", "L"), (sixth.Session, sixth.Mark));
 		}
 	}
 }

@@ -31,5 +31,17 @@ namespace GallaLia.Tests
 			ClientFunctions.AddInViewMessage(info, new InViewMessage { Message = "Half term", StartDate = new DateTime(2026, 2, 16), EndDate = new DateTime(2026, 2, 20) });
 			Assert.Equal(new[] { "Half term" }, ClientFunctions.GetInViewMessages(info, new DateTime(2026, 2, 18), new DateTime(2026, 2, 19)).Select(m => m.Message));
 		}
+
+		[Fact]
+		public void TablesAreDescribedAndQueriedAsXml()
+		{
+			var info = _core.Connect();
+			ClientFunctions.AddDestination(info, new Destination { Name = "Tate Modern", Enabled = true });
+			var columns = ClientFunctions.GetColumns(info, "Destinations");
+			Assert.Equal(("String", "Boolean"), (columns["Name"], columns["Enabled"]));
+			Assert.Contains("<Name>Tate Modern</Name>", ClientFunctions.GetXMLData(info, new GetXMLDataObject { Query = "SELECT * FROM Destinations WHERE Enabled = 1" }));
+			Assert.Contains("<GroupID>PG-1</GroupID><PupilID>P-1001</PupilID><PersonID>5001</PersonID><FirstName>Amelia</FirstName>",
+				ClientFunctions.GetXMLJoin(info, new GetXMLJoinObject { Query = "SELECT * FROM PupilGroupMembers m INNER JOIN Pupils p ON m.PupilID = p.PupilID" }));
+		}
 	}
 }

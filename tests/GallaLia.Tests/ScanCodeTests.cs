@@ -49,5 +49,23 @@ namespace GallaLia.Tests
 			Assert.True(ClientFunctions.UpdateScanType(info, new ScanInfo { ScanID = "C" + tag, SystemID = other }));
 			Assert.Equal(other, ClientFunctions.IdentifyScanCode(info, "C" + tag).SystemID);
 		}
+
+		[Fact]
+		public void TheScanCodesOfSignedOutVisitorsExpire()
+		{
+			var info = _core.Connect();
+			string stays = Guid.NewGuid().ToString(), leaves = Guid.NewGuid().ToString();
+			foreach (var id in new[] { stays, leaves })
+			{
+				ClientFunctions.SignInVisitor(info, new ExtendedVisitorDetails { BasicDetails = new BasicVisitorDetails { VisitorID = id, VisitorName = "Expiry Test" } });
+				ClientFunctions.AddScanCode(info, new ScanInfo { ScanID = "X" + id.Substring(0, 8), SystemID = id });
+			}
+			ClientFunctions.SignVisitorOut(info, new ExtendedVisitorDetails { BasicDetails = new BasicVisitorDetails { VisitorID = leaves } });
+
+			Assert.Equal("OK", ClientFunctions.ExpireScanCodes(info)["response"]);
+			var holders = ClientFunctions.ListAllScanCodes(info).Select(s => s.SystemID).ToList();
+			Assert.Contains(stays, holders);
+			Assert.DoesNotContain(leaves, holders);
+		}
 	}
 }

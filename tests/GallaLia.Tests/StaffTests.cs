@@ -117,5 +117,51 @@ namespace GallaLia.Tests
 			Assert.DoesNotContain(bo, enabled);
 			Assert.Contains(bo, ClientFunctions.ObtainExtendedDBSRecordsByDateLastModified(info, false, true, DateTime.Today).Select(r => r.BasicDetails.ID));
 		}
+
+		[Fact]
+		public async Task AStaffRecordWithoutBasicDetailsIsRefusedWithItsMessage()
+		{
+			var refused = await Assert.ThrowsAsync<Exceptions.DatastoreInternalException>(() => ClientFunctions.AddDBSRecordsAsync(_core.Connect(), new[] { new DBSExtendedRecord() }));
+			Assert.Equal("AddDBSRecord needs BasicDetails", refused.Message);
+		}
+
+		[Fact]
+		public void StaffAbsentOrStillSignedInOnADayAndTheReasonsTheyGave()
+		{
+			var info = _core.Connect();
+			var day = new DateTime(2030, 5, 9);
+			var early = ClientFunctions.AddDBSRecord(info, Person("Eve", true))["ID"];
+			var late = ClientFunctions.AddDBSRecord(info, Person("Lou", true))["ID"];
+			var away = ClientFunctions.AddDBSRecord(info, Person("Abe", true))["ID"];
+			ClientFunctions.AddReason(info, new Reason { Description = "Training" });
+			foreach (var (id, type, hour) in new[] { (early, "IN", 8), (early, "OUT", 16), (late, "IN", 9) })
+				ClientFunctions.AddDBSEvent(info, new DBSEvent { DBSID = id, EventType = type, EventDateTime = day.AddHours(hour), Loc = "Staff Entrance", Reason = type == "IN" ? "Dentist" : "" });
+
+			var frequencies = ClientFunctions.GetDBSReasonFrequencies(info, day, day);
+			Assert.Equal((2, 0), (frequencies["Dentist"], frequencies["Training"]));
+			var absent = ClientFunctions.GetDBSAbsences(info, day).Select(d => d.ID).ToList();
+			Assert.Contains(away, absent);
+			Assert.DoesNotContain(late, absent);
+			Assert.Equal(new[] { late }, ClientFunctions.GetStayedSignedInDBS(info, day).Select(d => d.ID).Where(id => id == early || id == late));
+			Assert.Equal("IN", Assert.Single(ClientFunctions.GetDBSEventsImg(info, late, day, day)).EventType);
+		}
+
+		[Fact]
+		public void EvacuationGroupsAndEmailAddressesInUseAreFoundAmongStaff()
+		{
+			var info = _core.Connect();
+			var from = DateTime.Now.AddSeconds(-1);
+			var ned = Person("Ned", true);
+			(ned.BasicDetails.EvacuationGroup, ned.BasicDetails.EmailAddress) = ("Music", "ned.test@school.example");
+			var nedId = ClientFunctions.AddDBSRecord(info, ned)["ID"];
+
+			Assert.True(ClientFunctions.LastDBSTableUpdate(info) >= from);
+			var groups = ClientFunctions.GetAllUniqueEvacGroups(info);
+			Assert.Contains("Music", groups);
+			Assert.Contains("Science", groups);
+			var used = ClientFunctions.IsEmailInUse(info, "ned.test@school.example", "S-2001");
+			Assert.Equal(("True", nedId), (used["InUse"], used["DBSID"]));
+			Assert.Equal("False", ClientFunctions.IsEmailInUse(info, "ned.test@school.example", nedId)["InUse"]);
+		}
 	}
 }

@@ -1,6 +1,7 @@
 using System;
 using System.Collections.Generic;
 using System.Linq;
+using System.Net;
 using System.Threading.Tasks;
 using GallaLia.People;
 using GallaLia.Visitors;
@@ -150,6 +151,44 @@ namespace GallaLia.Tests
 			Assert.True(await PrebookVisitorFunctions.HasPreviousSignIns(info, Guid.Parse(guestId)));
 			Assert.False(await PrebookVisitorFunctions.HasPreviousSignIns(info, Guid.Parse(otherId)));
 			Assert.Equal("OK", VisitorFunctions.SendPrebookCovidApprovalNotification(info, guestId)["response"]);
+		}
+
+		[Fact]
+		public async Task CustomQuestionsAreAddedOrderedUsedAndDeleted()
+		{
+			var info = _core.Connect();
+			var badge = int.Parse(ClientFunctions.AddCustomQuestion(info, new CustomQuestions { Question = "Badge returned?", Retired = true })["QuestionID"]);
+			var car = int.Parse(ClientFunctions.AddCustomQuestion(info, new CustomQuestions { Question = "Car on site?", Retired = true })["QuestionID"]);
+			await QuestionAnswer.QuestionAnswer.UpdateQuestionIndex(info, new Dictionary<int, int> { [badge] = 2, [car] = 1 });
+			Assert.Equal(new[] { car, badge }, ClientFunctions.GetQuestions(info, true, true).Select(q => q.QuestionID).Where(id => id == badge || id == car));
+
+			ClientFunctions.AddEvent(info, new EventDetails { EventName = "Open Evening 2031", StartDate = new DateTime(2031, 6, 1, 18, 0, 0), Questions = new List<CustomQuestions> { new CustomQuestions { QuestionID = badge } } });
+			ClientFunctions.AddAnswer(info, new CustomAnswers { QuestionID = car, LinkID = "V-3002", Answer = "Yes" });
+			Assert.Equal((true, false), (ClientFunctions.IsCustomQuestionUsedInEvents(info, badge), ClientFunctions.IsCustomQuestionUsedInEvents(info, car)));
+			Assert.Equal((false, true), (ClientFunctions.HasQuestionBeenUsed(info, badge), ClientFunctions.HasQuestionBeenUsed(info, car)));
+			ClientFunctions.DeleteCustomQuestion(info, badge);
+			ClientFunctions.DeleteCustomQuestion(info, car);
+			Assert.DoesNotContain(ClientFunctions.GetQuestions(info, true, true), q => q.QuestionID == badge || q.QuestionID == car);
+		}
+
+		[Fact]
+		public async Task VisitorListsCommentsAndTheLatestSignInForAStaffMember()
+		{
+			var info = _core.Connect();
+			var host = ClientFunctions.AddDBSRecord(info, new DBSExtendedRecord { BasicDetails = new DBSRecord { FirstName = "Noor", Surname = "Test", MemberOfStaff = true, EnableRecord = true } })["ID"];
+			string ivy = Guid.NewGuid().ToString(), jon = Guid.NewGuid().ToString();
+			ClientFunctions.SignInVisitor(info, new ExtendedVisitorDetails { BasicDetails = new BasicVisitorDetails { VisitorID = ivy, VisitorName = "Ivy Ray", Visiting = "Noor Test" } });
+			ClientFunctions.SignInVisitor(info, new ExtendedVisitorDetails { BasicDetails = new BasicVisitorDetails { VisitorID = jon, VisitorName = "Jon Ray", Visiting = "Noor Test" } });
+			ClientFunctions.addVisitorPhoto(info, new VisitorImage { VisitorID = ivy, Image = "aXZ5" });
+			Assert.Equal("OK", ClientFunctions.UpdateVisitorComment(info, new VisitorComment { VisitorID = jon, Comment = "Left an umbrella" })["response"]);
+			Assert.Throws<WebException>(() => ClientFunctions.UpdateVisitorComment(info, new VisitorComment { VisitorID = "V-none", Comment = "?" }));
+
+			var today = ClientFunctions.GetFullVisitorList(info, DateTime.Today, DateTime.Today, true).Where(v => v.BasicDetails.VisitorID == ivy || v.BasicDetails.VisitorID == jon).ToList();
+			Assert.Equal(new[] { "aXZ5", null }, today.OrderBy(v => v.BasicDetails.VisitorName).Select(v => v.Picture));
+			var all = ClientFunctions.GetFullVisitorList(info, new DateTime(2000, 1, 1), DateTime.Today.AddYears(10), false);
+			Assert.Equal(all.Min(v => v.BasicDetails.LastActivityTime), ClientFunctions.FirstVisitorDate(info));
+			var latest = await ClientFunctions.GetLatestVisitorSignInTimeByDBSIDAsync(new NetworkInfo { baseUrl = _core.BaseUrl }, Guid.Parse(host));
+			Assert.Equal(today.Max(v => v.BasicDetails.LastActivityTime), latest);
 		}
 	}
 }
