@@ -154,7 +154,7 @@ namespace NorletraCore
 			new Call { Args = args.Length > 0 ? args : c.Args, Query = c.Query, Token = c.Token, Body = body, Store = c.Store, Request = c.Request };
 
 		/// <summary>The answer of a route of the table, with this call's argument count, to the call.</summary>
-		static object Answer(List<Route> table, string name, Call c) => table.Single(r => r.Name == name && r.ArgCount == c.Args.Length).Handler(c);
+		internal static object Answer(List<Route> table, string name, Call c) => table.Single(r => r.Name == name && r.ArgCount == c.Args.Length).Handler(c);
 
 		/// <summary>Runs the action on each record of the body's array, then gives the answer.</summary>
 		static object ForEach(Call c, Action<JObject> action, object answer)
@@ -200,7 +200,7 @@ namespace NorletraCore
 		}
 
 		/// <summary>A known group's rows of the table.</summary>
-		static IEnumerable<JObject> InGroup(Call c, string table)
+		internal static IEnumerable<JObject> InGroup(Call c, string table)
 		{
 			c.Store.Get("Groups", "GroupID", c.Arg(0));
 			return c.Store.Where(table, "GroupID", c.Arg(0)).ToList();
