@@ -64,5 +64,16 @@ namespace GallaLia.Tests
 			ClientFunctions.DeleteADMapping(info, "title");
 			Assert.Equal(new Dictionary<string, string> { ["mail"] = "EmailAddress" }, ClientFunctions.ListADMappings(info));
 		}
+
+		[Fact]
+		public void QuickScansAreListedAndOnlyANamedOneIsChangedOrDeleted()
+		{
+			var info = _core.Connect();
+			Assert.Equal(QuickScan.GetQuickScans(info).Count(), ClientFunctions.GetQuickScans(info).Count);
+			Assert.Throws<WebException>(() => ClientFunctions.DeleteQuickScan(info, "QS-none"));
+			// GallaLia's UpdateQS sends its QuickScan class, which has no fields: no device is named
+			var refused = Assert.Throws<WebException>(() => ClientFunctions.UpdateQS(info, new QuickScan()));
+			Assert.Equal(HttpStatusCode.InternalServerError, ((HttpWebResponse)refused.Response).StatusCode);
+		}
 	}
 }

@@ -71,5 +71,27 @@ namespace GallaLia.Tests
 			Assert.Equal(new[] { "Choir", "PTA" }, ClientFunctions.GetRecurringEvents(info).Select(e => e.ShortName));
 			Assert.Null(ClientFunctions.GetRecurringEvent(info, "no-such-event"));
 		}
+
+		[Fact]
+		public void AGroupsMembersLeaveAnEventAndADeletedClubTakesItsMembers()
+		{
+			var info = _core.Connect();
+			ClientFunctions.AddGroup(info, new GroupDetails { GroupID = "7301", GroupName = "Parents" });
+			var open = ClientFunctions.AddEvent(info, new EventDetails { EventName = "Open Morning", StartDate = new DateTime(2026, 10, 3, 9, 0, 0) })["EventID"];
+			ClientFunctions.AddEventVisitors(info, new List<BasicPreBookedDetails> { new BasicPreBookedDetails { FirstName = "Dee", EventName = "Open Morning" }, new BasicPreBookedDetails { FirstName = "Eli", EventName = "Open Morning" } });
+			var dee = ClientFunctions.GetAttendees(info, open, false, false).Single(a => a.BasicDetails.FirstName == "Dee").BasicDetails.PreBookedID;
+			ClientFunctions.AddGroupMember(info, new GroupMember { GroupID = "7301", MemberID = dee });
+			Assert.Equal("1", ClientFunctions.RemoveGroupMembersFromEvent(info, 7301, open)["Removed"]);
+			Assert.Equal(new[] { "Eli" }, ClientFunctions.GetAttendees(info, open, false, false).Select(a => a.BasicDetails.FirstName));
+			Assert.Contains("Parents", ClientFunctions.GetGroups(info).Select(g => g.GroupName));
+
+			var drama = ClientFunctions.addClub(info, new Club { Name = "Drama Club" })["ID"];
+			var art = ClientFunctions.addClub(info, new Club { Name = "Art Club" })["ID"];
+			ClientFunctions.AddClubMember(info, new ClubMember { ClubID = drama, PupilID = "P-1001" });
+			ClientFunctions.AddClubMember(info, new ClubMember { ClubID = art, PupilID = "P-1001" });
+			ClientFunctions.DeleteClub(info, drama);
+			Assert.Throws<global::System.Net.WebException>(() => ClientFunctions.GetClub(info, drama));
+			Assert.Equal("P-1001", Assert.Single(ClientFunctions.ListClubMembers(info, art)).PupilID);
+		}
 	}
 }

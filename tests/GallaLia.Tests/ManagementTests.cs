@@ -230,5 +230,41 @@ namespace GallaLia.Tests
 			Assert.Equal(new[] { "DBS Enhanced" }, ClientFunctions.ListChecks(info).Select(c => c.CheckName));
 			Assert.Equal("S-2001", ClientFunctions.GetDbsChecks(info).Single().DBSID);
 		}
+
+		[Fact]
+		public void DashboardLayoutsNameTheWidgetsInUse()
+		{
+			var info = _core.Connect();
+			int clock = int.Parse(ClientFunctions.AddWidget(info, new Widget { Name = "Clock" })["ID"]), roll = int.Parse(ClientFunctions.AddWidget(info, new Widget { Name = "Fire roll" })["ID"]);
+			var user = Guid.NewGuid().ToString();
+			var layout = ClientFunctions.AddDashboardLayout(info, new DashboardLayout { UserID = user, Layout = "[{\"widget\":" + clock + "}]" })["ID"];
+			Assert.Equal((true, false), (ClientFunctions.WidgetInUse(info, clock), ClientFunctions.WidgetInUse(info, roll)));
+			Assert.Equal(layout, ClientFunctions.GetDashboardLayoutByUserID(info, user).ID);
+			Assert.Contains(layout, ClientFunctions.GetDashboardLayouts(info).Select(l => l.ID));
+
+			ClientFunctions.DeleteDashboardLayout(info, layout);
+			ClientFunctions.DeleteWidget(info, roll.ToString());
+			Assert.False(ClientFunctions.WidgetInUse(info, clock));
+			Assert.Null(ClientFunctions.GetDashboardLayoutByUserID(info, user));
+			var widgets = ClientFunctions.GetAllWidgets(info).Select(w => w.Name).ToList();
+			Assert.Contains("Clock", widgets);
+			Assert.DoesNotContain("Fire roll", widgets);
+		}
+
+		[Fact]
+		public async Task ProcessedSystemErrorsArePurgedBeforeATime()
+		{
+			var info = _core.Connect();
+			int jammed = int.Parse(ClientFunctions.AddSystemError(info, new SystemError { ErrorCode = 51, Message = "Scanner jammed", Image = "jam" })["ID"]);
+			int reset = int.Parse(ClientFunctions.AddSystemError(info, new SystemError { ErrorCode = 52, Message = "Scanner reset", Image = "reset" })["ID"]);
+			ClientFunctions.SetSystemErrorProcessed(info, jammed);
+			await Task.Delay(50);
+			var before = DateTime.Now;
+			await Task.Delay(50);
+			ClientFunctions.SetSystemErrorProcessed(info, reset);
+			Assert.Equal("OK", ClientFunctions.PurgeSystemErrorsBefore(info, before)["response"]);
+			Assert.Throws<global::System.Net.WebException>(() => ClientFunctions.GetErrorImage(info, jammed));
+			Assert.Equal("reset", ClientFunctions.GetErrorImage(info, reset));
+		}
 	}
 }

@@ -31,5 +31,43 @@ namespace GallaLia.Tests
 			ClientFunctions.AddInViewMessage(info, new InViewMessage { Message = "Half term", StartDate = new DateTime(2026, 2, 16), EndDate = new DateTime(2026, 2, 20) });
 			Assert.Equal(new[] { "Half term" }, ClientFunctions.GetInViewMessages(info, new DateTime(2026, 2, 18), new DateTime(2026, 2, 19)).Select(m => m.Message));
 		}
+
+		[Fact]
+		public void ScheduledReportsKeepTheirHistoryAndUsersTheirFavourites()
+		{
+			var info = _core.Connect();
+			ClientFunctions.AddReport(info, new NorleTraReport { ID = "R-F1", Name = "Absences", Report = "<report/>" });
+			ClientFunctions.AddReport(info, new NorleTraReport { ID = "R-F2", Name = "Visitors", Report = "<report/>" });
+			var weekly = int.Parse(ClientFunctions.AddScheduledReport(info, new ScheduledReport { ReportID = "R-F1", Schedule = "Mon 08:00" })["ID"]);
+			var daily = int.Parse(ClientFunctions.AddScheduledReport(info, new ScheduledReport { ReportID = "R-F2", Schedule = "Daily 17:00" })["ID"]);
+			ClientFunctions.AddReportHistory(info, new ReportHistory { ReportID = "R-F1", ScheduledID = weekly, RunDate = new DateTime(2026, 3, 2, 8, 0, 0) });
+			ClientFunctions.AddReportHistory(info, new ReportHistory { ReportID = "R-F1", RunDate = new DateTime(2026, 3, 3, 11, 0, 0) });
+			Assert.Equal(2, ClientFunctions.GetHistoryByReportId(info, "R-F1").Count);
+			Assert.Equal(new DateTime(2026, 3, 2, 8, 0, 0), Assert.Single(ClientFunctions.GetHistoryByScheduledID(info, weekly)).RunDate);
+			ClientFunctions.DeleteScheduledReport(info, daily);
+			Assert.Equal(new[] { "Mon 08:00" }, ClientFunctions.GetScheduledReports(info).Select(s => s.Schedule));
+
+			ClientFunctions.AddFavouriteReport(info, "R-F1", "S-2001");
+			ClientFunctions.AddFavouriteReport(info, "R-F2", "S-2001");
+			ClientFunctions.DeleteFavouriteReport(info, "S-2001", "R-F1");
+			Assert.Equal(new[] { "R-F2" }, ClientFunctions.ListFavouriteReports(info, "S-2001"));
+			// The reports go again: the list of reports is shared with the test above
+			ClientFunctions.DeleteReport(info, "R-F1");
+			ClientFunctions.DeleteReport(info, "R-F2");
+		}
+
+		[Fact]
+		public void NotificationsAreListedAndDeletedWithTheirHistory()
+		{
+			var info = _core.Connect();
+			ClientFunctions.AddNotification(info, new Notification { ID = "N-F1", Name = "Snow day", Message = "School closed" });
+			ClientFunctions.AddNotification(info, new Notification { ID = "N-F2", Name = "Lockdown", Message = "Stay inside" });
+			ClientFunctions.AddNotificationHistory(info, new NotificationHistory { NotificationID = "N-F1", SentDate = DateTime.Now, Details = "Sent to parents" });
+			ClientFunctions.DeleteNotification(info, "N-F1");
+			var names = ClientFunctions.GetNotifications(info).Select(n => n.Name).ToList();
+			Assert.Contains("Lockdown", names);
+			Assert.DoesNotContain("Snow day", names);
+			Assert.Empty(ClientFunctions.GetHistoryByNotificationId(info, "N-F1"));
+		}
 	}
 }

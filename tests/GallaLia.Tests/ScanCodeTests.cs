@@ -49,5 +49,18 @@ namespace GallaLia.Tests
 			Assert.True(ClientFunctions.UpdateScanType(info, new ScanInfo { ScanID = "C" + tag, SystemID = other }));
 			Assert.Equal(other, ClientFunctions.IdentifyScanCode(info, "C" + tag).SystemID);
 		}
+
+		[Fact]
+		public async Task TheTrustsScanCodesAreThoseItsSitesSyncedCentrally()
+		{
+			var info = _core.Connect();
+			var tag = Guid.NewGuid().ToString().Substring(0, 8);
+			Assert.True(await GallaLia.Central.ServerFunctions.SyncScancodesAsync(info, new[] { new ScanInfo { ScanID = "T" + tag, SystemID = "S-2001" }, new ScanInfo { ScanID = "U" + tag, SystemID = "S-2002" } }));
+			ClientFunctions.AddScanCode(info, new ScanInfo { ScanID = "L" + tag, SystemID = "S-2001" });
+			var trust = ClientFunctions.GetTrustScanCodes(info).Select(s => s.ScanID).ToList();
+			Assert.Contains("T" + tag, trust);
+			Assert.Contains("U" + tag, trust);
+			Assert.DoesNotContain("L" + tag, trust);
+		}
 	}
 }

@@ -62,5 +62,15 @@ namespace GallaLia.Tests
 			Assert.Equal("pw-1", ClientFunctions.GetUserByID(info, cy.DBSID).Password);
 			Assert.False(ClientFunctions.CheckPasswordReset(info, "cyreset", "481516"));
 		}
+
+		[Fact]
+		public void SystemRulesAreAddedListedAndDeleted()
+		{
+			var info = _core.Connect();
+			var late = ClientFunctions.AddSystemRule(info, new SystemRule { Name = "Late after", Rule = "09:00" })["ID"];
+			ClientFunctions.AddSystemRule(info, new SystemRule { Name = "Sign out all", Rule = "18:00" });
+			ClientFunctions.DeleteSystemRule(info, late);
+			Assert.Equal(new[] { ("Sign out all", "18:00") }, ClientFunctions.GetSystemRules(info).Select(r => (r.Name, r.Rule)));
+		}
 	}
 }

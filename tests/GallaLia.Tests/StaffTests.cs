@@ -117,5 +117,23 @@ namespace GallaLia.Tests
 			Assert.DoesNotContain(bo, enabled);
 			Assert.Contains(bo, ClientFunctions.ObtainExtendedDBSRecordsByDateLastModified(info, false, true, DateTime.Today).Select(r => r.BasicDetails.ID));
 		}
+
+		[Fact]
+		public void SignedInPersonnelAndTheDaysFaceDataAreListed()
+		{
+			var info = _core.Connect();
+			var inId = ClientFunctions.AddDBSRecord(info, Person("Noa", true))["ID"];
+			var outId = ClientFunctions.AddDBSRecord(info, Person("Oli", false))["ID"];
+			ClientFunctions.AddDBSEvent(info, new DBSEvent { DBSID = inId, EventType = "IN", EventDateTime = DateTime.Now, Loc = "Reception" });
+			ClientFunctions.AddDBSEvent(info, new DBSEvent { DBSID = outId, EventType = "OUT", EventDateTime = DateTime.Now, Loc = "Reception" });
+			var signedIn = ClientFunctions.GetSignedInPersonnel(info).Select(d => d.ID).ToList();
+			Assert.Contains(inId, signedIn);
+			Assert.DoesNotContain(outId, signedIn);
+
+			var day = new DateTime(2028, 4, 3);
+			ClientFunctions.AddFaceData(info, new FaceData { UserID = inId, Data = "noa-face", DateAdded = day.AddHours(9) });
+			ClientFunctions.AddFaceData(info, new FaceData { UserID = outId, Data = "oli-face", DateAdded = day.AddDays(1) });
+			Assert.Equal(new[] { inId }, ClientFunctions.GetFaceDataByDate(info, day).Select(f => f.UserID));
+		}
 	}
 }
