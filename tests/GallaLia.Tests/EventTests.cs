@@ -71,5 +71,22 @@ namespace GallaLia.Tests
 			Assert.Equal(new[] { "Choir", "PTA" }, ClientFunctions.GetRecurringEvents(info).Select(e => e.ShortName));
 			Assert.Null(ClientFunctions.GetRecurringEvent(info, "no-such-event"));
 		}
+
+		[Fact]
+		public void GroupsTheirMembersAndRecurringEventsAreDeleted()
+		{
+			var info = _core.Connect();
+			var staff = ClientFunctions.AddGroup(info, new GroupDetails { GroupName = "Staff" })["GroupID"];
+			var parents = ClientFunctions.AddGroup(info, new GroupDetails { GroupName = "Parents" })["GroupID"];
+			ClientFunctions.AddGroupMembers(info, new List<GroupMember> { new GroupMember { GroupID = staff, MemberID = "M-31" }, new GroupMember { GroupID = staff, MemberID = "M-32" }, new GroupMember { GroupID = parents, MemberID = "M-33" } });
+			ClientFunctions.DeleteGroupMember(info, "M-31");
+			Assert.Equal("M-32", Assert.Single(ClientFunctions.GetGroupMembers(info, staff)).MemberID);
+			ClientFunctions.DeleteGroup(info, parents);
+			Assert.Throws<global::System.Net.WebException>(() => ClientFunctions.GetGroupMembers(info, parents));
+
+			var fair = ClientFunctions.AddRecurringEvent(info, new RecurringEventDetails { ShortName = "Fair", StartDate = new DateTime(2026, 6, 1) })["ID"];
+			ClientFunctions.DeleteRecurringEvent(info, fair);
+			Assert.Null(ClientFunctions.GetRecurringEvent(info, fair));
+		}
 	}
 }

@@ -230,5 +230,31 @@ namespace GallaLia.Tests
 			Assert.Equal(new[] { "DBS Enhanced" }, ClientFunctions.ListChecks(info).Select(c => c.CheckName));
 			Assert.Equal("S-2001", ClientFunctions.GetDbsChecks(info).Single().DBSID);
 		}
+
+		[Fact]
+		public void IncidentsAreFoundByTypeAndTheirLocationsListed()
+		{
+			var info = _core.Connect();
+			var first = ClientFunctions.AddIncident(info, new Incident { PersonID = "P-1001", IncidentType = "Near miss", IncidentDate = new DateTime(2026, 3, 2), Details = "Door" })["ID"];
+			var second = ClientFunctions.AddIncident(info, new Incident { PersonID = "P-1002", IncidentType = "Near miss", IncidentDate = new DateTime(2026, 3, 3), Details = "Stairs" })["ID"];
+			Assert.Equal(new[] { "P-1001", "P-1002" }, ClientFunctions.GetIncidentByType(info, "Near miss").Select(i => i.PersonID));
+			Assert.Equal(new[] { "Playground", "Corridor", "School trip" }, ClientFunctions.IncidentLocations(info));
+			ClientFunctions.DeleteIncident(info, first);
+			ClientFunctions.DeleteIncident(info, second);
+			Assert.Empty(ClientFunctions.GetIncidentByType(info, "Near miss"));
+		}
+
+		[Fact]
+		public void ExternalMarksAreListedByExceptionState()
+		{
+			var info = _core.Connect();
+			var late = ClientFunctions.AddExternalMark(info, new ExternalMark { PupilID = "P-1002", MarkType = "Gate", Mark = "L", MarkDate = DateTime.Today, ExceptionState = true })["ID"];
+			var onTime = ClientFunctions.AddExternalMark(info, new ExternalMark { PupilID = "P-1001", MarkType = "Gate", Mark = "/", MarkDate = DateTime.Today })["ID"];
+			Assert.Equal(late, Assert.Single(ClientFunctions.GetExternalMarksByExceptionState(info, true)).ID);
+			Assert.Contains(onTime, ClientFunctions.GetExternalMarksByExceptionState(info, false).Select(m => m.ID));
+			ClientFunctions.DeleteExternalMark(info, int.Parse(late));
+			ClientFunctions.DeleteExternalMark(info, int.Parse(onTime));
+			Assert.Empty(ClientFunctions.GetExternalMarksByExceptionState(info, true));
+		}
 	}
 }

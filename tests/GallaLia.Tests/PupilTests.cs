@@ -123,5 +123,53 @@ namespace GallaLia.Tests
 			Assert.Equal("Lou Benn", Assert.Single(ExtendedPupilFunctions.GetEmergencyContacts(info, "5002")).ContactName);
 			Assert.Equal("Nut allergy", Assert.Single(ExtendedPupilFunctions.GetDietaryRequirements(info, "5001")).Description);
 		}
+
+		[Fact]
+		public void RecurringClubsKeepTheirMembersAndActionsUntilDeleted()
+		{
+			var info = _core.Connect();
+			var ivy = Pupil("Ivy");
+			var jon = Pupil("Jon");
+			ClientFunctions.AddPupilRecord(info, ivy);
+			ClientFunctions.AddPupilRecord(info, jon);
+			var drama = ClientFunctions.AddRecurringClub(info, new RecurringClub { Name = "Drama Club" })["ID"];
+			var art = ClientFunctions.AddRecurringClub(info, new RecurringClub { Name = "Art Club" })["ID"];
+			ClientFunctions.AddClubMember(info, new ClubMember { ClubID = drama, PupilID = ivy.PupilID });
+			ClientFunctions.AddClubMember(info, new ClubMember { ClubID = art, PupilID = jon.PupilID });
+			ClientFunctions.AddPupilEvent(info, new PupilEvent { PupilID = ivy.PupilID, EventType = "IN", EventDateTime = new DateTime(2030, 3, 5, 15, 30, 0), ClubID = drama });
+
+			Assert.Contains("Art Club", ClientFunctions.ListRecurringClubs(info).Select(k => k.Name));
+			Assert.Equal(new[] { ivy.PupilID, jon.PupilID }, ClientFunctions.ListClubMembersByClubs(info, true, true, new List<string> { drama, art }).Select(m => m.PupilID));
+			var action = Assert.Single(ClientFunctions.GetClubActions(info, drama));
+			Assert.Equal((ivy.PupilID, "IN", "Tuesday"), (action.PupilID, action.Action, action.DayOfWeek));
+			ClientFunctions.DeleteClubMember(info, drama, ivy.PupilID);
+			Assert.Empty(ClientFunctions.ListClubMembers(info, drama));
+			ClientFunctions.DeleteRecurringClub(info, art);
+			Assert.DoesNotContain("Art Club", ClientFunctions.ListRecurringClubs(info).Select(k => k.Name));
+		}
+
+		[Fact]
+		public void PupilGroupsMembershipAndDestinationsAreDeleted()
+		{
+			var info = _core.Connect();
+			var kai = Pupil("Kai");
+			ClientFunctions.AddPupilRecord(info, kai);
+			var choir = ClientFunctions.AddPupilGroup(info, new PupilGroup { Name = "Choir Trip", Enabled = true })["ID"];
+			var band = ClientFunctions.AddPupilGroup(info, new PupilGroup { Name = "Band Trip", Enabled = true })["ID"];
+			ClientFunctions.AddPupilToGroup(info, kai.PupilID, choir);
+			ClientFunctions.AddPupilToGroup(info, kai.PupilID, band);
+			Assert.Equal(new[] { "Band Trip", "Choir Trip" }, ClientFunctions.ListPupilGroupsBelongedTo(info, kai.PupilID).Select(g => g.Name).OrderBy(n => n));
+			ClientFunctions.DeletePupilFromGroup(info, kai.PupilID, choir);
+			ClientFunctions.DeletePupilGroup(info, band);
+			Assert.Empty(ClientFunctions.ListPupilGroupsBelongedTo(info, kai.PupilID));
+			Assert.DoesNotContain("Band Trip", ClientFunctions.ListPupilGroups(info, true).Select(g => g.Name));
+
+			var pier = ClientFunctions.AddDestination(info, new Destination { Name = "Pier", Enabled = true })["ID"];
+			ClientFunctions.AddDestination(info, new Destination { Name = "Castle", Enabled = true });
+			ClientFunctions.DeleteDestination(info, pier);
+			var places = ClientFunctions.ListDestinations(info, true).Select(d => d.Name).ToList();
+			Assert.Contains("Castle", places);
+			Assert.DoesNotContain("Pier", places);
+		}
 	}
 }

@@ -31,5 +31,19 @@ namespace GallaLia.Tests
 			ClientFunctions.AddInViewMessage(info, new InViewMessage { Message = "Half term", StartDate = new DateTime(2026, 2, 16), EndDate = new DateTime(2026, 2, 20) });
 			Assert.Equal(new[] { "Half term" }, ClientFunctions.GetInViewMessages(info, new DateTime(2026, 2, 18), new DateTime(2026, 2, 19)).Select(m => m.Message));
 		}
+
+		[Fact]
+		public void ReportsUploadedToTheCloudAreGeneratedAndRemoved()
+		{
+			var info = _core.Connect();
+			Assert.True(ClientFunctions.UploadReportToCloud(info, new UploadReportToCloudObject { ReportName = "Registers", ReportData = "<registers/>" }));
+			Assert.True(ClientFunctions.UploadReportToCloud(info, new UploadReportToCloudObject { ReportName = "Visits", ReportData = "<visits/>" }));
+			var reports = ClientFunctions.GetAllReports(info).Where(r => r.Name == "Registers" || r.Name == "Visits").OrderBy(r => r.Name).ToList();
+			Assert.Equal("<visits/>", ClientFunctions.GenerateReport(info, "3719", reports[1].ID));
+			Assert.True(ClientFunctions.RemoveReportFromCloud(info, "3719", reports[0].ID));
+			Assert.False(ClientFunctions.RemoveReportFromCloud(info, "3719", reports[0].ID));
+			Assert.Throws<global::System.Net.WebException>(() => ClientFunctions.GenerateReport(info, "3719", reports[0].ID));
+			reports.ForEach(r => ClientFunctions.DeleteReport(info, r.ID));
+		}
 	}
 }

@@ -62,5 +62,27 @@ namespace GallaLia.Tests
 			Assert.Equal("pw-1", ClientFunctions.GetUserByID(info, cy.DBSID).Password);
 			Assert.False(ClientFunctions.CheckPasswordReset(info, "cyreset", "481516"));
 		}
+
+		[Fact]
+		public void MISUpdatesAreRecordedForCheckRequestAndTestsAnswerFromTheSettings()
+		{
+			var info = _core.Connect();
+			var pupils = ClientFunctions.UpdatePupilsFromMIS(info)["RequestID"];
+			var staff = ClientFunctions.ForceMISStaff(info)["RequestID"];
+			ClientFunctions.UpdateStaffFromMIS(info);
+			ClientFunctions.ForceMISPupils(info);
+			var asked = ClientFunctions.CheckRequest(info, pupils);
+			Assert.Equal(("UpdatePupilsFromMIS", "SIMS", "Queued"), ((string)asked["Request"], (string)asked["MIS"], (string)asked["Status"]));
+			Assert.Equal("ForceMISStaff", ClientFunctions.CheckRequest(info, staff)["Request"]);
+
+			var mis = ClientFunctions.MISTest(info);
+			Assert.Equal(("SIMS", "set"), (mis["MISUsed"], mis["SIMSConnectKey"]));
+			ClientFunctions.SetSetting(info, "<SIMSConnectKey>", "");
+			mis = ClientFunctions.MISTest(info);
+			Assert.Equal(("not set", "Not set: <SIMSConnectKey>"), (mis["SIMSConnectKey"], mis["response"]));
+			ClientFunctions.SetSetting(info, "<SIMSConnectKey>", "shared key");
+			var anywhere = ClientFunctions.TestAnywhere(info);
+			Assert.Equal(("127.0.0.1:8741", "3719", "set", "no NorleTra Anywhere licence held"), (anywhere["NorletraAnywhereHost"], anywhere["NorletraAnywhereEid"], anywhere["NorletraAnywhereApiPassword"], anywhere["Licence"]));
+		}
 	}
 }
