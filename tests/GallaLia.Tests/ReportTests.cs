@@ -81,5 +81,19 @@ namespace GallaLia.Tests
 			Assert.DoesNotContain("Snow day", names);
 			Assert.Empty(ClientFunctions.GetHistoryByNotificationId(info, "N-F1"));
 		}
+
+		[Fact]
+		public void ReportsUploadedToTheCloudAreGeneratedAndRemoved()
+		{
+			var info = _core.Connect();
+			Assert.True(ClientFunctions.UploadReportToCloud(info, new UploadReportToCloudObject { ReportName = "Registers", ReportData = "<registers/>" }));
+			Assert.True(ClientFunctions.UploadReportToCloud(info, new UploadReportToCloudObject { ReportName = "Visits", ReportData = "<visits/>" }));
+			var reports = ClientFunctions.GetAllReports(info).Where(r => r.Name == "Registers" || r.Name == "Visits").OrderBy(r => r.Name).ToList();
+			Assert.Equal("<visits/>", ClientFunctions.GenerateReport(info, "3719", reports[1].ID));
+			Assert.True(ClientFunctions.RemoveReportFromCloud(info, "3719", reports[0].ID));
+			Assert.False(ClientFunctions.RemoveReportFromCloud(info, "3719", reports[0].ID));
+			Assert.Throws<global::System.Net.WebException>(() => ClientFunctions.GenerateReport(info, "3719", reports[0].ID));
+			reports.ForEach(r => ClientFunctions.DeleteReport(info, r.ID));
+		}
 	}
 }
