@@ -181,13 +181,15 @@ namespace NorletraCore
 		}
 
 		/// <summary>DoorAccess/Salto/UserTableSync/{syncPupils}/{syncPersonnel}: the door users of those kinds are put in the
-		/// Salto staging table (SaltoStaging) and answered as {NorletraID, SaltoExternalID (their DoorUserId), RecordType}.</summary>
+		/// Salto staging table (SaltoStaging) and answered as {NorletraID, SaltoExternalID (their DoorUserId), RecordType};
+		/// only those whose record id is a GUID, as GallaLia reads NorletraID as a Guid.</summary>
 		static object SaltoUserTableSync(Call c)
 		{
 			if (!c.Arg(1).Equals("UserTableSync", StringComparison.OrdinalIgnoreCase))
 				throw new StandInException("No route " + string.Join("/", c.Args));
 			bool pupils = c.Bool(2), personnel = c.Bool(3);
 			var sync = c.Store.All("DoorUsers").Where(u => (string)u["RecordType"] == "Pupil" ? pupils : (string)u["RecordType"] == "Personnel" && personnel)
+				.Where(u => Guid.TryParse((string)u["NorletraUserId"], out _))
 				.Select(u => new JObject { ["NorletraID"] = u["NorletraUserId"], ["SaltoExternalID"] = u["DoorUserId"], ["RecordType"] = u["RecordType"] }).ToList();
 			foreach (var user in sync)
 			{
