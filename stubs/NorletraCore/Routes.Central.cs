@@ -102,7 +102,14 @@ namespace NorletraCore
 				}),
 				("InsertCentralRejectedRecords", c => SiteRoutes.Each(c, r => SiteRoutes.Upsert(c.Store, "CentralRejectedRecords", "CentralID", r)) > 0),
 				("ResolveCentralRejectedRecords", c => c.Ids.Select(id => ManagementRoutes.Mark(c.Store, "CentralRejectedRecords", "CentralID", id, "Resolved", true)).Count() + " resolved"),
-				("DisableAndTransferCentralDuplicateRecord", Transfer))),
+				("DisableAndTransferCentralDuplicateRecord", Transfer),
+				// {actionType, payload, satelliteId}: a message to that satellite, its text the action type and payload as JSON
+				("InsertCentralSatelliteMessage", c =>
+				{
+					c.Store.Add("CentralMessages", new JObject { ["ID"] = Guid.NewGuid().ToString(), ["SatelliteID"] = c.Json["satelliteId"],
+						["Message"] = ManagementRoutes.Without(c.Json, "satelliteId").ToString(Newtonsoft.Json.Formatting.None), ["CreatedDate"] = DateTime.Now });
+					return true;
+				}))),
 			// CollectRecordsToDisableLocally/{satelliteId} with [ids]: those another satellite disabled
 			new Route("POST", "NorleTraCentral", 2, SiteRoutes.Sub(("CollectRecordsToDisableLocally", c => c.Ids
 				.Where(id => c.Store.Where("CentralDisabledRecords", "ID", id).Any(d => !Same(d["SatelliteID"], c.Arg(1)))).ToList()))),
@@ -121,9 +128,7 @@ namespace NorletraCore
 			}))),
 			new Route("DELETE", "NorleTraCentral", 1, SiteRoutes.Sub(
 				("ClearCentralRejectedRecords", c => Clear(c, "CentralRejectedRecords", r => true)),
-				("DeleteCentralSatelliteMessages", c => Clear(c, "CentralMessages", m => Same(m["SatelliteID"], Own(c)))),
-				// GallaLia sends this one without its message (a DELETE with no body): nothing to insert
-				("InsertCentralSatelliteMessage", c => throw new StandInException("InsertCentralSatelliteMessage carries no message: the request has no body")))),
+				("DeleteCentralSatelliteMessages", c => Clear(c, "CentralMessages", m => Same(m["SatelliteID"], Own(c)))))),
 			// DeleteScaninfo/{satelliteId} with [scan ids]: removes the codes that satellite sent
 			new Route("DELETE", "NorleTraCentral", 2, SiteRoutes.Sub(("DeleteScaninfo", c =>
 			{

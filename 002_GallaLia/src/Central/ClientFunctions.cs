@@ -270,7 +270,8 @@ namespace GallaLia.Central
 
         public static bool InsertCentralSatelliteMessage(NetworkInfo networkInfo, string actionType, object payload, string satelliteId)
         {
-            var request = Helpers.CreateWebRequest(networkInfo, "DELETE", "NorleTraCentral/InsertCentralSatelliteMessage", true);
+            var request = Helpers.CreateWebRequest(networkInfo, "POST", "NorleTraCentral/InsertCentralSatelliteMessage", true);
+            Helpers.WriteToWebRequest(request, new { actionType, payload, satelliteId });
             return Helpers.RunWebRequest<bool>(request);
         }
 
