@@ -69,5 +69,18 @@ namespace GallaLia.Tests
 			Assert.Equal(new[] { "R-1" }, await Central.ClientFunctions.RemoveCentralResolvedRecords(info));
 			Assert.Equal(new[] { "R-2" }, Central.ClientFunctions.GetCentralRejectedRecordData(info).Select(r => r.CentralID));
 		}
+
+		[Fact]
+		public void AMessageInsertedForTheSitesSatelliteIsReadByIt()
+		{
+			var info = _core.Connect();
+			var own = Central.ClientFunctions.CollectLocalSatelliteInfo(info)?.SatelliteID;
+			Assert.True(Central.ClientFunctions.InsertCentralSatelliteMessage(info, "DisableRecord", new { ID = "S-2003" }, own));
+			Assert.True(Central.ClientFunctions.InsertCentralSatelliteMessage(info, "EnableRecord", new { ID = "S-2002" }, own));
+			Assert.Equal(new[] { (own, "{\"actionType\":\"DisableRecord\",\"payload\":{\"ID\":\"S-2003\"}}"), (own, "{\"actionType\":\"EnableRecord\",\"payload\":{\"ID\":\"S-2002\"}}") },
+				Central.ClientFunctions.GetCentralSatelliteMessages(info).Select(m => (m.SatelliteID, m.Message)));
+			Assert.True(Central.ClientFunctions.DeleteCentralSatelliteMessages(info));
+			Assert.Empty(Central.ClientFunctions.GetCentralSatelliteMessages(info));
+		}
 	}
 }

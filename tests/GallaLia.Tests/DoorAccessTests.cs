@@ -55,5 +55,34 @@ namespace GallaLia.Tests
 			DoorAccessFunctions.DeleteDoorListener(info, DoorAccessFunctions.AddDoorListener(info, new DoorListener { DoorID = "2" })["ID"]);
 			Assert.Equal(new[] { gate }, DoorAccessFunctions.GetDoorListeners(info).Select(l => l.ID));
 		}
+
+		[Fact]
+		public void DepartmentsAreGivenOneDoorAccessLevelUntilUnlinked()
+		{
+			var info = _core.Connect();
+			string office = ClientFunctions.AddDepartment(info, new SelvoNia.Structures.Department { Name = "Office" })["ID"],
+				hall = ClientFunctions.AddDepartment(info, new SelvoNia.Structures.Department { Name = "Hall" })["ID"];
+			ClientFunctions.AddDoorAccessDepartments(info, new DoorAccessDepartment { NorleTraDepartment = office, DoorAccessAccessLevel = "1" });
+			ClientFunctions.AddDoorAccessDepartments(info, new DoorAccessDepartment { NorleTraDepartment = office, DoorAccessAccessLevel = "2" });
+			ClientFunctions.AddDoorAccessDepartments(info, new DoorAccessDepartment { NorleTraDepartment = hall, DoorAccessAccessLevel = "1" });
+			ClientFunctions.DeleteDoorAccessDepartments(info, hall);
+			Assert.Equal(new[] { (office, "2") }, ClientFunctions.GetDoorAccessDepartments(info).Select(d => (d.NorleTraDepartment, d.DoorAccessAccessLevel)));
+			ClientFunctions.DeleteDoorAccessDepartments(info, office);
+			ClientFunctions.DeleteDepartment(info, office);
+			ClientFunctions.DeleteDepartment(info, hall);
+		}
+
+		[Fact]
+		public void TheSaltoUserSyncGivesBackTheDoorUsersWithGuidIds()
+		{
+			var info = _core.Connect();
+			var staff = new[] { "Ola", "Per" }.Select(name => Guid.Parse(ClientFunctions.AddDBSRecord(info, new SelvoNia.Structures.DBSExtendedRecord
+				{ BasicDetails = new SelvoNia.Structures.DBSRecord { FirstName = name, Surname = "Salto", MemberOfStaff = true, EnableRecord = true } })["ID"])).ToList();
+			DoorAccessFunctions.CreateDoorAccessUsersFromPersonnelAndPupils(info);
+			var synced = DoorAccessFunctions.GetSaltoStagingUserTableSync(info, true, true).SaltoIdSync;
+			Assert.Equal(staff, synced.Select(s => s.NorletraID).Where(staff.Contains));
+			Assert.All(synced.Where(s => staff.Contains(s.NorletraID)), s => Assert.Equal("Personnel", s.RecordType));
+			Assert.DoesNotContain(DoorAccessFunctions.GetSaltoStagingUserTableSync(info, true, false).SaltoIdSync, s => staff.Contains(s.NorletraID));
+		}
 	}
 }

@@ -230,5 +230,86 @@ namespace GallaLia.Tests
 			Assert.Equal(new[] { "DBS Enhanced" }, ClientFunctions.ListChecks(info).Select(c => c.CheckName));
 			Assert.Equal("S-2001", ClientFunctions.GetDbsChecks(info).Single().DBSID);
 		}
+
+		[Fact]
+		public void OrdersBadgeOrdersAndSavedBadgeOrdersAreKept()
+		{
+			var info = _core.Connect();
+			var paper = ClientFunctions.AddOrder(info, new Order { OrderDate = new DateTime(2026, 1, 5), Details = "Badge paper" })["ID"];
+			ClientFunctions.AddOrder(info, new Order { OrderDate = new DateTime(2026, 1, 6), Details = "Lanyards" });
+			ClientFunctions.DeleteOrder(info, paper);
+			Assert.Equal(new[] { "Lanyards" }, ClientFunctions.GetOrders(info).Select(o => o.Details));
+
+			var grace = ClientFunctions.NewDBSBadgeOrder(info).Single(o => o.DBSID == "S-2001");
+			Assert.DoesNotContain(ClientFunctions.NewDBSBadgeOrder(info), o => o.DBSID == "S-2003");
+			var staff = ClientFunctions.AddBadgeOrder(info, grace)["ID"];
+			ClientFunctions.AddBadgeOrder(info, new BadgeOrder { BadgeType = "Contractor", DBSID = "S-2003", OrderDate = DateTime.Today });
+			Assert.DoesNotContain(ClientFunctions.NewDBSBadgeOrder(info), o => o.DBSID == "S-2001");
+			var january = ClientFunctions.AddSavedBadgeOrder(info, new SavedBadgeOrder { Name = "January" })["ID"];
+			ClientFunctions.DeleteBadgeOrder(info, staff);
+			Assert.Empty(ClientFunctions.GetBadgeOrders(info, "DBS"));
+			Assert.Equal("S-2003", ClientFunctions.GetBadgeOrders(info, "Contractor").Single().DBSID);
+			Assert.Equal(new[] { "S-2001", "S-2003" }, ClientFunctions.GetSavedBadgeOrder(info, january).Select(o => o.DBSID));
+			Assert.Equal("January", ClientFunctions.GetSavedBadgeOrders(info).Single().Name);
+			ClientFunctions.DeleteSavedBadgeOrder(info, january);
+			Assert.Empty(ClientFunctions.GetSavedBadgeOrders(info));
+		}
+
+		[Fact]
+		public void DepartmentsWorkingHoursAreKeptByDayAndAbsenceTypesDeleted()
+		{
+			var info = _core.Connect();
+			var office = ClientFunctions.AddDepartment(info, new SelvoNia.Structures.Department { Name = "Office" })["ID"];
+			ClientFunctions.AddWorkingHours(info, new List<WorkingHours>
+			{
+				new WorkingHours { DBSID = office, Day = DayOfWeek.Monday, StartTime = "08:00", EndTime = "16:00" },
+				new WorkingHours { DBSID = office, Day = DayOfWeek.Tuesday, StartTime = "08:00", EndTime = "16:00" },
+			});
+			ClientFunctions.AddWorkingHours(info, new List<WorkingHours> { new WorkingHours { DBSID = office, Day = DayOfWeek.Monday, StartTime = "09:00", EndTime = "17:00" } });
+			Assert.Equal(new[] { (DayOfWeek.Monday, "09:00"), (DayOfWeek.Tuesday, "08:00") }, ClientFunctions.ListWorkingHours(info, office).Select(h => (h.Day, h.StartTime)).OrderBy(h => h.Item1));
+			ClientFunctions.DeleteWorkingHours(info, office);
+			Assert.Empty(ClientFunctions.ListWorkingHours(info, office));
+			ClientFunctions.DeleteDepartment(info, office);
+
+			string leave = ClientFunctions.AddAbsenceType(info, new AbsenceType { Name = "Leave" })["ID"], training = ClientFunctions.AddAbsenceType(info, new AbsenceType { Name = "Training" })["ID"];
+			ClientFunctions.DeleteAbsenceType(info, leave);
+			Assert.Equal(new[] { training }, ClientFunctions.ListAbsenceType(info).Select(t => t.ID).Where(id => id == leave || id == training));
+			ClientFunctions.DeleteAbsenceType(info, training);
+		}
+
+		[Fact]
+		public void ADaysMarksAndTheFormRegisterAreRead()
+		{
+			var info = _core.Connect();
+			var day = new DateTime(2026, 3, 2);
+			var marks = new[] { ("P-1001", day.AddHours(9)), ("P-1002", day.AddDays(1).AddHours(9)) }
+				.Select(m => ClientFunctions.AddExternalMark(info, new ExternalMark { PupilID = m.Item1, MarkType = "AM", Mark = "/", MarkDate = m.Item2 })["ID"]).ToList();
+			Assert.Equal(new[] { "P-1001" }, ClientFunctions.GetExternalMarksByDate(info, day).Select(m => m.PupilID));
+			marks.ForEach(id => ClientFunctions.DeleteExternalMark(info, int.Parse(id)));
+
+			ClientFunctions.WriteClassMarkSessionMarks(info, new List<ClassMarkSessionMark>
+			{
+				new ClassMarkSessionMark { FormID = "8C", PupilID = "P-1001", Session = "PM", Mark = "L" },
+				new ClassMarkSessionMark { FormID = "8C", PupilID = "P-1002", Session = "PM", Mark = "/" },
+			});
+			var register = ClientFunctions.GetEntireAttendance(info).Where(a => a.Session == "PM").ToList();
+			Assert.Equal(("L", "5001"), register.Where(a => a.PupilID == "P-1001").Select(a => (a.Mark, a.MISID)).Single());
+			Assert.Equal(("/", "5002"), register.Where(a => a.PupilID == "P-1002").Select(a => (a.Mark, a.MISID)).Single());
+		}
+
+		[Fact]
+		public void GuidesAndTheTranslatedPhrasesAreListed()
+		{
+			var info = _core.Connect();
+			var guides = ClientFunctions.GetGuideList(info);
+			Assert.Equal(new[] { "Signing in a visitor", "Running a fire roll call" }, guides.Select(g => g.Name));
+			Assert.StartsWith("Open the evacuation list", ClientFunctions.GetGuide(info, guides[1].ID));
+
+			ClientFunctions.UpdateTranslation(info, new TranslatedPhrase { LangID = "cy", Phrase = "Sign out", Translation = "Allgofnodi" });
+			ClientFunctions.UpdateTranslation(info, new TranslatedPhrase { LangID = "pl", Phrase = "Sign out", Translation = "Wyloguj" });
+			ClientFunctions.UpdateTranslation(info, new TranslatedPhrase { LangID = "pl", Phrase = "Late", Translation = "Spóźniony" });
+			var phrases = ClientFunctions.GetUniquePhrases(info);
+			Assert.Equal(new[] { "Late", "Sign out" }, phrases.Where(p => p == "Sign out" || p == "Late").OrderBy(p => p));
+		}
 	}
 }

@@ -31,5 +31,18 @@ namespace GallaLia.Tests
 			ClientFunctions.AddInViewMessage(info, new InViewMessage { Message = "Half term", StartDate = new DateTime(2026, 2, 16), EndDate = new DateTime(2026, 2, 20) });
 			Assert.Equal(new[] { "Half term" }, ClientFunctions.GetInViewMessages(info, new DateTime(2026, 2, 18), new DateTime(2026, 2, 19)).Select(m => m.Message));
 		}
+
+		[Fact]
+		public void HUDMessagesAreNewOnceForEachCallerAndRecentForADay()
+		{
+			var info = _core.Connect();
+			ClientFunctions.AddHUDMessage(info, new HUDMessage { Message = "Fire drill at 10:00" });
+			ClientFunctions.AddHUDMessage(info, new HUDMessage { Message = "Old notice", MessageDate = DateTime.Now.AddDays(-3) });
+			Assert.Equal(new[] { "Fire drill at 10:00", "Old notice" }, ClientFunctions.CheckNewHUDMessages(info).Select(m => m.Message));
+			Assert.Empty(ClientFunctions.CheckNewHUDMessages(info));
+			ClientFunctions.AddHUDMessage(info, new HUDMessage { Message = "Lunch moved" });
+			Assert.Equal(new[] { "Lunch moved" }, ClientFunctions.CheckNewHUDMessages(info).Select(m => m.Message));
+			Assert.Equal(new[] { "Fire drill at 10:00", "Lunch moved" }, ClientFunctions.GetRecentHUDMessages(info).Select(m => m.Message));
+		}
 	}
 }

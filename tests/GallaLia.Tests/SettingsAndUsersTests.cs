@@ -62,5 +62,17 @@ namespace GallaLia.Tests
 			Assert.Equal("pw-1", ClientFunctions.GetUserByID(info, cy.DBSID).Password);
 			Assert.False(ClientFunctions.CheckPasswordReset(info, "cyreset", "481516"));
 		}
+
+		[Fact]
+		public void UserSettingsKeepOneValueForEachUserAndName()
+		{
+			var info = _core.Connect();
+			Guid reception = Guid.NewGuid(), office = Guid.NewGuid();
+			Assert.Equal("True", ClientFunctions.SetUserSetting(info, new UserSettings { UserID = reception, SettingName = "Theme", SettingValue = "dark" })["success"]);
+			ClientFunctions.SetUserSetting(info, new UserSettings { UserID = reception, SettingName = "Theme", SettingValue = "light" });
+			ClientFunctions.SetUserSetting(info, new UserSettings { UserID = reception, SettingName = "Zoom", SettingValue = "120" });
+			ClientFunctions.SetUserSetting(info, new UserSettings { UserID = office, SettingName = "Theme", SettingValue = "dark" });
+			Assert.Equal(new[] { ("Theme", "light"), ("Zoom", "120") }, ClientFunctions.GetUserSettings(info, reception).Select(s => (s.SettingName, s.SettingValue)));
+		}
 	}
 }

@@ -117,5 +117,17 @@ namespace GallaLia.Tests
 			Assert.DoesNotContain(bo, enabled);
 			Assert.Contains(bo, ClientFunctions.ObtainExtendedDBSRecordsByDateLastModified(info, false, true, DateTime.Today).Select(r => r.BasicDetails.ID));
 		}
+
+		[Fact]
+		public void TrustPersonnelRecordsAndTheLastTrustUpdateAreRead()
+		{
+			var info = _core.Connect();
+			var before = DateTime.Now.AddSeconds(-1);
+			ClientFunctions.AddTrust(info, new Trust { ID = "T-9", Name = "East Academies" });
+			ClientFunctions.DeleteTrust(info, "T-9");
+			Assert.InRange(ClientFunctions.GetLastTrustUpdate(info), before, DateTime.Now.AddSeconds(1));
+			Assert.Equal("Okafor", ClientFunctions.GetPersonnelRecordForTrust(info, "S-2001").Surname);
+			Assert.Equal("Contractor", ClientFunctions.GetPersonnelRecordForTrust(info, "S-2003").StaffPosition);
+		}
 	}
 }
