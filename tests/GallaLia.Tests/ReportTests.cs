@@ -95,5 +95,18 @@ namespace GallaLia.Tests
 			Assert.Throws<global::System.Net.WebException>(() => ClientFunctions.GenerateReport(info, "3719", reports[0].ID));
 			reports.ForEach(r => ClientFunctions.DeleteReport(info, r.ID));
 		}
+
+		[Fact]
+		public void HUDMessagesAreNewOnceForEachCallerAndRecentForADay()
+		{
+			var info = _core.Connect();
+			ClientFunctions.AddHUDMessage(info, new HUDMessage { Message = "Fire drill at 10:00" });
+			ClientFunctions.AddHUDMessage(info, new HUDMessage { Message = "Old notice", MessageDate = DateTime.Now.AddDays(-3) });
+			Assert.Equal(new[] { "Fire drill at 10:00", "Old notice" }, ClientFunctions.CheckNewHUDMessages(info).Select(m => m.Message));
+			Assert.Empty(ClientFunctions.CheckNewHUDMessages(info));
+			ClientFunctions.AddHUDMessage(info, new HUDMessage { Message = "Lunch moved" });
+			Assert.Equal(new[] { "Lunch moved" }, ClientFunctions.CheckNewHUDMessages(info).Select(m => m.Message));
+			Assert.Equal(new[] { "Fire drill at 10:00", "Lunch moved" }, ClientFunctions.GetRecentHUDMessages(info).Select(m => m.Message));
+		}
 	}
 }

@@ -94,5 +94,17 @@ namespace GallaLia.Tests
 			var anywhere = ClientFunctions.TestAnywhere(info);
 			Assert.Equal(("127.0.0.1:8741", "3719", "set", "no NorleTra Anywhere licence held"), (anywhere["NorletraAnywhereHost"], anywhere["NorletraAnywhereEid"], anywhere["NorletraAnywhereApiPassword"], anywhere["Licence"]));
 		}
+
+		[Fact]
+		public void UserSettingsKeepOneValueForEachUserAndName()
+		{
+			var info = _core.Connect();
+			Guid reception = Guid.NewGuid(), office = Guid.NewGuid();
+			Assert.Equal("True", ClientFunctions.SetUserSetting(info, new UserSettings { UserID = reception, SettingName = "Theme", SettingValue = "dark" })["success"]);
+			ClientFunctions.SetUserSetting(info, new UserSettings { UserID = reception, SettingName = "Theme", SettingValue = "light" });
+			ClientFunctions.SetUserSetting(info, new UserSettings { UserID = reception, SettingName = "Zoom", SettingValue = "120" });
+			ClientFunctions.SetUserSetting(info, new UserSettings { UserID = office, SettingName = "Theme", SettingValue = "dark" });
+			Assert.Equal(new[] { ("Theme", "light"), ("Zoom", "120") }, ClientFunctions.GetUserSettings(info, reception).Select(s => (s.SettingName, s.SettingValue)));
+		}
 	}
 }

@@ -181,5 +181,17 @@ namespace GallaLia.Tests
 			ClientFunctions.AddFaceData(info, new FaceData { UserID = outId, Data = "oli-face", DateAdded = day.AddDays(1) });
 			Assert.Equal(new[] { inId }, ClientFunctions.GetFaceDataByDate(info, day).Select(f => f.UserID));
 		}
+
+		[Fact]
+		public void TrustPersonnelRecordsAndTheLastTrustUpdateAreRead()
+		{
+			var info = _core.Connect();
+			var before = DateTime.Now.AddSeconds(-1);
+			ClientFunctions.AddTrust(info, new Trust { ID = "T-9", Name = "East Academies" });
+			ClientFunctions.DeleteTrust(info, "T-9");
+			Assert.InRange(ClientFunctions.GetLastTrustUpdate(info), before, DateTime.Now.AddSeconds(1));
+			Assert.Equal("Okafor", ClientFunctions.GetPersonnelRecordForTrust(info, "S-2001").Surname);
+			Assert.Equal("Contractor", ClientFunctions.GetPersonnelRecordForTrust(info, "S-2003").StaffPosition);
+		}
 	}
 }
