@@ -14,15 +14,13 @@ namespace NorletraCore
 {
 	public static class ClubRoutes
 	{
-		static readonly Dictionary<string, string> Ok = new Dictionary<string, string> { ["response"] = "OK" };
-
 		public static readonly List<Route> All = new List<Route>
 		{
 			// Recurring clubs ({ID, Name}, kept in Clubs: those without StartDate/EndDate), their members ({ClubID, PupilID})
 			// and actions (the club's pupil events: {ClubID, PupilID, Action, DayOfWeek})
 			new Route("POST", "AddRecurringClub", 0, c => PeopleRoutes.Put(c, "Clubs", "ID", c.Json)),
 			new Route("GET", "ListRecurringClubs", 0, c => c.Store.All("Clubs").Where(k => Store.DateOf(k, "StartDate") == null && Store.DateOf(k, "EndDate") == null)),
-			new Route("DELETE", "DeleteRecurringClub", 1, c => DeleteWith(c, "Clubs", "ID", "ClubMembers", "ClubID")),
+			new Route("DELETE", "DeleteRecurringClub", 1, c => ManagementRoutes.DeleteWith(c, "Clubs", "ID", "ClubMembers", "ClubID")),
 			// ListClubMembersByClubs/{returnActions}/{returnPupilInfo} with the club ids as body: each member, with its
 			// actions in the club ("Actions") and its pupil record ("Pupil") when asked
 			new Route("POST", "ListClubMembersByClubs", 2, c => c.Ids.SelectMany(id => { c.Store.Get("Clubs", "ID", id); return c.Store.Where("ClubMembers", "ClubID", id); }).Select(m =>
@@ -34,7 +32,7 @@ namespace NorletraCore
 					member["Pupil"] = c.Store.Find("Pupils", "PupilID", (string)m["PupilID"])?.Data.DeepClone();
 				return member;
 			}).ToList()),
-			new Route("DELETE", "DeleteClubMember", 2, c => RemoveAll(c.Store, "ClubMembers", m => (string)m["ClubID"] == c.Arg(0) && (string)m["PupilID"] == c.Arg(1), $"pupil {c.Arg(1)} in club {c.Arg(0)}", "Clubs")),
+			new Route("DELETE", "DeleteClubMember", 2, c => ManagementRoutes.RemoveAll(c.Store, "ClubMembers", m => (string)m["ClubID"] == c.Arg(0) && (string)m["PupilID"] == c.Arg(1), $"pupil {c.Arg(1)} in club {c.Arg(0)}", "Clubs")),
 			new Route("GET", "GetClubActions", 1, c => { c.Store.Get("Clubs", "ID", c.Arg(0)); return ClubActions(c.Store, c.Arg(0)); }),
 
 			// Incidents by type; their locations are the seed's IncidentLocations ({Name}), since an incident holds none
@@ -42,18 +40,18 @@ namespace NorletraCore
 			new Route("GET", "IncidentLocations", 0, c => c.Store.All("IncidentLocations").Select(l => (string)l["Name"])),
 
 			// Groups of invitees ({GroupID, GroupName}; members {GroupID, MemberID}): a member leaves every group, a group goes with its members
-			new Route("GET", "DeleteGroupMember", 1, c => RemoveAll(c.Store, "GroupMembers", m => (string)m["MemberID"] == c.Arg(0), "member " + c.Arg(0), "Groups")),
-			new Route("DELETE", "DeleteGroup", 1, c => DeleteWith(c, "Groups", "GroupID", "GroupMembers", "GroupID")),
+			new Route("GET", "DeleteGroupMember", 1, c => ManagementRoutes.RemoveAll(c.Store, "GroupMembers", m => (string)m["MemberID"] == c.Arg(0), "member " + c.Arg(0), "Groups")),
+			new Route("DELETE", "DeleteGroup", 1, c => ManagementRoutes.DeleteWith(c, "Groups", "GroupID", "GroupMembers", "GroupID")),
 
 			// Pupil groups ({ID, Name, Enabled}; members {GroupID, PupilID}), destinations and recurring events
-			new Route("DELETE", "DeletePupilGroup", 1, c => DeleteWith(c, "PupilGroups", "ID", "PupilGroupMembers", "GroupID")),
+			new Route("DELETE", "DeletePupilGroup", 1, c => ManagementRoutes.DeleteWith(c, "PupilGroups", "ID", "PupilGroupMembers", "GroupID")),
 			new Route("GET", "ListPupilGroupsBelongedTo", 1, c =>
 			{
 				c.Store.Get("Pupils", "PupilID", c.Arg(0));
 				var groups = c.Store.Where("PupilGroupMembers", "PupilID", c.Arg(0)).Select(m => (string)m["GroupID"]).ToList();
 				return c.Store.All("PupilGroups").Where(g => groups.Contains((string)g["ID"]));
 			}),
-			new Route("DELETE", "DeletePupilFromGroup", 2, c => RemoveAll(c.Store, "PupilGroupMembers", m => (string)m["PupilID"] == c.Arg(0) && (string)m["GroupID"] == c.Arg(1), $"pupil {c.Arg(0)} in group {c.Arg(1)}", "PupilGroups")),
+			new Route("DELETE", "DeletePupilFromGroup", 2, c => ManagementRoutes.RemoveAll(c.Store, "PupilGroupMembers", m => (string)m["PupilID"] == c.Arg(0) && (string)m["GroupID"] == c.Arg(1), $"pupil {c.Arg(0)} in group {c.Arg(1)}", "PupilGroups")),
 			new Route("DELETE", "DeleteDestination", 1, c => ManagementRoutes.Delete(c.Store, "Destinations", "ID", c.Arg(0))),
 			new Route("DELETE", "DeleteRecurringEvent", 1, c => ManagementRoutes.Delete(c.Store, "RecurringEvents", "ID", c.Arg(0))),
 			new Route("GET", "GetExternalMarksByExceptionState", 1, c => c.Store.All("ExternalMarks").Where(m => Store.Flag(m, "ExceptionState") == c.Bool(0))),
@@ -95,25 +93,6 @@ namespace NorletraCore
 		{
 			["ClubID"] = clubId, ["PupilID"] = e["PupilID"], ["Action"] = e["EventType"], ["DayOfWeek"] = Store.DateOf(e, "EventDateTime")?.DayOfWeek.ToString(),
 		}).ToList();
-
-		/// <summary>Removes the rows that match (a 500 naming what when there are none) and stamps the table and its owner's.</summary>
-		static object RemoveAll(Store store, string table, Func<JObject, bool> match, string what, string owner)
-		{
-			if (store.Table(table).RemoveAll(r => match(r.Data)) == 0)
-				throw new StandInException($"No record in {table} for {what}");
-			store.Stamp(table);
-			store.Stamp(owner);
-			return Ok;
-		}
-
-		/// <summary>Deletes the record named by the first argument and the rows of another table that name it.</summary>
-		static object DeleteWith(Call c, string table, string idField, string rows, string rowField)
-		{
-			ManagementRoutes.Delete(c.Store, table, idField, c.Arg(0));
-			c.Store.Table(rows).RemoveAll(r => (string)r.Data[rowField] == c.Arg(0));
-			c.Store.Stamp(rows);
-			return Ok;
-		}
 
 		static Dictionary<string, string> MISRequest(Call c, string request)
 		{

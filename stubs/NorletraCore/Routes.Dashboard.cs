@@ -36,13 +36,7 @@ namespace NorletraCore
 			// Groups of invitees ({GroupID, GroupName}; members {GroupID, MemberID}), events' Members, clubs ({ID, Name}; members {ClubID, PupilID})
 			new Route("GET", "GetGroups", 0, c => c.Store.All("Groups")),
 			new Route("DELETE", "RemoveGroupMembersFromEvent", 2, RemoveGroupMembersFromEvent),
-			new Route("DELETE", "DeleteClub", 1, c =>
-			{
-				var answer = ManagementRoutes.Delete(c.Store, "Clubs", "ID", c.Arg(0));
-				c.Store.Table("ClubMembers").RemoveAll(m => (string)m.Data["ClubID"] == c.Arg(0));
-				c.Store.Stamp("ClubMembers");
-				return answer;
-			}),
+			new Route("DELETE", "DeleteClub", 1, c => ManagementRoutes.DeleteWith(c, "Clubs", "ID", "ClubMembers", "ClubID")),
 
 			// QuickScan devices (QuickScanInfo, by HardwareId) and the trust's scan codes: those its sites synced to the hub (CentralScanCodes)
 			new Route("POST", "UpdateQS", 0, UpdateQS),
@@ -93,13 +87,7 @@ namespace NorletraCore
 
 			// Notifications ({ID, Name, Message}); one deleted goes with its history
 			new Route("GET", "GetNotifications", 0, c => c.Store.All("Notifications")),
-			new Route("DELETE", "DeleteNotification", 1, c =>
-			{
-				var answer = SiteRoutes.Delete(c, "Notifications", "ID");
-				c.Store.Table("NotificationHistory").RemoveAll(h => (string)h.Data["NotificationID"] == c.Arg(0));
-				c.Store.Stamp("NotificationHistory");
-				return answer;
-			}),
+			new Route("DELETE", "DeleteNotification", 1, c => ManagementRoutes.DeleteWith(c, "Notifications", "ID", "NotificationHistory", "NotificationID")),
 		};
 
 		/// <summary>RemoveGroupMembersFromEvent/{groupId}/{eventId}: the group's members leave the event's Members; answers how many left.</summary>

@@ -159,6 +159,26 @@ namespace NorletraCore
 			return Ok;
 		}
 
+		/// <summary>Deletes the record named by the first argument and the rows of another table that name it.</summary>
+		internal static object DeleteWith(Call c, string table, string idField, string rows, string rowField)
+		{
+			Delete(c.Store, table, idField, c.Arg(0));
+			c.Store.Table(rows).RemoveAll(r => (string)r.Data[rowField] == c.Arg(0));
+			c.Store.Stamp(rows);
+			return Ok;
+		}
+
+		/// <summary>Removes the rows that match (a 500 naming what when there are none) and stamps the table and any others named.</summary>
+		internal static object RemoveAll(Store store, string table, Func<JObject, bool> match, string what, params string[] alsoStamp)
+		{
+			if (store.Table(table).RemoveAll(r => match(r.Data)) == 0)
+				throw new StandInException($"No record in {table} for {what}");
+			store.Stamp(table);
+			foreach (var other in alsoStamp)
+				store.Stamp(other);
+			return Ok;
+		}
+
 		internal static object Mark(Store store, string table, string idField, string id, string field, JToken value)
 		{
 			var row = store.Get(table, idField, id);

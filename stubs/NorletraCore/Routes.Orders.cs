@@ -39,7 +39,7 @@ namespace NorletraCore
 
 			// Staff records for the trust, and when the trusts were last written (MinValue before)
 			new Route("GET", "GetPersonnelRecordForTrust", 1, c => c.Store.Get("DBS", "ID", c.Arg(0)).Data),
-			new Route("GET", "GetLastTrustUpdate", 0, c => c.Store.Updates.TryGetValue("Trusts", out var when) ? when : DateTime.MinValue),
+			new Route("GET", "GetLastTrustUpdate", 0, c => c.Store.LastUpdate("Trusts")),
 
 			// Guides ({ID, Name, Content}, seeded): listed without their content, one answered as its content;
 			// the phrases of the translations held
@@ -70,13 +70,7 @@ namespace NorletraCore
 			// Departments' working hours ({DBSID: the department's ID, Day, StartTime, EndTime}: one a day, deleted by department),
 			// door access levels of departments ({NorleTraDepartment, a, DoorAccessAccessLevel}: one a department), absence types
 			new Route("POST", "AddWorkingHours", 0, AddWorkingHours),
-			new Route("DELETE", "DeleteWorkingHours", 1, c =>
-			{
-				if (c.Store.Table("WorkingHours").RemoveAll(r => (string)r.Data["DBSID"] == c.Arg(0)) == 0)
-					throw new StandInException($"No working hours held for '{c.Arg(0)}'");
-				c.Store.Stamp("WorkingHours");
-				return SiteRoutes.Ok();
-			}),
+			new Route("DELETE", "DeleteWorkingHours", 1, c => ManagementRoutes.RemoveAll(c.Store, "WorkingHours", h => (string)h["DBSID"] == c.Arg(0), "department " + c.Arg(0))),
 			new Route("GET", "ListWorkingHours", 1, c => c.Store.Where("WorkingHours", "DBSID", c.Arg(0))),
 			new Route("POST", "AddDoorAccessDepartments", 0, c =>
 			{

@@ -29,11 +29,7 @@ namespace NorletraCore
 				return new Dictionary<string, string>(Ok) { ["PupilID"] = (string)pupil.Data["PupilID"] };
 			}),
 			new Route("POST", "AddPupilLastActivityInformation", 0, c => { SiteRoutes.Each(c, p => PeopleRoutes.Put(c, "Pupils", "PupilID", p)); return Ok; }),
-			new Route("DELETE", "DeletePupil", 1, c =>
-			{
-				c.Store.Table("PupilImages").RemoveAll(i => (string)i.Data["PupilID"] == c.Arg(0));
-				return PeopleRoutes.Remove(c, "Pupils", "PupilID");
-			}),
+			new Route("DELETE", "DeletePupil", 1, c => ManagementRoutes.DeleteWith(c, "Pupils", "PupilID", "PupilImages", "PupilID")),
 			new Route("DELETE", "DeleteAllPupils", 0, c =>
 			{
 				var count = c.Store.Table("Pupils").Count;
@@ -72,12 +68,7 @@ namespace NorletraCore
 			// Custom questions ({QuestionID (int, given by the store), Question, ActiveForVisitors, Retired}; their order in
 			// QuestionIndex), used in an event's Questions or by an answer held
 			new Route("POST", "AddCustomQuestion", 0, c => ManagementRoutes.Save(c.Store, "CustomQuestions", "QuestionID", c.Json, ManagementRoutes.NextNumber)),
-			new Route("DELETE", "DeleteCustomQuestion", 1, c =>
-			{
-				var answer = ManagementRoutes.Delete(c.Store, "CustomQuestions", "QuestionID", c.Arg(0));
-				c.Store.Table("QuestionIndex").RemoveAll(r => (string)r.Data["QuestionID"] == c.Arg(0));
-				return answer;
-			}),
+			new Route("DELETE", "DeleteCustomQuestion", 1, c => ManagementRoutes.DeleteWith(c, "CustomQuestions", "QuestionID", "QuestionIndex", "QuestionID")),
 			new Route("GET", "IsCustomQuestionUsedInEvents", 1, c => c.Store.Get("CustomQuestions", "QuestionID", c.Arg(0)) != null
 				&& c.Store.All("Events").Any(e => e["Questions"] is JArray questions && questions.Any(q => (string)q["QuestionID"] == c.Arg(0)))),
 			new Route("GET", "HasQuestionBeenUsed", 1, c => c.Store.Get("CustomQuestions", "QuestionID", c.Arg(0)) != null
@@ -104,7 +95,7 @@ namespace NorletraCore
 
 			// Staff (DBS) records: last change, evacuation groups, an e-mail address held by another record or user; on a day,
 			// enabled staff with no IN event (absent) and enabled records whose last event is IN (stayed signed in); events with images
-			new Route("GET", "LastDBSTableUpdate", 0, c => c.Store.Updates.TryGetValue("DBS", out var when) ? when : DateTime.MinValue),
+			new Route("GET", "LastDBSTableUpdate", 0, c => c.Store.LastUpdate("DBS")),
 			new Route("GET", "GetAllUniqueEvacGroups", 0, c => Names(c.Store.All("DBS").Select(d => (string)d["EvacuationGroup"]))),
 			new Route("GET", "IsEmailInUse", 2, EmailInUse),
 			new Route("GET", "GetDBSAbsences", 1, c => OnDay(c, false, events => !events.Any(e => (string)e["EventType"] == "IN"))),

@@ -114,7 +114,7 @@ namespace NorletraCore
 			new Route("POST", "AddPupilEvent", 0, c => PeopleRoutes.AddPupilEvents(With(c, new JArray(c.Json)))),
 			new Route("POST", "UpdateAutocodeByPupilId", 0, c => ForEach(c, u => ManagementRoutes.Mark(c.Store, "Pupils", "PupilID", (string)u["PupilID"], "Autocode", u["Autocode"]), Ok)),
 			new Route("POST", "CheckPupilEventStatus", 1, c => Last(c.Store.Get("Pupils", "PupilID", c.Arg(0)).Data, "LastActivity", "LastActivityDate", "LastActivityLocation")),
-			new Route("GET", "LastPupilTableUpdate", 0, c => c.Store.Updates.TryGetValue("Pupils", out var when) ? when : DateTime.MinValue),
+			new Route("GET", "LastPupilTableUpdate", 0, c => c.Store.LastUpdate("Pupils")),
 			new Route("GET", "GetAllPupilEventsPaginated", 5, c => c.Store.All("PupilEvent")
 				.Where(e => Store.InRange(Store.DateOf(e, "EventDateTime"), Store.DayStart(c.Arg(0)), Store.DayEnd(c.Arg(1))))
 				.OrderBy(e => Store.DateOf(e, "EventDateTime"))

@@ -72,6 +72,9 @@ namespace NorletraCore
 			["Visitors"] = "VisitorActivity",
 		};
 
+		/// <summary>When the table was last written (MinValue before any write).</summary>
+		public DateTime LastUpdate(string table) => Updates.TryGetValue(table, out var when) ? when : DateTime.MinValue;
+
 		public void Stamp(string table)
 		{
 			Updates[table] = DateTime.Now;
