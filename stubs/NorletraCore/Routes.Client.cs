@@ -97,11 +97,7 @@ namespace NorletraCore
 				PeopleRoutes.Touch(c, visitor, "Visitors");
 				return Ok;
 			}),
-			new Route("POST", "DeleteVisitor", 1, c =>
-			{
-				c.Store.Table("VisitorPhotos").RemoveAll(p => (string)p.Data["VisitorID"] == c.Arg(0));
-				return PeopleRoutes.Remove(c, "Visitors", "BasicDetails.VisitorID");
-			}),
+			new Route("POST", "DeleteVisitor", 1, c => ManagementRoutes.DeleteWith(c, "Visitors", "BasicDetails.VisitorID", "VisitorPhotos", "VisitorID")),
 			new Route("POST", "UpdateComments", 2, c => ManagementRoutes.Mark(c.Store, "Prebooked", "PreBookedID", c.Arg(0), "Comments", c.Arg(1))),
 			// Custom questions listed by {activeForVisitors}/{retired} in their QuestionIndex order (those without one after);
 			// an answer to a prebook goes to PrebookAnswers, to a visitor to VisitorAnswers

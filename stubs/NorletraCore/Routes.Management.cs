@@ -91,7 +91,7 @@ namespace NorletraCore
 			new Route("GET", "IncidentTypes", 0, c => c.Store.All("Incidents").Select(i => (string)i["IncidentType"]).Distinct()),
 			new Route("POST", "AddCheck", 0, c => Save(c.Store, "Checks", "CheckID", c.Json, NewGuid)),
 			new Route("GET", "ListChecks", 0, c => c.Store.All("Checks")),
-			new Route("DELETE", "DeleteCheck", 1, DeleteCheck),
+			new Route("DELETE", "DeleteCheck", 1, c => DeleteWith(c, "Checks", "CheckID", "DBSChecks", "CheckID")),
 			new Route("POST", "AddDBSCheck", 0, AddDBSCheck),
 			new Route("GET", "GetDbsChecks", 0, c => c.Store.All("DBSChecks")),
 
@@ -132,10 +132,7 @@ namespace NorletraCore
 		{
 			if (newId != null && IsBlank(item[idField]))
 				item[idField] = newId(store, table, idField);
-			var old = store.Find(table, idField, (string)item[idField]);
-			if (old != null)
-				store.Table(table).Remove(old);
-			store.Add(table, item);
+			store.Put(table, idField, item);
 			return new Dictionary<string, string> { ["response"] = "OK", [idField] = (string)item[idField] };
 		}
 
@@ -143,12 +140,10 @@ namespace NorletraCore
 		static object SaveAll(Call c, string table, string idField)
 		{
 			foreach (JObject item in c.Array)
-			{
-				var old = idField == null ? null : c.Store.Find(table, idField, (string)item[idField]);
-				if (old != null)
-					c.Store.Table(table).Remove(old);
-				c.Store.Add(table, item);
-			}
+				if (idField == null)
+					c.Store.Add(table, item);
+				else
+					c.Store.Put(table, idField, item);
 			return Ok;
 		}
 
@@ -220,14 +215,6 @@ namespace NorletraCore
 			var phrase = c.Json;
 			c.Store.Table("Translations").RemoveAll(r => (string)r.Data["LangID"] == (string)phrase["LangID"] && (string)r.Data["Phrase"] == (string)phrase["Phrase"]);
 			c.Store.Add("Translations", phrase);
-			return Ok;
-		}
-
-		/// <summary>A check is deleted with the staff members' records of it.</summary>
-		static object DeleteCheck(Call c)
-		{
-			Delete(c.Store, "Checks", "CheckID", c.Arg(0));
-			c.Store.Table("DBSChecks").RemoveAll(r => (string)r.Data["CheckID"] == c.Arg(0));
 			return Ok;
 		}
 

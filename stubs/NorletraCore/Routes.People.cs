@@ -75,12 +75,7 @@ namespace NorletraCore
 				["BasicDetails"] = c.Store.Get("DBS", "ID", c.Arg(0)).Data.DeepClone(),
 				["UserInfo"] = c.Store.Find("Users", "DBSID", c.Arg(0))?.Data.DeepClone(),
 			}),
-			new Route("DELETE", "DeleteDBSRecord", 1, c =>
-			{
-				Remove(c, "DBS", "ID");
-				c.Store.Table("Users").RemoveAll(r => (string)r.Data["DBSID"] == c.Arg(0));
-				return Ok;
-			}),
+			new Route("DELETE", "DeleteDBSRecord", 1, c => ManagementRoutes.DeleteWith(c, "DBS", "ID", "Users", "DBSID")),
 			// Staff sign-in: enabled records whose last event was IN
 			new Route("GET", "GetDBSCurrentlySignedIn", 0, c => c.Store.All("DBS")
 				.Where(d => (string)d["LastActivity"] == "IN" && (bool?)d["EnableRecord"] != false)),
@@ -128,21 +123,12 @@ namespace NorletraCore
 		{
 			if (string.IsNullOrEmpty((string)item[idField]))
 				item[idField] = Guid.NewGuid().ToString();
-			var id = (string)item[idField];
-			var old = c.Store.Find(table, idField, id);
-			if (old != null)
-				c.Store.Table(table).Remove(old);
-			c.Store.Add(table, item);
-			return new Dictionary<string, string> { ["response"] = "OK", [idField] = id };
+			c.Store.Put(table, idField, item);
+			return new Dictionary<string, string> { ["response"] = "OK", [idField] = (string)item[idField] };
 		}
 
 		/// <summary>Removes the record whose field equals the first path argument.</summary>
-		internal static object Remove(Call c, string table, string field)
-		{
-			c.Store.Table(table).Remove(c.Store.Get(table, field, c.Arg(0)));
-			c.Store.Stamp(table);
-			return Ok;
-		}
+		internal static object Remove(Call c, string table, string field) => ManagementRoutes.Delete(c.Store, table, field, c.Arg(0));
 
 		internal static void Touch(Call c, Row row, string table)
 		{
@@ -168,10 +154,7 @@ namespace NorletraCore
 			details["LastActivityTime"] = DateTime.Now;
 			if (string.IsNullOrEmpty((string)details["VisitorID"]))
 				details["VisitorID"] = Guid.NewGuid().ToString();
-			var old = c.Store.Find("Visitors", "BasicDetails.VisitorID", (string)details["VisitorID"]);
-			if (old != null)
-				c.Store.Table("Visitors").Remove(old);
-			c.Store.Add("Visitors", visitor);
+			c.Store.Put("Visitors", "BasicDetails.VisitorID", visitor);
 			return new Dictionary<string, string> { ["response"] = "OK", ["VisitorID"] = (string)details["VisitorID"] };
 		}
 

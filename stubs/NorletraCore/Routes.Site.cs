@@ -148,10 +148,7 @@ namespace NorletraCore
 		{
 			if (Blank((string)item[idField]))
 				item[idField] = Guid.NewGuid().ToString();
-			var old = store.Find(table, idField, (string)item[idField]);
-			if (old != null)
-				store.Table(table).Remove(old);
-			store.Add(table, item);
+			store.Put(table, idField, item);
 			return (string)item[idField];
 		}
 
@@ -160,8 +157,7 @@ namespace NorletraCore
 
 		internal static Dictionary<string, string> Delete(Call c, string table, string idField, int arg = 0)
 		{
-			c.Store.Table(table).Remove(c.Store.Get(table, idField, c.Arg(arg)));
-			c.Store.Stamp(table);
+			ManagementRoutes.Delete(c.Store, table, idField, c.Arg(arg));
 			return Ok();
 		}
 

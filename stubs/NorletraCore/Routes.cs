@@ -96,13 +96,8 @@ namespace NorletraCore
 				.Where(r => Store.InRange(r.Updated, c.Date(0), c.Date(1))).Select(r => r.Data)),
 			new Route("GET", "GetPrebookActivityByDate", 2, c => c.Store.Table("PrebookActivity")
 				.Where(r => Store.InRange(r.Updated, c.Date(0), c.Date(1))).Select(r => r.Data)),
-			new Route("POST", "AddPrebookedVisitor", 0, AddPrebookedVisitor),
-			new Route("DELETE", "DeletePrebookedVisitor", 1, c =>
-			{
-				c.Store.Table("Prebooked").Remove(c.Store.Get("Prebooked", "PreBookedID", c.Arg(0)));
-				c.Store.Stamp("Prebooked");
-				return Ok;
-			}),
+			new Route("POST", "AddPrebookedVisitor", 0, c => PeopleRoutes.Put(c, "Prebooked", "PreBookedID", c.Json)),
+			new Route("DELETE", "DeletePrebookedVisitor", 1, c => PeopleRoutes.Remove(c, "Prebooked", "PreBookedID")),
 			// Expected within the days; event attendees are those with an EventName.
 			new Route("GET", "GetPrebookedVisitors", 6, c => c.Store.All("Prebooked")
 				.Where(p => Store.InRange(Store.DateOf(p, "Expected"), Store.DayStart(c.Arg(0)), Store.DayEnd(c.Arg(1))))
@@ -112,7 +107,7 @@ namespace NorletraCore
 			// Events ({EventID, EventName, StartDate, EndDate, Members: [ids], Questions: [...]})
 			new Route("GET", "GetEventsByDate", 3, c => c.Store.All("Events")
 				.Where(e => Store.InRange(Store.DateOf(e, "StartDate"), Store.DayStart(c.Arg(0)), Store.DayEnd(c.Arg(1))))
-				.Select(e => c.Bool(2) ? e : Without(e, "Questions"))),
+				.Select(e => c.Bool(2) ? e : ManagementRoutes.Without(e, "Questions"))),
 			new Route("GET", "GetEventsByMember", 1, c => c.Store.All("Events")
 				.Where(e => e["Members"] is JArray members && members.Any(m => (string)m == c.Arg(0)))),
 
@@ -184,19 +179,6 @@ namespace NorletraCore
 				: new Dictionary<string, string> { ["response"] = "OK", ["ImageData"] = (string)photo.Data["ImageData"] };
 		}
 
-		/// <summary>Adds the prebook, or replaces the one with its PreBookedID; a blank id is given one.</summary>
-		static object AddPrebookedVisitor(Call c)
-		{
-			var prebook = c.Json;
-			if (string.IsNullOrEmpty((string)prebook["PreBookedID"]))
-				prebook["PreBookedID"] = Guid.NewGuid().ToString();
-			var old = c.Store.Find("Prebooked", "PreBookedID", (string)prebook["PreBookedID"]);
-			if (old != null)
-				c.Store.Table("Prebooked").Remove(old);
-			c.Store.Add("Prebooked", prebook);
-			return new Dictionary<string, string> { ["response"] = "OK", ["PreBookedID"] = (string)prebook["PreBookedID"] };
-		}
-
 		static JObject ExtendedPrebook(Call c, JObject prebook)
 		{
 			var id = (string)prebook["PreBookedID"];
@@ -227,13 +209,6 @@ namespace NorletraCore
 			c.Store.Add("Logs", entry);
 			Console.WriteLine($"WriteLog [{entry["LogType"]}] {entry["LogMessage"]}");
 			return Ok;
-		}
-
-		static JObject Without(JObject item, string field)
-		{
-			var copy = (JObject)item.DeepClone();
-			copy.Remove(field);
-			return copy;
 		}
 	}
 }

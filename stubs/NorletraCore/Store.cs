@@ -96,6 +96,15 @@ namespace NorletraCore
 				Stamp(other);
 		}
 
+		/// <summary>Adds the record, or replaces the one whose field (a path) holds the same value.</summary>
+		public void Put(string table, string field, JObject item)
+		{
+			var old = Find(table, field, (string)item.SelectToken(field));
+			if (old != null)
+				Table(table).Remove(old);
+			Add(table, item);
+		}
+
 		public Row Find(string table, string field, string id) =>
 			Table(table).FirstOrDefault(r => string.Equals((string)r.Data.SelectToken(field), id, StringComparison.OrdinalIgnoreCase));
 
