@@ -55,9 +55,10 @@ Partial Public Class CloudantService
         Try
             Dim cloudantPrebooks As List(Of CloudantPrebooked) = CloudantHelper.GetListOfCloudantObjects(Of CloudantPrebooked)(_cloudantEngine, "prebookedVisitor")
             Dim uploadObjects As New List(Of Object)
+            Dim previousLatest As List(Of VisitorActivity) = If(_cachedDatastorePrebookActivity Is Nothing, Nothing, LatestPrebookActivity(_cachedDatastorePrebookActivity))
             For Each activity As VisitorActivity In LatestPrebookActivity(prebookActivity)
-                If _cachedDatastorePrebookActivity IsNot Nothing Then
-                    Dim previousActivity As VisitorActivity = LatestPrebookActivity(_cachedDatastorePrebookActivity).FirstOrDefault(Function(a) a.PreBookedID = activity.PreBookedID)
+                If previousLatest IsNot Nothing Then
+                    Dim previousActivity As VisitorActivity = previousLatest.FirstOrDefault(Function(a) a.PreBookedID = activity.PreBookedID)
                     If previousActivity.ToSerializedString() = activity.ToSerializedString() Then Continue For
                 End If
                 Dim prebookDocument As Preboooked = cloudantPrebooks.FirstOrDefault(Function(p) p.Id = activity.PreBookedID)
@@ -180,7 +181,7 @@ Partial Public Class CloudantService
                 Dim activity As GroupTrackingActivity = _datastoreClient.GetGroupTrackingActivity(tripGroup.Key)
                 ' A finished activity is no longer listed, so a stored trip keeps its names.
                 If activity IsNot Nothing Then
-                    tripDocument.Name = DatastoreHelper.GetTripNameFromId(_datastoreClient, tripGroup.Key)
+                    tripDocument.Name = If(activity.ActivityName, String.Empty)
                     tripDocument.Destination = If(destinations?.FirstOrDefault(Function(d) d.ID = activity.DestinationID)?.Name, String.Empty)
                     tripDocument.StaffMember = activity.StaffMembers?.ToArray()
                 End If
