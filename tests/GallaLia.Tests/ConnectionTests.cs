@@ -1,3 +1,4 @@
+using System.Net;
 using System.Threading.Tasks;
 using GallaLia.Exceptions;
 using Xunit;
@@ -27,6 +28,8 @@ namespace GallaLia.Tests
 		{
 			var info = new NetworkInfo { baseUrl = _core.BaseUrl, userName = CoreStandIn.Username, userPassword = "wrong", partnerId = CoreStandIn.PartnerId };
 
+			var refused = Assert.Throws<WebException>(() => ClientFunctions.GetSecurityToken(info));
+			Assert.Equal(HttpStatusCode.Unauthorized, ((HttpWebResponse)refused.Response).StatusCode);
 			Assert.Throws<DatastoreAuthException>(() => People.ExtendedPupilFunctions.GetMedicalConditions(info, "P1001"));
 		}
 

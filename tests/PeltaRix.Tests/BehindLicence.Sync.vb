@@ -30,6 +30,24 @@ Partial Public Class BehindLicence
         Field("_localClubs") = datastore.GetClubs()
     End Sub
 
+    ''' <summary>Change sync's SyncManager, made as Start makes it and not yet started.</summary>
+    Public Function NewChangeSync() As Object
+        Dim interval = CInt(GetType(CloudantService).GetField("CHANGES_INTERVAL", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).GetValue(Nothing))
+        Dim checkChanges = [Delegate].CreateDelegate(GetType(Action), Service, GetType(CloudantService).GetMethod("CheckLocalDBChanges", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance))
+        Field("_changesSync") = Activator.CreateInstance(GetType(CloudantService).Assembly.GetType("PeltaRix.SyncManager"), CType(Field("_datastoreClient"), DatastoreClient), checkChanges, interval, New Action(Of String)(AddressOf CloudantEngine.WriteLog))
+        Return Field("_changesSync")
+    End Function
+
+    ''' <summary>The change feed's LongPoll, made as Start makes it and not yet started.</summary>
+    Public Function NewLongPoll() As LongPoll
+        Dim keys = CType(Field("_keys"), String())
+        Dim poll As New LongPoll(CStr(Field("_cloudantUrl")), keys(0), keys(1), CStr(Field("_entityId")), CType(Field("_datastoreClient"), DatastoreClient), CType(Field("_cloudantEngine"), CloudantEngine), CType(Field("_eventLog"), EventLog), Field("NorletraAnywhereSettings").MyProxy)
+        poll.RemoteWorkerGPSCoordinates = Datastore.GetSetting("<RemoteWorkerGPSCoordinates>")
+        poll.IAClient = CType(Field("_norletraAnywhereClient"), Net.Http.HttpClient)
+        Field("_cloudantLongPoll") = poll
+        Return poll
+    End Function
+
     ''' <summary>The SIMS Connect stand-in with its seed on a free port, set as the site's SIMS connection.</summary>
     Public Function StartSims() As SIMSConnectStandIn.Connector
         Dim port = FreePort()

@@ -82,7 +82,7 @@ Partial Public Class BehindLicence
             {"site", Nothing}, {"places", New JArray()}, {"site_name", Nothing}, {"app_settings", Nothing},
             {"station_key", Nothing}, {"permissions", New JObject()}})
         Core?.Dispose()
-        Core = StandInProcess.StartCore(Nothing, $"--set ""<NorletraAnywhereHost>=127.0.0.1:{AnywherePort}"" {coreArguments}")
+        Core = StandInProcess.StartCore($"--set ""<NorletraAnywhereHost>=127.0.0.1:{AnywherePort}"" {coreArguments}")
         Datastore = New DatastoreClient(Core.Url, CoreUser, CorePassword, CorePartner)
 
         ' The service runs without a synchronization context, as under mono-service; under xunit's, an Async Sub
@@ -190,12 +190,6 @@ Partial Public Class BehindLicence
         state(name) = value
         WriteAnywhere(state)
     End Sub
-
-    ''' <summary>Every entry the service wrote to its event log so far.</summary>
-    Public Function EventLogText() As String
-        If Not Directory.Exists(EventLogDir) Then Return ""
-        Return String.Join(Environment.NewLine, Directory.GetFiles(EventLogDir, "*.log", SearchOption.AllDirectories).OrderBy(Function(f) File.GetLastWriteTimeUtc(f)).Select(Function(f) File.ReadAllText(f)))
-    End Function
 
     ''' <summary>Stops what the last service started: change sync, register sync, long poll, heartbeat.</summary>
     Public Sub StopService()

@@ -209,17 +209,8 @@ Public Class EnableCheckTests
 
     ''' <summary>Start's last steps: change sync, the long poll and the heartbeat timer, made and started as Start makes them.</summary>
     Private Sub StartJobsAsStartDoes(service As CloudantService)
-        Dim syncManager = GetType(CloudantService).Assembly.GetType("PeltaRix.SyncManager")
-        Dim interval = CInt(GetType(CloudantService).GetField("CHANGES_INTERVAL", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).GetValue(Nothing))
-        Dim checkChanges = [Delegate].CreateDelegate(GetType(Action), service, GetType(CloudantService).GetMethod("CheckLocalDBChanges", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance))
-        Dim datastore = CType(_site.Field("_datastoreClient"), DatastoreClient)
-        _site.Field("_changesSync") = Activator.CreateInstance(syncManager, datastore, checkChanges, interval, New Action(Of String)(AddressOf CloudantEngine.WriteLog))
-        BehindLicence.Invoke(_site.Field("_changesSync"), "Start")
-        Dim keys = CType(_site.Field("_keys"), String())
-        Dim longPoll As New LongPoll(CStr(_site.Field("_cloudantUrl")), keys(0), keys(1), CStr(_site.Field("_entityId")), datastore, CType(_site.Field("_cloudantEngine"), CloudantEngine), CType(_site.Field("_eventLog"), EventLog), _site.Field("NorletraAnywhereSettings").MyProxy)
-        longPoll.IAClient = CType(_site.Field("_norletraAnywhereClient"), Net.Http.HttpClient)
-        _site.Field("_cloudantLongPoll") = longPoll
-        longPoll.Start()
+        BehindLicence.Invoke(_site.NewChangeSync(), "Start")
+        _site.NewLongPoll().Start()
         Dim heartbeat As New Timers.Timer(60000) With {.AutoReset = True}
         AddHandler heartbeat.Elapsed, Sub(sender, e) BehindLicence.Invoke(service, "Heartbeat")
         _site.Field("_heartbeatTimer") = heartbeat

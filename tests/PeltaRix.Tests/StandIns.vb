@@ -1,6 +1,6 @@
 Imports System.Threading
 
-''' <summary>Starts the stand-ins in stubs/ as processes for the tests, each in a folder of its own, and stops them.</summary>
+''' <summary>Starts a stand-in of stubs/ as a process for the tests, in a folder of its own, and stops it.</summary>
 Public Class StandInProcess
     Implements IDisposable
 
@@ -9,15 +9,13 @@ Public Class StandInProcess
     Public ReadOnly Folder As String
     Public ReadOnly ReadyLine As String
     Private ReadOnly _process As Process
-    Private ReadOnly _ownsFolder As Boolean
 
-    ''' <summary>Runs FileName with Arguments in a new folder (or the one given) until it prints a line containing ReadyText.</summary>
-    Public Sub New(fileName As String, arguments As String, readyText As String, Optional folder As String = Nothing)
-        _ownsFolder = folder Is Nothing
-        Me.Folder = If(folder, Path.Combine(Path.GetTempPath(), "standin-" & Guid.NewGuid().ToString("N")))
-        Directory.CreateDirectory(Me.Folder)
+    ''' <summary>Runs FileName with Arguments in a new folder until it prints a line containing ReadyText.</summary>
+    Public Sub New(fileName As String, arguments As String, readyText As String)
+        Folder = Path.Combine(Path.GetTempPath(), "standin-" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(Folder)
         _process = Process.Start(New ProcessStartInfo(fileName, arguments) With {
-            .WorkingDirectory = Me.Folder, .UseShellExecute = False, .RedirectStandardOutput = True})
+            .WorkingDirectory = Folder, .UseShellExecute = False, .RedirectStandardOutput = True})
         Dim line As String = _process.StandardOutput.ReadLine()
         While line IsNot Nothing AndAlso Not line.Contains(readyText)
             line = _process.StandardOutput.ReadLine()
@@ -29,9 +27,9 @@ Public Class StandInProcess
     End Sub
 
     ''' <summary>The NorletraCore stand-in with its seed, on a free port; it writes the service's connection settings file into its folder.</summary>
-    Public Shared Function StartCore(Optional folder As String = Nothing, Optional extra As String = "") As StandInProcess
+    Public Shared Function StartCore(Optional extra As String = "") As StandInProcess
         Dim stub = Path.Combine(Root, "stubs", "NorletraCore")
-        Return New StandInProcess("mono", $"""{Path.Combine(stub, "bin", "Debug", "net48", "NorletraCore.exe")}"" --port 0 --seed ""{Path.Combine(stub, "seed.json")}"" {extra}", " ready on ", folder)
+        Return New StandInProcess("mono", $"""{Path.Combine(stub, "bin", "Debug", "net48", "NorletraCore.exe")}"" --port 0 --seed ""{Path.Combine(stub, "seed.json")}"" {extra}", " ready on ")
     End Function
 
     Public ReadOnly Property Url As String
@@ -55,6 +53,6 @@ Public Class StandInProcess
         End Try
         _process.WaitForExit(5000)
         _process.Dispose()
-        If _ownsFolder Then Directory.Delete(Folder, True)
+        Directory.Delete(Folder, True)
     End Sub
 End Class

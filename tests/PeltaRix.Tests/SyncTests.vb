@@ -146,12 +146,7 @@ Public Class SyncTests
         Site.NewService()
         Site.ConnectCloudant()
         Site.Datastore.SetSetting("<CloudantLastSeq>", Site.CloudantSeq())
-        Dim poll As New LongPoll(CStr(Site.Field("_cloudantUrl")), CType(Site.Field("_keys"), String())(0), CType(Site.Field("_keys"), String())(1), CStr(BehindLicence.Eid),
-                                 CType(Site.Field("_datastoreClient"), DatastoreClient), CType(Site.Field("_cloudantEngine"), CloudantEngine), CType(Site.Field("_eventLog"), EventLog), Nothing)
-        poll.RemoteWorkerGPSCoordinates = Site.Datastore.GetSetting("<RemoteWorkerGPSCoordinates>")
-        poll.IAClient = CType(Site.Field("_norletraAnywhereClient"), Net.Http.HttpClient)
-        Site.Field("_cloudantLongPoll") = poll
-        poll.Start()
+        Site.NewLongPoll().Start()
 
         ' The seed's prebook PB-4001, pushed by the service before the app's writes, does not come back.
         Site.Invoke("PushPrebooked", Site.Datastore.GetPrebookedChanged(Date.Parse("1900-01-01")))
@@ -208,10 +203,9 @@ Public Class SyncTests
         Site.LoadSyncSettings()
         Dim datastore = CType(Site.Field("_datastoreClient"), DatastoreClient)
         datastore.NetworkDetails.securityToken = Nothing
-        Dim pass = [Delegate].CreateDelegate(GetType(Action), Site.Service, GetType(CloudantService).GetMethod("CheckLocalDBChanges", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic))
-        Site.Field("_changesSync") = Activator.CreateInstance(GetType(CloudantService).Assembly.GetType("PeltaRix.SyncManager"), datastore, pass, 10000, New Action(Of String)(AddressOf CloudantEngine.WriteLog))
+        Dim changeSync = Site.NewChangeSync()
         ' Off xunit's thread, so that the loop (an Async Sub) is not an operation of the test that xunit waits for.
-        Task.Run(Sub() BehindLicence.Invoke(Site.Field("_changesSync"), "Start")).Wait()
+        Task.Run(Sub() BehindLicence.Invoke(changeSync, "Start")).Wait()
         Assert.True(BehindLicence.WaitUntil(Function() Site.CloudantGet("S-2001") IsNot Nothing), "change sync did not run")
         Assert.Equal(32, datastore.NetworkDetails.securityToken.Length)
     End Sub
