@@ -1,5 +1,5 @@
 // Stand-in for the NorletraCore API (the site's datastore server), which is not part of this
-// repository and cannot be had: an HTTP server on 127.0.0.1 answering the routes in Routes.cs
+// repository and cannot be had: an HTTP server on 127.0.0.1 answering the routes in Routes*.cs
 // from the in-memory Store, seeded from a JSON file. Headers as GallaLia sends them: GetSecurityToken
 // checks Username, Password and PartnerId and hands out a token that later calls carry as
 // SecurityToken. Bad credentials or token: 401. A request it cannot serve with what it holds: 500
