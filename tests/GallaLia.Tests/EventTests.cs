@@ -92,6 +92,7 @@ namespace GallaLia.Tests
 			ClientFunctions.DeleteClub(info, drama);
 			Assert.Throws<global::System.Net.WebException>(() => ClientFunctions.GetClub(info, drama));
 			Assert.Equal("P-1001", Assert.Single(ClientFunctions.ListClubMembers(info, art)).PupilID);
+			Assert.DoesNotContain($"<ClubID>{drama}</ClubID>", ClientFunctions.GetXMLData(info, new GetXMLDataObject { Query = "SELECT * FROM ClubMembers" }));
 		}
 
 		[Fact]
