@@ -10,7 +10,7 @@ Public Class LdapDirectory
     Implements IDisposable
     Public ReadOnly Domain As String
     Private ReadOnly Folder As String = Path.Combine(Path.GetTempPath, "dordevo-ldap-" & Guid.NewGuid.ToString("N"))
-    Private ReadOnly Scripts As String = AppDomain.CurrentDomain.BaseDirectory
+    Private ReadOnly Scripts As String = Path.GetDirectoryName(GetType(LdapDirectory).Assembly.Location)
 
     Public Sub New()
         Do Until Directory.Exists(Path.Combine(Scripts, "stubs", "ldap"))
