@@ -28,7 +28,7 @@ namespace NorletraCore
 			// Departments, absence types, absences, holiday allowances (by DBSID) and personnel bookings
 			new Route("POST", "AddDepartment", 0, c => Save(c.Store, "Departments", "ID", c.Json, NewGuid)),
 			new Route("GET", "ListDepartments", 0, c => c.Store.All("Departments")),
-			new Route("DELETE", "DeleteDepartment", 1, c => Delete(c.Store, "Departments", "ID", c.Arg(0))),
+			new Route("DELETE", "DeleteDepartment", 1, c => DeleteWith(c, "Departments", "ID", "WorkingHours", "DBSID")),
 			new Route("POST", "AddAbsenceType", 0, c => Save(c.Store, "AbsenceTypes", "ID", c.Json, NewGuid)),
 			new Route("GET", "ListAbsenceType", 0, c => c.Store.All("AbsenceTypes")),
 			new Route("POST", "AddAbsence", 0, AddAbsence),

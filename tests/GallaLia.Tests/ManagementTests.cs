@@ -355,7 +355,9 @@ namespace GallaLia.Tests
 			Assert.Equal(new[] { (DayOfWeek.Monday, "09:00"), (DayOfWeek.Tuesday, "08:00") }, ClientFunctions.ListWorkingHours(info, office).Select(h => (h.Day, h.StartTime)).OrderBy(h => h.Item1));
 			ClientFunctions.DeleteWorkingHours(info, office);
 			Assert.Empty(ClientFunctions.ListWorkingHours(info, office));
+			ClientFunctions.AddWorkingHours(info, new List<WorkingHours> { new WorkingHours { DBSID = office, Day = DayOfWeek.Friday, StartTime = "08:00", EndTime = "12:00" } });
 			ClientFunctions.DeleteDepartment(info, office);
+			Assert.Empty(ClientFunctions.ListWorkingHours(info, office));
 
 			string leave = ClientFunctions.AddAbsenceType(info, new AbsenceType { Name = "Leave" })["ID"], training = ClientFunctions.AddAbsenceType(info, new AbsenceType { Name = "Training" })["ID"];
 			ClientFunctions.DeleteAbsenceType(info, leave);
