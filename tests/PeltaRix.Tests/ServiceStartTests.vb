@@ -12,6 +12,8 @@ Public Class ServiceStartTests
                 .WorkingDirectory = core.Folder, .UseShellExecute = False}
             info.EnvironmentVariables("MONO_IOMAP") = "all"
             info.EnvironmentVariables("MONO_EVENTLOG_TYPE") = "local:" & eventLog
+            ' Between 02:00 and 05:00 its own time the service first waits up to 15 minutes: its clock reads about noon.
+            info.EnvironmentVariables("TZ") = $"Etc/GMT{Date.UtcNow.Hour - 12:+0;-0;+0}"
             Using service = Process.Start(info)
                 Dim entries As New List(Of String)
                 Dim deadline = Now.AddSeconds(60)
