@@ -170,9 +170,10 @@ namespace NorletraCore
 			SiteRoutes.Each(c, item =>
 			{
 				item["SatelliteID"] = Own(c);
-				if (idField != null)
-					c.Store.Table(table).RemoveAll(r => Same(r.Data.SelectToken(idField), (string)item.SelectToken(idField)));
-				c.Store.Add(table, item);
+				if (idField == null)
+					c.Store.Add(table, item);
+				else
+					c.Store.Put(table, idField, item);
 			});
 			return true;
 		}

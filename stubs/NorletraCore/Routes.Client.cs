@@ -137,13 +137,7 @@ namespace NorletraCore
 			new Route("POST", "Person", 1, SiteRoutes.Sub(("FromEmailAddress", PersonFromEmail))),
 			// Fingerprints ({UserID, FPData}), identified by equal data
 			new Route("POST", "AddFingerPrint", 0, c => { c.Store.Add("Fingerprints", c.Json); return Ok; }),
-			new Route("DELETE", "DeleteFingerPrint", 1, c =>
-			{
-				c.Store.Get("Fingerprints", "UserID", c.Arg(0));
-				c.Store.Table("Fingerprints").RemoveAll(f => (string)f.Data["UserID"] == c.Arg(0));
-				c.Store.Stamp("Fingerprints");
-				return Ok;
-			}),
+			new Route("DELETE", "DeleteFingerPrint", 1, c => ManagementRoutes.RemoveAll(c.Store, "Fingerprints", f => (string)f["UserID"] == c.Arg(0), "user " + c.Arg(0))),
 			new Route("GET", "ListFingerprints", 1, c => c.Store.Where("Fingerprints", "UserID", c.Arg(0))),
 			new Route("POST", "IdentifyUserBasedOnFingerPrint", 0, c =>
 			{
@@ -321,14 +315,8 @@ namespace NorletraCore
 			return ManagementRoutes.Save(c.Store, table, idField, c.Json, ManagementRoutes.NewGuid);
 		}
 
-		static object DeletePersonRow(Call c, string table, string idField)
-		{
-			var row = c.Store.Table(table).FirstOrDefault(r => (string)r.Data[idField] == c.Arg(0) && (string)r.Data["PersonID"] == c.Arg(1))
-				?? throw new StandInException($"No record in {table} with {idField} '{c.Arg(0)}' for person '{c.Arg(1)}'");
-			c.Store.Table(table).Remove(row);
-			c.Store.Stamp(table);
-			return Ok;
-		}
+		static object DeletePersonRow(Call c, string table, string idField) => ManagementRoutes.RemoveAll(c.Store, table,
+			r => (string)r[idField] == c.Arg(0) && (string)r["PersonID"] == c.Arg(1), $"{idField} '{c.Arg(0)}' of person '{c.Arg(1)}'");
 
 		/// <summary>Each pupil contact with the pupil's name and the last passport invitation sent to it.</summary>
 		static object InvitationStatus(Call c) => c.Store.All("PupilContacts").Select(contact =>
