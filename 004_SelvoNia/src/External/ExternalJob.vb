@@ -1,6 +1,6 @@
 Namespace External
 
-    <DatabaseFieldName("ExternalJobs")>
+    <DatabaseTableName("ExternalJobs")>
     Public Class ExternalJob
 
         Public Property Id As Guid
