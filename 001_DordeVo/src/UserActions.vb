@@ -225,14 +225,16 @@ Public Class UserActions
                     Continue For
                 End If
 
-                For Each Property_Map In AdditionalProperties
+                For Each Property_Map In If(AdditionalProperties, New List(Of IAdditionalActiveDirectoryProperty))
                     ' StructureFieldName must match a UserRecord property name, since GetProperty
-                    ' is case-sensitive. Other mapped fields are set only when the attribute has a
-                    ' value.
+                    ' is case-sensitive. Each mapped field is set only when the attribute has a
+                    ' value, so an object without userAccountControl keeps EnableRecord False.
                     If Property_Map.StructureFieldName.ToLower = "enablerecord" Then
-                        UserStruct.GetType.GetProperty(Property_Map.StructureFieldName).SetValue(UserStruct, IsAccountEnabled(UserArray.Properties(Property_Map.ActiveDirectoryFieldName).Item(0)))
+                        If UserArray.Properties.Contains(Property_Map.ActiveDirectoryFieldName) Then
+                            UserStruct.GetType.GetProperty(Property_Map.StructureFieldName).SetValue(UserStruct, IsAccountEnabled(UserArray.Properties(Property_Map.ActiveDirectoryFieldName).Item(0)))
+                        End If
                     Else
-                        If UserArray.Properties(Property_Map.ActiveDirectoryFieldName).Count > 0 Then
+                        If UserArray.Properties.Contains(Property_Map.ActiveDirectoryFieldName) Then
                             UserStruct.GetType.GetProperty(Property_Map.StructureFieldName).SetValue(UserStruct, UserArray.Properties(Property_Map.ActiveDirectoryFieldName).Item(0))
                         End If
                     End If

@@ -59,6 +59,20 @@ Public Class UserActionsTests
     End Sub
 
     <Fact>
+    Public Sub GetAllUsersFromAllOUs_AnswersWithoutAPropertyListAndForEveryObjectClass()
+        Dim Plain = Actions.GetAllUsersFromAllOUs(Nothing)
+        Assert.True(Plain.Success, Plain.Exception)
+        Assert.Equal(3, Plain.Result.Count)
+
+        ' The root and the two units hold no userAccountControl, so they are not enabled records.
+        Dim Everything = Actions.GetAllUsersFromAllOUs(Map("sAMAccountName", "ADUserName"), True)
+        Assert.True(Everything.Success, Everything.Exception)
+        Dim Records = Everything.Result.Cast(Of UserRecord).ToList
+        Assert.Equal(6, Records.Count)
+        Assert.Equal({"alice", "carol"}, Records.Where(Function(t) t.EnableRecord).Select(Function(t) t.ADUserName).OrderBy(Function(t) t))
+    End Sub
+
+    <Fact>
     Public Sub GetAllUsers_KeepsOnlyUsersOfTheListedUnits()
         Dim Result = Actions.GetAllUsers(Map("sAMAccountName", "ADUserName"), New List(Of String) From {"staff"})
 
