@@ -14,23 +14,24 @@ Public Class PasswordReset
         Dim Result As New ResetPasswordResult
 
         Try
-            Dim UserRootEntry As New DirectoryEntry("LDAP://" & Domain, Username, Password)
-            Dim Searcher As New DirectorySearcher(UserRootEntry) With {
+            Using UserRootEntry As New DirectoryEntry("LDAP://" & Domain, Username, Password), Searcher As New DirectorySearcher(UserRootEntry) With {
                     .SearchScope = SearchScope.Subtree,
                     .Filter = String.Format("(&(objectClass=user)(samAccountName={0}))", UserActions.EscapeLdapFilterValue(Username))
                 }
 
-            Dim FoundUser As SearchResult = Searcher.FindOne
-            If Not FoundUser Is Nothing Then
-                Dim UserAccountControl As DirectoryEntry = FoundUser.GetDirectoryEntry
-                ' ChangePassword takes the old password first, then the new one.
-                UserAccountControl.Invoke("ChangePassword", New Object() {Password, NewPassword})
+                Dim FoundUser As SearchResult = Searcher.FindOne
+                If Not FoundUser Is Nothing Then
+                    Using UserAccountControl As DirectoryEntry = FoundUser.GetDirectoryEntry
+                        ' ChangePassword takes the old password first, then the new one.
+                        UserAccountControl.Invoke("ChangePassword", New Object() {Password, NewPassword})
+                    End Using
 
-                Result.Success = True
-            Else
-                Result.Success = False
-                Result.Exception = "Unable To Locate Your User Account"
-            End If
+                    Result.Success = True
+                Else
+                    Result.Success = False
+                    Result.Exception = "Unable To Locate Your User Account"
+                End If
+            End Using
         Catch ex As Exception
             Result.Success = False
             Result.Exception = ex.ToString

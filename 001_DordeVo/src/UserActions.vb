@@ -92,19 +92,19 @@ Public Class UserActions
         Dim Result As New AuthenticateUserCredentialsResult
 
         Try
-            Dim UserRootEntry As New DirectoryEntry("LDAP://" & ADDomain, Username, Password)
-            Dim Searcher As New DirectorySearcher(UserRootEntry) With {
+            Using UserRootEntry As New DirectoryEntry("LDAP://" & ADDomain, Username, Password), Searcher As New DirectorySearcher(UserRootEntry) With {
         .SearchScope = SearchScope.Subtree,
         .Filter = String.Format("(&(objectClass=user)(samAccountName={0}))", EscapeLdapFilterValue(Username))
     }
 
-            Dim FoundUser As SearchResult = Searcher.FindOne
-            If Not FoundUser Is Nothing Then
-                Result.Success = True
-            Else
-                Result.Success = False
-                Result.Exception = "Unable To Authenticate User"
-            End If
+                Dim FoundUser As SearchResult = Searcher.FindOne
+                If Not FoundUser Is Nothing Then
+                    Result.Success = True
+                Else
+                    Result.Success = False
+                    Result.Exception = "Unable To Authenticate User"
+                End If
+            End Using
 
         Catch ex As Exception
             Result.Success = False
@@ -122,29 +122,27 @@ Public Class UserActions
         Dim Result As New AuthenticateCurrentUserResult
 
         Try
-            Dim UserRootEntry As New DirectoryEntry("LDAP://" & ADDomain, ADUsername, ADPassword)
-            Dim Searcher As New DirectorySearcher(UserRootEntry) With {
+            Using UserRootEntry As New DirectoryEntry("LDAP://" & ADDomain, ADUsername, ADPassword), Searcher As New DirectorySearcher(UserRootEntry) With {
         .SearchScope = SearchScope.Subtree,
         .Filter = String.Format("(&(objectClass=user)(ObjectSID={0})(!(userAccountControl:1.2.840.113556.1.4.803:=2)))", EscapeLdapFilterValue(AccountSid))
-    }
+    }, SearchResults = Searcher.FindAll
+                If SearchResults.Count = 1 Then
+                    Result.Result = New Dictionary(Of String, String)
 
-            Dim SearchResults = Searcher.FindAll
-            If SearchResults.Count = 1 Then
-                Result.Result = New Dictionary(Of String, String)
-
-                For Each User As SearchResult In SearchResults
-                    ' Each item must be an AdditionalActiveDirectoryProperty. A field name listed
-                    ' twice makes Dictionary.Add throw, which is reported as a failure.
-                    For Each Property_Map As AdditionalActiveDirectoryProperty In AdditionalProperties
-                        Result.Result.Add(Property_Map.ActiveDirectoryFieldName, User.Properties(Property_Map.ActiveDirectoryFieldName).Item(0).ToString)
+                    For Each User As SearchResult In SearchResults
+                        ' Each item must be an AdditionalActiveDirectoryProperty. A field name listed
+                        ' twice makes Dictionary.Add throw, which is reported as a failure.
+                        For Each Property_Map As AdditionalActiveDirectoryProperty In AdditionalProperties
+                            Result.Result.Add(Property_Map.ActiveDirectoryFieldName, User.Properties(Property_Map.ActiveDirectoryFieldName).Item(0).ToString)
+                        Next
                     Next
-                Next
 
-                Result.Success = True
-            Else
-                Result.Success = False
-                Result.Exception = String.Format("{0} Record(s) Returned From Active Directory", SearchResults.Count)
-            End If
+                    Result.Success = True
+                Else
+                    Result.Success = False
+                    Result.Exception = String.Format("{0} Record(s) Returned From Active Directory", SearchResults.Count)
+                End If
+            End Using
 
         Catch ex As Exception
             Result.Success = False
@@ -174,74 +172,72 @@ Public Class UserActions
         Dim Result As New QueryResult With {.Result = New List(Of IActiveDirectoryStructure)}
 
         Try
-            Dim UserRootEntry As New DirectoryEntry("LDAP://" & ADDomain, ADUsername, ADPassword)
-
-            Dim Searcher As New DirectorySearcher(UserRootEntry) With {.SearchScope = SearchScope.Subtree}
-
-            ' Only the listed attributes are loaded, instead of every attribute.
-            Searcher.PropertiesToLoad.Clear()
+            Using UserRootEntry As New DirectoryEntry("LDAP://" & ADDomain, ADUsername, ADPassword), Searcher As New DirectorySearcher(UserRootEntry) With {.SearchScope = SearchScope.Subtree}
+                ' Only the listed attributes are loaded, instead of every attribute.
+                Searcher.PropertiesToLoad.Clear()
 
 
 
-            If Not AdditionalProperties Is Nothing Then
-                Dim CheckUserAccountControl = AdditionalProperties.ToList.Find(Function(t) t.ActiveDirectoryFieldName = "userAccountControl")
-                If CheckUserAccountControl Is Nothing OrElse String.IsNullOrWhiteSpace("userAccountControl") Then
-                    ' This adds to the caller's list, which must be a List(Of
-                    ' AdditionalActiveDirectoryProperty). It ensures every record gets an
-                    ' EnableRecord value.
-                    CType(AdditionalProperties, List(Of AdditionalActiveDirectoryProperty)).Add(New AdditionalActiveDirectoryProperty With {.StructureFieldName = "EnableRecord", .ActiveDirectoryFieldName = "userAccountControl"})
-                    Searcher.PropertiesToLoad.Add("userAccountControl")
-                End If
-
-                For Each Property_Map In AdditionalProperties
-                    Searcher.PropertiesToLoad.Add(Property_Map.ActiveDirectoryFieldName)
-                Next
-
-                Dim CheckDistinguishedname = AdditionalProperties.ToList.Find(Function(t) t.ActiveDirectoryFieldName = "distinguishedName")
-                If CheckDistinguishedname Is Nothing OrElse String.IsNullOrWhiteSpace(CheckDistinguishedname.ActiveDirectoryFieldName) Then
-                    ' distinguishedName is always loaded because the unit filter below reads it,
-                    ' even when it is not mapped.
-                    Searcher.PropertiesToLoad.Add("distinguishedName")
-                End If
-            End If
-
-            If Not IgnoreUserClassSearch Then
-                Searcher.Filter = "(objectClass=user)"
-            End If
-
-            ' A non-zero page size turns on paged searching, so results beyond the server's size
-            ' limit still arrive.
-            Searcher.PageSize = 25000
-            Dim SearchResults = Searcher.FindAll
-
-            For Each UserArray As SearchResult In SearchResults
-                Dim UserStruct As New UserRecord
-                Dim DistinguishedName As String = UserArray.Properties("distinguishedName").Item(0)
-                Dim OUName As String = ActiveDirectoryOrganisationUnit.GenerateSafeOrganisationUnitName(DistinguishedName)
-                Dim CitrixVDAHasOrganisationUnitsFilter As Boolean = (Not OrganisationUnits Is Nothing) AndAlso OrganisationUnits.Count > 0
-                ' A user is kept when any listed unit appears, ignoring case, inside the generated
-                ' unit name.
-                If CitrixVDAHasOrganisationUnitsFilter AndAlso String.IsNullOrWhiteSpace(OrganisationUnits.Find(Function(t) OUName.ToLower.Contains(t.ToLower))) Then
-                    Continue For
-                End If
-
-                For Each Property_Map In If(AdditionalProperties, New List(Of IAdditionalActiveDirectoryProperty))
-                    ' StructureFieldName must match a UserRecord property name, since GetProperty
-                    ' is case-sensitive. Each mapped field is set only when the attribute has a
-                    ' value, so an object without userAccountControl keeps EnableRecord False.
-                    If Property_Map.StructureFieldName.ToLower = "enablerecord" Then
-                        If UserArray.Properties.Contains(Property_Map.ActiveDirectoryFieldName) Then
-                            UserStruct.GetType.GetProperty(Property_Map.StructureFieldName).SetValue(UserStruct, IsAccountEnabled(UserArray.Properties(Property_Map.ActiveDirectoryFieldName).Item(0)))
-                        End If
-                    Else
-                        If UserArray.Properties.Contains(Property_Map.ActiveDirectoryFieldName) Then
-                            UserStruct.GetType.GetProperty(Property_Map.StructureFieldName).SetValue(UserStruct, UserArray.Properties(Property_Map.ActiveDirectoryFieldName).Item(0))
-                        End If
+                If Not AdditionalProperties Is Nothing Then
+                    Dim CheckUserAccountControl = AdditionalProperties.ToList.Find(Function(t) t.ActiveDirectoryFieldName = "userAccountControl")
+                    If CheckUserAccountControl Is Nothing OrElse String.IsNullOrWhiteSpace("userAccountControl") Then
+                        ' This adds to the caller's list, which must be a List(Of
+                        ' AdditionalActiveDirectoryProperty). It ensures every record gets an
+                        ' EnableRecord value.
+                        CType(AdditionalProperties, List(Of AdditionalActiveDirectoryProperty)).Add(New AdditionalActiveDirectoryProperty With {.StructureFieldName = "EnableRecord", .ActiveDirectoryFieldName = "userAccountControl"})
+                        Searcher.PropertiesToLoad.Add("userAccountControl")
                     End If
-                Next
 
-                CType(Result.Result, List(Of IActiveDirectoryStructure)).Add(UserStruct)
-            Next
+                    For Each Property_Map In AdditionalProperties
+                        Searcher.PropertiesToLoad.Add(Property_Map.ActiveDirectoryFieldName)
+                    Next
+
+                    Dim CheckDistinguishedname = AdditionalProperties.ToList.Find(Function(t) t.ActiveDirectoryFieldName = "distinguishedName")
+                    If CheckDistinguishedname Is Nothing OrElse String.IsNullOrWhiteSpace(CheckDistinguishedname.ActiveDirectoryFieldName) Then
+                        ' distinguishedName is always loaded because the unit filter below reads it,
+                        ' even when it is not mapped.
+                        Searcher.PropertiesToLoad.Add("distinguishedName")
+                    End If
+                End If
+
+                If Not IgnoreUserClassSearch Then
+                    Searcher.Filter = "(objectClass=user)"
+                End If
+
+                ' A non-zero page size turns on paged searching, so results beyond the server's size
+                ' limit still arrive.
+                Searcher.PageSize = 25000
+                Using SearchResults = Searcher.FindAll
+                    For Each UserArray As SearchResult In SearchResults
+                        Dim UserStruct As New UserRecord
+                        Dim DistinguishedName As String = UserArray.Properties("distinguishedName").Item(0)
+                        Dim OUName As String = ActiveDirectoryOrganisationUnit.GenerateSafeOrganisationUnitName(DistinguishedName)
+                        Dim CitrixVDAHasOrganisationUnitsFilter As Boolean = (Not OrganisationUnits Is Nothing) AndAlso OrganisationUnits.Count > 0
+                        ' A user is kept when any listed unit appears, ignoring case, inside the generated
+                        ' unit name.
+                        If CitrixVDAHasOrganisationUnitsFilter AndAlso String.IsNullOrWhiteSpace(OrganisationUnits.Find(Function(t) OUName.ToLower.Contains(t.ToLower))) Then
+                            Continue For
+                        End If
+
+                        For Each Property_Map In If(AdditionalProperties, New List(Of IAdditionalActiveDirectoryProperty))
+                            ' StructureFieldName must match a UserRecord property name, since GetProperty
+                            ' is case-sensitive. Each mapped field is set only when the attribute has a
+                            ' value, so an object without userAccountControl keeps EnableRecord False.
+                            If Property_Map.StructureFieldName.ToLower = "enablerecord" Then
+                                If UserArray.Properties.Contains(Property_Map.ActiveDirectoryFieldName) Then
+                                    UserStruct.GetType.GetProperty(Property_Map.StructureFieldName).SetValue(UserStruct, IsAccountEnabled(UserArray.Properties(Property_Map.ActiveDirectoryFieldName).Item(0)))
+                                End If
+                            Else
+                                If UserArray.Properties.Contains(Property_Map.ActiveDirectoryFieldName) Then
+                                    UserStruct.GetType.GetProperty(Property_Map.StructureFieldName).SetValue(UserStruct, UserArray.Properties(Property_Map.ActiveDirectoryFieldName).Item(0))
+                                End If
+                            End If
+                        Next
+
+                        CType(Result.Result, List(Of IActiveDirectoryStructure)).Add(UserStruct)
+                    Next
+                End Using
+            End Using
 
             Result.Success = True
         Catch ex As Exception
