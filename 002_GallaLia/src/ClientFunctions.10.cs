@@ -64,16 +64,17 @@ namespace GallaLia
 
             httpWebRequest.Proxy = Helpers.ConfigureProxy(networkInfo);
 
-            // The body has to be written and flushed into the request stream before GetResponse is
+            // The body has to be written and the request stream closed before GetResponse is
             // called, or the server reads an incomplete body.
             using (var streamWriter = new StreamWriter(httpWebRequest.GetRequestStream()))
             {
                 var result = JsonConvert.SerializeObject(userSetting);
                 streamWriter.Write(result);
                 streamWriter.Flush();
+                streamWriter.Close();
 
-                // The response is read while the writer is still inside its using block; the flush
-                // above is what ensures the JSON has gone out first.
+                // The response is read while the writer is still inside its using block; closing
+                // it above is what ends the JSON body first.
                 using (var streamReader = new StreamReader(httpWebRequest.GetResponse().GetResponseStream()))
                 {
                     string responseStreamReader = streamReader.ReadToEnd();

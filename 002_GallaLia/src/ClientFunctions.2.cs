@@ -528,8 +528,9 @@ namespace GallaLia
 
             // Opening the request stream and closing it with nothing written sends a POST with an
             // empty body. That stream has to be obtained before GetResponse is called.
-            using (new StreamWriter(request.GetRequestStream()))
+            using (var writer = new StreamWriter(request.GetRequestStream()))
             {
+                writer.Close();
                 // GetResponse throws WebException on any non-success status, so an error reply
                 // never reaches the deserializer.
                 using (var reader = new StreamReader(request.GetResponse().GetResponseStream()))

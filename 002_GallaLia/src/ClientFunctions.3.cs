@@ -73,6 +73,7 @@ namespace GallaLia
 
 			using (StreamWriter streamWriter = new StreamWriter(request.GetRequestStream()))
 			{
+				streamWriter.Close();
 				var httpResponse = (HttpWebResponse)request.GetResponse();
 				using (var streamReader = new StreamReader(httpResponse.GetResponseStream()))
 				{
@@ -312,6 +313,7 @@ namespace GallaLia
 
 			using (StreamWriter streamWriter = new StreamWriter(request.GetRequestStream()))
 			{
+				streamWriter.Close();
 				var httpResponse = (HttpWebResponse)request.GetResponse();
 				using (var streamReader = new StreamReader(httpResponse.GetResponseStream()))
 				{
@@ -337,6 +339,7 @@ namespace GallaLia
 
 			using (StreamWriter streamWriter = new StreamWriter(request.GetRequestStream()))
 			{
+				streamWriter.Close();
 				var httpResponse = (HttpWebResponse)request.GetResponse();
 				using (var streamReader = new StreamReader(httpResponse.GetResponseStream()))
 				{
@@ -399,6 +402,7 @@ namespace GallaLia
 
 			using (StreamWriter streamWriter = new StreamWriter(request.GetRequestStream()))
 			{
+				streamWriter.Close();
 				var httpResponse = (HttpWebResponse)request.GetResponse();
 				using (var streamReader = new StreamReader(httpResponse.GetResponseStream()))
 				{

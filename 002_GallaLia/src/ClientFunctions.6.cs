@@ -237,6 +237,7 @@ namespace GallaLia
 
             using (var streamWriter = new StreamWriter(httpWebRequest.GetRequestStream()))
             {
+                streamWriter.Close();
                 HttpWebResponse httpResponse = (HttpWebResponse)httpWebRequest.GetResponse();
                 using (var streamReader = new StreamReader(httpResponse.GetResponseStream()))
                 {
@@ -538,6 +539,7 @@ namespace GallaLia
 
             using (var streamWriter = new StreamWriter(httpWebRequest.GetRequestStream()))
             {
+                streamWriter.Close();
                 HttpWebResponse httpResponse = (HttpWebResponse)httpWebRequest.GetResponse();
                 using (var streamReader = new StreamReader(httpResponse.GetResponseStream()))
                 {

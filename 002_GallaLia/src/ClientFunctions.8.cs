@@ -85,8 +85,9 @@ namespace GallaLia
 
             using (var streamWriter = new StreamWriter(httpWebRequest.GetRequestStream()))
             {
-                // No body is written for this DELETE. The writer only wraps the request stream
-                // that was opened before the response is fetched.
+                // No body is written for this DELETE. The writer only wraps the request stream,
+                // which is closed empty before the response is fetched.
+                streamWriter.Close();
                 var httpResponse = (HttpWebResponse)httpWebRequest.GetResponse();
                 using (var streamReader = new StreamReader(httpResponse.GetResponseStream()))
                 {
@@ -178,6 +179,7 @@ namespace GallaLia
             {
                 // Nothing is written for this POST. Both IDs travel in the path, and the body is
                 // the empty request stream.
+                streamWriter.Close();
                 var httpResponse = (HttpWebResponse)httpWebRequest.GetResponse();
                 using (var streamReader = new StreamReader(httpResponse.GetResponseStream()))
                 {

@@ -340,6 +340,7 @@ namespace GallaLia
 
 			using (var streamWriter = new StreamWriter(request.GetRequestStream()))
 			{
+				streamWriter.Close();
 				using (var SR = new StreamReader(request.GetResponse().GetResponseStream()))
 				{
 					var result = SR.ReadToEnd();
@@ -402,6 +403,7 @@ namespace GallaLia
 
 			using (var streamWriter = new StreamWriter(request.GetRequestStream()))
 			{
+				streamWriter.Close();
 				using (var SR = new StreamReader(request.GetResponse().GetResponseStream()))
 				{
 					var result = SR.ReadToEnd();
@@ -446,6 +448,7 @@ namespace GallaLia
 
 			using (var streamWriter = new StreamWriter(request.GetRequestStream()))
 			{
+				streamWriter.Close();
 				using (var SR = new StreamReader(request.GetResponse().GetResponseStream()))
 				{
 					var result = SR.ReadToEnd();
