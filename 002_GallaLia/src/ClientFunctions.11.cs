@@ -212,9 +212,9 @@ namespace GallaLia
 
         public static string SearchCompaniesHouse(NetworkInfo networkInfo, string companyName)
         {
-            // The company name goes into the path unescaped, so spaces and reserved characters
-            // reach the server as they stand.
-            return Helpers.RunWebRequest<string>(Helpers.CreateWebRequest(networkInfo, "POST", "SearchCompaniesHouse/" + companyName, true));
+            // The company name goes into the path escaped, so a '/', '?' or '#' in it stays part of
+            // the one segment.
+            return Helpers.RunWebRequest<string>(Helpers.CreateWebRequest(networkInfo, "POST", "SearchCompaniesHouse/" + EscapePathSegment(companyName), true));
         }
 
         public static DateTime GetDatastoreLastStartUp(NetworkInfo networkInfo)

@@ -25,6 +25,7 @@ namespace GallaLia.Tests
 			Assert.Equal(new[] { "Lift Services Ltd" }, CompanyFunctions.GetCompanyList(info, false).Select(c => c.CompanyName));
 			Assert.Contains("Old Caterers", CompanyFunctions.GetCompanyList(info, true).Select(c => c.CompanyName));
 			Assert.Contains("04812345", ClientFunctions.SearchCompaniesHouse(info, "lift services"));
+			Assert.Contains("07123456", ClientFunctions.SearchCompaniesHouse(info, "a/v systems"));
 
 			CompanyFunctions.AddDbsRecordToCompany(info, lifts, "S-2003");
 			Assert.Equal(new[] { "Priya" }, (await CompanyFunctions.GetCompanyPersonnel(info, lifts)).Select(d => d.FirstName));
