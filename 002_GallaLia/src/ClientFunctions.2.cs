@@ -117,12 +117,11 @@ namespace GallaLia
             // Zero decoded bytes means there is no image, so the method returns null instead of
             // letting Image.FromStream throw on an empty stream.
             if (bytes.Length == 0) return null;
-            using (MemoryStream ms = new MemoryStream(bytes, 0, bytes.Length))
-            {
-                // The second argument asks GDI+ to apply the embedded colour profile when the
-                // image is read.
-                return Image.FromStream(ms, true);
-            }
+            // The stream is left open: GDI+ reads from it for as long as the image is in use.
+            MemoryStream ms = new MemoryStream(bytes, 0, bytes.Length);
+            // The second argument asks GDI+ to apply the embedded colour profile when the
+            // image is read.
+            return Image.FromStream(ms, true);
         }
 
         public static Dictionary<string, string> ReplaceDBSImage(NetworkInfo networkInfo, string DBSID, string Pic)
