@@ -297,9 +297,9 @@ namespace GallaLia
 		{
 			using (StreamReader sr = new StreamReader(httpWebResponse.GetResponseStream()))
 			{
-				var jObject = (JObject)JsonConvert.DeserializeObject(sr.ReadToEnd());
+				var jObject = JsonConvert.DeserializeObject(sr.ReadToEnd()) as JObject;
 
-				if (jObject.HasValues && jObject[key] != null)
+				if (jObject != null && jObject.HasValues && jObject[key] != null)
 				{
 					return jObject[key].Value<T>();
 				}
@@ -313,9 +313,9 @@ namespace GallaLia
 			using (StreamReader streamReader = new StreamReader(httpWebResponse.GetResponseStream()))
 			{
 				var jsonString = await streamReader.ReadToEndAsync();
-				var jObject = (JObject)JsonConvert.DeserializeObject(jsonString);
+				var jObject = JsonConvert.DeserializeObject(jsonString) as JObject;
 
-				if (jObject.HasValues && jObject[key] != null)
+				if (jObject != null && jObject.HasValues && jObject[key] != null)
 				{
 					return jObject[key].Value<T>();
 				}
