@@ -102,8 +102,8 @@ namespace GallaLia
 
         public static List<DBSEvent> GetDBSEvents(NetworkInfo networkInfo, string dbsId, DateTime StartDate, DateTime EndDate, bool includeImages = false)
         {
-            string StartDateString = WebUtility.HtmlEncode(StartDate.ToString("yyyy-MM-dd HH:mm:ss"));
-            string EndDateString = WebUtility.HtmlEncode(EndDate.ToString("yyyy-MM-dd HH:mm:ss"));
+            string StartDateString = WebUtility.HtmlEncode(StartDate.ToString("yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture));
+            string EndDateString = WebUtility.HtmlEncode(EndDate.ToString("yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture));
             return Helpers.RunWebRequest<List<DBSEvent>>(Helpers.CreateWebRequest(networkInfo, "GET", String.Format("GetDBSEvents/{0}/{1}/{2}/{3}", dbsId, StartDateString, EndDateString, includeImages), true));
         }
 
@@ -111,7 +111,7 @@ namespace GallaLia
         {
             return await Helpers.GetResultAsync<List<DBSEvent>>(
                 await Helpers.WriteToWebRequestAsync(
-                    Helpers.CreateWebRequest(networkInfo, "PUT", "GetDBSEventsModern", true), new List<string>{ dbsId, startDate.ToString("yyyy-MM-dd HH:mm:ss"), endDate.ToString("yyyy-MM-dd HH:mm:ss") }));
+                    Helpers.CreateWebRequest(networkInfo, "PUT", "GetDBSEventsModern", true), new List<string>{ dbsId, startDate.ToString("yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture), endDate.ToString("yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture) }));
         }
 
         public static List<DBSEvent> GetDBSEventsImg(NetworkInfo networkInfo, string dbsId, DateTime StartDate, DateTime EndDate)
