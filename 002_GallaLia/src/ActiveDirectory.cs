@@ -77,9 +77,9 @@ namespace GallaLia
         /// </returns>
         public static List<ADUserResponse> GetADUsers(NetworkInfo networkInfo, string distinguishedNameFilter)
         {
-            // The filter is appended without URL encoding, so characters such as '&', '=' or '#'
-            // in a distinguished name change the query the API receives.
-            var request = Helpers.CreateWebRequest(networkInfo, "GET", "/GetADUsers?distinguishedNameFilterString=" + distinguishedNameFilter, true);
+            // The filter is URL encoded, so characters such as '&', '=' or '#' in a distinguished
+            // name stay inside the one query value the API receives.
+            var request = Helpers.CreateWebRequest(networkInfo, "GET", "/GetADUsers?distinguishedNameFilterString=" + global::System.Net.WebUtility.UrlEncode(distinguishedNameFilter), true);
             return Helpers.RunWebRequest<List<ADUserResponse>>(request);
         }
     }

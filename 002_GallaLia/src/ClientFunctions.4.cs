@@ -141,7 +141,7 @@ namespace GallaLia
             ServicePointManager.ServerCertificateValidationCallback = new RemoteCertificateValidationCallback(AcceptAllCertifications);
 
             HttpWebRequest webRequest = (HttpWebRequest)HttpWebRequest.Create(networkInfo.baseUrl + "IsEmailInUse/" +
-                Email + "/" + DBSID);
+                EscapePathSegment(Email) + "/" + EscapePathSegment(DBSID));
             webRequest.Method = "GET";
             webRequest.Headers.Add("Username", networkInfo.userName);
             webRequest.Headers.Add("Password", networkInfo.userPassword);
@@ -463,7 +463,7 @@ namespace GallaLia
             string ToDate = WebUtility.HtmlEncode(toDate.ToString("yyyy-MM-dd HH:mm:ss.fff", CultureInfo.InvariantCulture));
 
             HttpWebRequest webRequest = (HttpWebRequest)HttpWebRequest.Create(networkInfo.baseUrl + "GetPupilExtended/" +
-                FromDate + "/" + ToDate + "/" + pupIld + "/" + activityType + "/" + IncludeLowerSchool.ToString() + "/" + IncludeSixthForm.ToString());
+                FromDate + "/" + ToDate + "/" + EscapePathSegment(pupIld) + "/" + EscapePathSegment(activityType) + "/" + IncludeLowerSchool.ToString() + "/" + IncludeSixthForm.ToString());
             webRequest.Method = "GET";
             webRequest.Headers.Add("Username", networkInfo.userName);
             webRequest.Headers.Add("Password", networkInfo.userPassword);

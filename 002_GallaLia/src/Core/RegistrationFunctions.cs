@@ -46,9 +46,9 @@ namespace GallaLia.Core
 
         public static SelvoNia.RegisteredCore Register(NetworkInfo networkInfo, string hardwareID, string name, string locationName)
         {
-            // Name and location go into the path unescaped; a slash in either adds a path segment
-            // and changes the route.
-            var request = Helpers.CreateWebRequest(networkInfo, "PUT", string.Format("RegisterCore/{0}/{1}/{2}", hardwareID, name, locationName), true);
+            // Name and location go into the path escaped, so a slash in either stays inside its
+            // own segment.
+            var request = Helpers.CreateWebRequest(networkInfo, "PUT", string.Format("RegisterCore/{0}/{1}/{2}", hardwareID, Uri.EscapeDataString(name), Uri.EscapeDataString(locationName)), true);
             var result = Helpers.GetResult<SelvoNia.RegisteredCore>(request);
             return result;
         }
