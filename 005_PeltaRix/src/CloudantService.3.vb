@@ -352,6 +352,11 @@ Partial Public Class CloudantService
             SyncLocalCloudantPupils(cloudantDocsForUpload)
             Return True
         Catch e As Exception
+            ' Nothing of this pass may count as pushed: the record cache goes back to the previous
+            ' list, and the documents are read from Cloudant again, as new pupils are cached above
+            ' before the post.
+            _localDatastorePupils = _cachedDatastorePupils
+            _lastPupilSyncData = Nothing
             EventLog.WriteEntry($"PupilPupilChanges failed: {e}", EventLogEntryType.Error)
             Return False
         Finally

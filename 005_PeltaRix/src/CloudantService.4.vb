@@ -193,7 +193,9 @@ Partial Public Class CloudantService
         Catch ex As Exception
             ' Any failure is logged to the event log and reported as False. Because the bulk
             ' post is the last step, nothing from this batch is posted once an exception is
-            ' raised.
+            ' raised, so the cache goes back to the previous batch and the next call compares
+            ' against that.
+            _localDatastoreDbs = _cachedDatastoreDbs
             EventLog.WriteEntry("PushDBSRecords failed: " & ex.ToString(), EventLogEntryType.Error)
             Return False
         End Try
@@ -363,6 +365,7 @@ Partial Public Class CloudantService
 
             Return True
         Catch ex As Exception
+            _localDatastoreDbsEvent = _cachedDatastoreDbsEvent
             EventLog.WriteEntry("PushDBSEvents failed: " & ex.ToString(), EventLogEntryType.Error)
             Return False
         End Try
@@ -521,6 +524,7 @@ Partial Public Class CloudantService
 
             Return True
         Catch ex As Exception
+            _localDatastoreVisitors = _cachedDatastoreVisitors
             EventLog.WriteEntry("PushVisitors failed: " & ex.ToString(), EventLogEntryType.Error)
             Return False
         End Try
@@ -558,6 +562,7 @@ Partial Public Class CloudantService
             Next
             Return True
         Catch ex As Exception
+            _localDatastoreVisitorActivity = _cachedDatastoreVisitorActivity
             EventLog.WriteEntry("PushVisitorActivity failed: " & ex.ToString(), EventLogEntryType.Error)
             Return False
         End Try

@@ -37,6 +37,7 @@ Partial Public Class CloudantService
             End If
             Return True
         Catch ex As Exception
+            _localDatastorePrebooks = _cachedDatastorePrebooks
             EventLog.WriteEntry("PushPrebooked failed: " & ex.ToString(), EventLogEntryType.Error)
             Return False
         End Try
@@ -79,6 +80,7 @@ Partial Public Class CloudantService
             End If
             Return True
         Catch ex As Exception
+            _localDatastorePrebookActivity = _cachedDatastorePrebookActivity
             EventLog.WriteEntry("PushPrebookActivity failed: " & ex.ToString(), EventLogEntryType.Error)
             Return False
         End Try

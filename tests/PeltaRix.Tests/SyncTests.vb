@@ -179,14 +179,20 @@ Public Class SyncTests
         Assert.True(BehindLicence.WaitUntil(Function() Site.Datastore.GetSetting("<CloudantLastSeq>") = Site.CloudantSeq()), "the last sequence was not stored")
     End Sub
 
-    ''' <summary>After its first run PushDBSRecords reads one changed record's document alone: a person
-    ''' new to Cloudant then gets a personnel document.</summary>
+    ''' <summary>A first PushDBSRecords that fails (Cloudant unreachable) leaves its records to the next,
+    ''' which writes them. After its first run PushDBSRecords reads one changed record's document alone: a
+    ''' person new to Cloudant then gets a personnel document.</summary>
     <Fact>
     Public Sub OneNewStaffRecordAfterTheFirstRunReachesCloudant()
         Site.NewService()
         Site.ConnectCloudant()
         Site.LoadSyncSettings()
-        Site.Invoke("PushDBSRecords", Site.Datastore.GetDBSChanged(Date.Parse("1900-01-01")))
+        Dim records = Site.Datastore.GetDBSChanged(Date.Parse("1900-01-01")), engine = Site.Field("_cloudantEngine")
+        Site.Field("_cloudantEngine") = New CloudantEngine("http://127.0.0.1:9", BehindLicence.Eid, "key", "password", Nothing)
+        Assert.False(CBool(Site.Invoke("PushDBSRecords", records)))
+        Site.Field("_cloudantEngine") = engine
+        Site.Invoke("PushDBSRecords", records)
+        Assert.Equal("Grace", CStr(Site.CloudantGet("S-2001")?("first_name")))
         Dim newcomer As New DBSRecord With {.ID = "S-2004", .FirstName = "Ada", .Surname = "Nwosu", .EmailAddress = "a.nwosu@school.example", .MemberOfStaff = True,
             .StaffPosition = "Teacher", .EvacuationGroup = "Maths", .EnableRecord = True, .LastActivity = "IN", .LastActivityDate = Now, .LastEventLocation = "Staff Entrance"}
         Assert.True(CBool(Site.Invoke("PushDBSRecords", New List(Of DBSRecord) From {newcomer})))
