@@ -125,13 +125,10 @@ Public Class DatastoreClient
         If Not IsTokenValid() Then
 
 
-            ' Retries until a token is obtained, with no attempt limit, so this call blocks while
-            ' the service cannot be reached. Thread.Sleep(5) waits 5 milliseconds between
-            ' attempts.
-            Do
-                If ConnectServiceToDB(MyUrl, MyUsername, MyPassword, MyPartnerid) Then Exit Do
-                Thread.Sleep(5)
-            Loop
+            ' One attempt. When it brings no token the read below fails and gives an empty result;
+            ' change sync's SyncManager then finds the token missing and asks for one every 5
+            ' seconds.
+            ConnectServiceToDB(MyUrl, MyUsername, MyPassword, MyPartnerid)
 
         End If
 
