@@ -74,7 +74,7 @@ Class SyncManager
         _updateTask = CreateUpdateTask()
     End Sub
 
-    Public Async Sub Update()
+    Public Sub Update()
         Do While _running = True
             Try
                 ' Or evaluates both sides, so the connection is checked on every pass even when
@@ -82,11 +82,11 @@ Class SyncManager
                 If Not CheckConnection() Or _datastoreClient.NetworkDetails.securityToken Is Nothing Then
                     _datastoreClient.NetworkDetails.securityToken = Nothing
                     Dim n As NetworkInfo = _datastoreClient.NetworkDetails
-                    n.securityToken = Await ReEstablishConnection()
+                    n.securityToken = ReEstablishConnection().Result
                 End If
                 _updater.Invoke()
                 ' An exception skips this delay, so the next pass starts right after logging.
-                Await Task.Delay(_syncTimeMs)
+                Task.Delay(_syncTimeMs).Wait()
             Catch ex As Exception
                 ' hh is a 12-hour clock without AM/PM, e.g. 14:05:09 logs as 02:05:09.
                 _logger.Invoke(String.Format("{0:hh:mm:ss} SyncManager update error: {1}", Now, ex))

@@ -30,11 +30,15 @@ Partial Public Class BehindLicence
         Field("_localClubs") = datastore.GetClubs()
     End Sub
 
-    ''' <summary>Change sync's SyncManager, made as Start makes it and not yet started.</summary>
-    Public Function NewChangeSync() As Object
+    ''' <summary>Change sync's SyncManager, made as Start makes it and not yet started; afterPass, if given, runs after each pass.</summary>
+    Public Function NewChangeSync(Optional afterPass As Action = Nothing) As Object
         Dim interval = CInt(GetType(CloudantService).GetField("CHANGES_INTERVAL", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).GetValue(Nothing))
-        Dim checkChanges = [Delegate].CreateDelegate(GetType(Action), Service, GetType(CloudantService).GetMethod("CheckLocalDBChanges", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance))
-        Field("_changesSync") = Activator.CreateInstance(GetType(CloudantService).Assembly.GetType("PeltaRix.SyncManager"), CType(Field("_datastoreClient"), DatastoreClient), checkChanges, interval, New Action(Of String)(AddressOf CloudantEngine.WriteLog))
+        Dim checkChanges = CType([Delegate].CreateDelegate(GetType(Action), Service, GetType(CloudantService).GetMethod("CheckLocalDBChanges", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)), Action)
+        Dim pass As Action = Sub()
+                                 checkChanges()
+                                 afterPass?.Invoke()
+                             End Sub
+        Field("_changesSync") = Activator.CreateInstance(GetType(CloudantService).Assembly.GetType("PeltaRix.SyncManager"), CType(Field("_datastoreClient"), DatastoreClient), pass, interval, New Action(Of String)(AddressOf CloudantEngine.WriteLog))
         Return Field("_changesSync")
     End Function
 

@@ -86,7 +86,7 @@ Partial Public Class BehindLicence
         Datastore = New DatastoreClient(Core.Url, CoreUser, CorePassword, CorePartner)
 
         ' The service runs without a synchronization context, as under mono-service; under xunit's, an Async Sub
-        ' it starts (SyncManager's loop) would be an operation of the test, which xunit waits for.
+        ' it runs (SyncManager's Stop) would be an operation of the test, which xunit waits for.
         Threading.SynchronizationContext.SetSynchronizationContext(Nothing)
         Service = New CloudantService()
         Field("_eventLog").Source = "NorletraAnywhereApp"

@@ -196,8 +196,8 @@ Public Class EnableCheckTests
         Dim service = _site.NewService("--set ""<UseFullEvac>=0""")
         _site.ConnectCloudant()
         _site.LoadSyncSettings()
-        ' Off xunit's thread, whose task scheduler would run SyncManager's loop (an Async Sub) as an
-        ' operation of the test, which xunit waits for.
+        ' Off xunit's thread, so that no work the jobs start runs as an operation of the test, which
+        ' xunit waits for.
         Task.Run(Sub() StartJobsAsStartDoes(service)).Wait()
 
         Dim anywhere As New AnswerChangingHandler(_site, Function() JobsRunning(), answers)

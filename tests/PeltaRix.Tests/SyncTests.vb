@@ -201,7 +201,8 @@ Public Class SyncTests
     End Sub
 
     ''' <summary>Change sync, run by its SyncManager as Start makes it, gets a new datastore token with the
-    ''' stored credentials when the token is lost, and then runs its pass.</summary>
+    ''' stored credentials when the token is lost, and then runs its pass. Stopped and started again
+    ''' while it waits for its next pass, it goes on as one loop: that pass comes 10 s after the first.</summary>
     <Fact>
     Public Sub ChangeSyncGetsANewTokenWhenItsTokenIsLost()
         Site.NewService()
@@ -209,11 +210,19 @@ Public Class SyncTests
         Site.LoadSyncSettings()
         Dim datastore = CType(Site.Field("_datastoreClient"), DatastoreClient)
         datastore.NetworkDetails.securityToken = Nothing
-        Dim changeSync = Site.NewChangeSync()
-        ' Off xunit's thread, so that the loop (an Async Sub) is not an operation of the test that xunit waits for.
+        Dim passEnds As New Concurrent.ConcurrentQueue(Of Date)
+        Dim changeSync = Site.NewChangeSync(Sub() passEnds.Enqueue(Now))
+        ' Off xunit's thread, so that the loop is not an operation of the test that xunit waits for.
         Task.Run(Sub() BehindLicence.Invoke(changeSync, "Start")).Wait()
-        Assert.True(BehindLicence.WaitUntil(Function() Site.CloudantGet("S-2001") IsNot Nothing), "change sync did not run")
+        Assert.True(BehindLicence.WaitUntil(Function() passEnds.Count = 1), "change sync did not run")
+        Assert.NotNull(Site.CloudantGet("S-2001"))
         Assert.Equal(32, datastore.NetworkDetails.securityToken.Length)
+
+        For Each name In {"Stop", "Start"}
+            Task.Run(Sub() BehindLicence.Invoke(changeSync, name)).Wait()
+        Next
+        Assert.True(BehindLicence.WaitUntil(Function() passEnds.Count >= 2), "change sync did not go on")
+        Assert.InRange((passEnds.ElementAt(1) - passEnds.First()).TotalSeconds, 9.5, 30)
     End Sub
 
 End Class
