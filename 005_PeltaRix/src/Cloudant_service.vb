@@ -86,9 +86,10 @@ Partial Public Class CloudantService
                                 syncSuccess = PushVisitors(_datastoreClient.GetVisitorChanged(lastChangeTime))
                             End If
                         Case "VisitorActivity"
+                            ' Visitors are read from the Visitors sync time, which this case moves on.
                             If _tableChangesRequired.ContainsKey("Visitors") AndAlso _tableChangesRequired("Visitors") Then
                                 wasVisitorChanged = True
-                                PushVisitors(_datastoreClient.GetVisitorChanged(lastChangeTime))
+                                PushVisitors(_datastoreClient.GetVisitorChanged(_lastSyncTimes("Visitors")))
                             End If
                             syncSuccess = PushVisitorActivity(_datastoreClient.GetVisitorActivityChanged(lastChangeTime))
                         Case "ClubEvent"
