@@ -30,12 +30,13 @@ Partial Public Class CloudantService
 
 
         'NOTE We probably don't need to do this, but leaving in as a sanity check for now
-        _localDatastorePupils = _datastoreClient.GetPupilList(True)
+        ' A list of its own: _localDatastorePupils is the baseline PushPupilChanges compares with.
+        Dim localDatastorePupils As List(Of PupilRecord) = _datastoreClient.GetPupilList(True)
         Dim clubPupilIds = clubEvents.Where(
             Function(record) Not String.IsNullOrWhiteSpace(record.ClubID) AndAlso record.EventDateTime > Date.Today).Select(
             Function(record) record.PupilID).ToList()
 
-        _todaysDatastorePupilsWithClub = _localDatastorePupils.Where(
+        _todaysDatastorePupilsWithClub = localDatastorePupils.Where(
             Function(record) record.LastActivityDate > Date.Today).Where(Function(x) clubPupilIds.Contains(x.PupilID)).ToList()
 
         For Each datastorePupil In _todaysDatastorePupilsWithClub

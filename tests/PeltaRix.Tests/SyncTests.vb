@@ -108,7 +108,8 @@ Public Class SyncTests
     ''' <summary>
     ''' S8: RefreshRegister reads the attendance of SIMS groups 7 and 8 for the datastore's pupils, and the
     ''' next pupil pass carries the marks, and the auto-account the absence mark "M" gives, into the
-    ''' pupils' Cloudant documents, which the pass before had written without marks.
+    ''' pupils' Cloudant documents, which the pass before had written without marks. A pupil who signs
+    ''' out between a pass's pupil push and its club push is in the next pupil push.
     ''' </summary>
     <Fact>
     Public Sub RegisterSyncCarriesSimsMarksIntoPupilDocuments()
@@ -133,6 +134,11 @@ Public Class SyncTests
         Assert.Equal({"/", "False", "L", "False", "M", "True", "OUT", "True"},
                      {amy("mis_am_mark"), amy("auto_account"), ben("mis_am_mark"), ben("auto_account"), eve("mis_am_mark"), eve("auto_account"), eve("norletra_action"), eve("counted")}.Select(Function(v) CStr(v)))
         Assert.StartsWith(Date.UtcNow.ToString("yyyy-MM-dd"), CStr(amy("mis_am_mark_time")))
+
+        Site.AddPupilEvent("P-7101", "OUT")
+        Site.Invoke("PushClubChanges", Today)
+        Site.Invoke("PushPupilChanges", Today)
+        Assert.Equal("OUT", CStr(Site.CloudantGet("P-7101")("norletra_action")))
     End Sub
 
     ''' <summary>
