@@ -68,9 +68,8 @@ Public Class SimsFunctions
                 End If
                 If subnode.Name = "SessionName" Then fatt.Session = subnode.InnerXml
                 If subnode.Name = "AttendanceMark" Then fatt.Mark = subnode.InnerXml
-                ' CInt throws on an empty or non-numeric Minute, which drops every row for this
-                ' group.
-                If subnode.Name = "Minute" Then fatt.MinsLate = CInt(subnode.InnerXml)
+                ' An empty or non-numeric Minute, as for a pupil who was not late, leaves 0.
+                If subnode.Name = "Minute" Then Integer.TryParse(subnode.InnerXml, fatt.MinsLate)
                 If subnode.Name = "Comments" Then fatt.Reason = subnode.InnerXml
             Next
             ' Every Attendance node yields a row, even when some of its child elements are absent.

@@ -106,10 +106,11 @@ Public Class SyncTests
     End Sub
 
     ''' <summary>
-    ''' S8: RefreshRegister reads the attendance of SIMS groups 7 and 8 for the datastore's pupils, and the
-    ''' next pupil pass carries the marks, and the auto-account the absence mark "M" gives, into the
-    ''' pupils' Cloudant documents, which the pass before had written without marks. A pupil who signs
-    ''' out between a pass's pupil push and its club push is in the next pupil push.
+    ''' S8: RefreshRegister reads the attendance of SIMS groups 7 and 8 (one mark with an empty Minute)
+    ''' for the datastore's pupils, and the next pupil pass carries the marks, and the auto-account the
+    ''' absence mark "M" gives, into the pupils' Cloudant documents, which the pass before had written
+    ''' without marks. A pupil who signs out between a pass's pupil push and its club push is in the
+    ''' next pupil push.
     ''' </summary>
     <Fact>
     Public Sub RegisterSyncCarriesSimsMarksIntoPupilDocuments()
