@@ -149,7 +149,7 @@ Partial Public Class CloudantService
             'Set the CustomerName value
             customerName = "Norletra Site"
         End If
-        parameters = $"{{""siteid"":""{entityId}"", ""sitename"":""{customerName}"",""username"": ""{norletraAnywhereUsername}"",""passwd"": ""{norletraAnywherePassword}""}}"
+        parameters = New JObject From {{"siteid", entityId}, {"sitename", customerName}, {"username", norletraAnywhereUsername}, {"passwd", norletraAnywherePassword}}.ToString(Newtonsoft.Json.Formatting.None)
         MyRestRequest.AddParameter("application/json", parameters, ParameterType.RequestBody)
 
         Try

@@ -21,10 +21,13 @@ Public Class SiteStartTests
         Assert.False(CBool(_site.Invoke("AskIAForCloudant")))
     End Sub
 
-    ''' <summary>S3: the Cloudant URL from Anywhere and the key pair from the station-key service are stored in the datastore.</summary>
+    ''' <summary>S3: the Cloudant URL from Anywhere and the key pair from the station-key service (asked with
+    ''' an Anywhere password holding a double quote) are stored in the datastore.</summary>
     <Fact>
     Public Sub CloudantUrlAndKeysAreStoredInTheDatastore()
         _site.NewService()
+        _site.SetAnywhere("password", "feeder""pw")
+        _site.Datastore.SetSetting("<NorletraAnywhereApiPassword>", "feeder""pw")
         _site.LogIn()
         _site.Invoke("SyncLocalCloudantSettingsFromNorleTraAnywhere")
 
