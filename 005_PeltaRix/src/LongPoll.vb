@@ -288,7 +288,7 @@ Public Class LongPoll
                 'ack back to IA
                 cloudantStaff.Action = dbsEvent.EventType
                 cloudantStaff.ActionTime = dbsEvent.EventDateTime
-                cloudantStaff.AppSignInSignOutHistory.Clear()
+                cloudantStaff.AppSignInSignOutHistory?.Clear()
                 cloudantStaff.ChangedSource = String.Format("base_{0}", _entityId)
                 cloudantStaff.Location = dbsEvent.Loc
                 cloudantStaff.RemoteWorking = dbsEvent.Loc = "Remote Working"
@@ -309,7 +309,7 @@ Public Class LongPoll
             'ack back to IA
             cloudantStaff.Action = If(lastEvent.EventType, String.Empty)
             cloudantStaff.ActionTime = lastEvent.EventDateTime
-            cloudantStaff.AppSignInSignOutHistory.Clear()
+            cloudantStaff.AppSignInSignOutHistory?.Clear()
             cloudantStaff.ChangedSource = String.Format("base_{0}", _entityId)
             cloudantStaff.Location = lastEvent.Loc
             cloudantStaff.RemoteWorking = lastEvent.Loc = "Remote Working"
