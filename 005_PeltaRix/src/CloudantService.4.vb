@@ -466,10 +466,10 @@ Partial Public Class CloudantService
                     uploadObjects.Add(newVisitor)
                     CloudantEngine.WriteLog("cloudantChanges.Add(newCloudantVisitor) completed without any exception")
                 Else
-                    ' Every field is rewritten whether or not it differs, so any visitor that
-                    ' passed the cache check is queued. The attachment is reset to the
-                    ' placeholder first, so a failed photo fetch replaces the previous photo
-                    ' with the placeholder.
+                    ' Every field but the creation time is rewritten whether or not it differs,
+                    ' so any visitor that passed the cache check is queued. The attachment is
+                    ' reset to the placeholder first, so a failed photo fetch replaces the
+                    ' previous photo with the placeholder.
                     cloudantVisitor.FullName = visitor.BasicDetails.VisitorName
                     cloudantVisitor.FirstName = String.Empty
                     cloudantVisitor.evacassistance = visitor.BasicDetails.EvacAssistance
@@ -483,7 +483,7 @@ Partial Public Class CloudantService
                     cloudantVisitor.Action = visitor.BasicDetails.LastActivity
                     cloudantVisitor.ActionTime = CloudantHelper.ConvertDateTimeToString(visitor.BasicDetails.LastActivityTime, False)
                     cloudantVisitor.AppType = "evac"
-                    cloudantVisitor.CreatedTime = CloudantHelper.ConvertDateTimeToString(DateTime.Now, False)
+                    cloudantVisitor.CreatedTime = If(cloudantVisitor.CreatedTime, CloudantHelper.ConvertDateTimeToString(DateTime.Now, False))
                     cloudantVisitor.Visiting = If(visitor.BasicDetails.Visiting, String.Empty)
                     cloudantVisitor.Scancodes = scancodes
                     cloudantVisitor.FullName = visitor.BasicDetails.VisitorName
