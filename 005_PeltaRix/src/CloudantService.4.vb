@@ -193,7 +193,9 @@ Partial Public Class CloudantService
         Catch ex As Exception
             ' Any failure is logged to the event log and reported as False. Because the bulk
             ' post is the last step, nothing from this batch is posted once an exception is
-            ' raised.
+            ' raised, so the cache goes back to the previous batch and the next call compares
+            ' against that.
+            _localDatastoreDbs = _cachedDatastoreDbs
             EventLog.WriteEntry("PushDBSRecords failed: " & ex.ToString(), EventLogEntryType.Error)
             Return False
         End Try
@@ -363,6 +365,7 @@ Partial Public Class CloudantService
 
             Return True
         Catch ex As Exception
+            _localDatastoreDbsEvent = _cachedDatastoreDbsEvent
             EventLog.WriteEntry("PushDBSEvents failed: " & ex.ToString(), EventLogEntryType.Error)
             Return False
         End Try
@@ -463,10 +466,10 @@ Partial Public Class CloudantService
                     uploadObjects.Add(newVisitor)
                     CloudantEngine.WriteLog("cloudantChanges.Add(newCloudantVisitor) completed without any exception")
                 Else
-                    ' Every field is rewritten whether or not it differs, so any visitor that
-                    ' passed the cache check is queued. The attachment is reset to the
-                    ' placeholder first, so a failed photo fetch replaces the previous photo
-                    ' with the placeholder.
+                    ' Every field but the creation time is rewritten whether or not it differs,
+                    ' so any visitor that passed the cache check is queued. The attachment is
+                    ' reset to the placeholder first, so a failed photo fetch replaces the
+                    ' previous photo with the placeholder.
                     cloudantVisitor.FullName = visitor.BasicDetails.VisitorName
                     cloudantVisitor.FirstName = String.Empty
                     cloudantVisitor.evacassistance = visitor.BasicDetails.EvacAssistance
@@ -480,7 +483,7 @@ Partial Public Class CloudantService
                     cloudantVisitor.Action = visitor.BasicDetails.LastActivity
                     cloudantVisitor.ActionTime = CloudantHelper.ConvertDateTimeToString(visitor.BasicDetails.LastActivityTime, False)
                     cloudantVisitor.AppType = "evac"
-                    cloudantVisitor.CreatedTime = CloudantHelper.ConvertDateTimeToString(DateTime.Now, False)
+                    cloudantVisitor.CreatedTime = If(cloudantVisitor.CreatedTime, CloudantHelper.ConvertDateTimeToString(DateTime.Now, False))
                     cloudantVisitor.Visiting = If(visitor.BasicDetails.Visiting, String.Empty)
                     cloudantVisitor.Scancodes = scancodes
                     cloudantVisitor.FullName = visitor.BasicDetails.VisitorName
@@ -521,6 +524,7 @@ Partial Public Class CloudantService
 
             Return True
         Catch ex As Exception
+            _localDatastoreVisitors = _cachedDatastoreVisitors
             EventLog.WriteEntry("PushVisitors failed: " & ex.ToString(), EventLogEntryType.Error)
             Return False
         End Try
@@ -558,6 +562,7 @@ Partial Public Class CloudantService
             Next
             Return True
         Catch ex As Exception
+            _localDatastoreVisitorActivity = _cachedDatastoreVisitorActivity
             EventLog.WriteEntry("PushVisitorActivity failed: " & ex.ToString(), EventLogEntryType.Error)
             Return False
         End Try

@@ -21,10 +21,13 @@ Public Class SiteStartTests
         Assert.False(CBool(_site.Invoke("AskIAForCloudant")))
     End Sub
 
-    ''' <summary>S3: the Cloudant URL from Anywhere and the key pair from the station-key service are stored in the datastore.</summary>
+    ''' <summary>S3: the Cloudant URL from Anywhere and the key pair from the station-key service (asked with
+    ''' an Anywhere password holding a double quote) are stored in the datastore.</summary>
     <Fact>
     Public Sub CloudantUrlAndKeysAreStoredInTheDatastore()
         _site.NewService()
+        _site.SetAnywhere("password", "feeder""pw")
+        _site.Datastore.SetSetting("<NorletraAnywhereApiPassword>", "feeder""pw")
         _site.LogIn()
         _site.Invoke("SyncLocalCloudantSettingsFromNorleTraAnywhere")
 
@@ -196,8 +199,8 @@ Public Class EnableCheckTests
         Dim service = _site.NewService("--set ""<UseFullEvac>=0""")
         _site.ConnectCloudant()
         _site.LoadSyncSettings()
-        ' Off xunit's thread, whose task scheduler would run SyncManager's loop (an Async Sub) as an
-        ' operation of the test, which xunit waits for.
+        ' Off xunit's thread, so that no work the jobs start runs as an operation of the test, which
+        ' xunit waits for.
         Task.Run(Sub() StartJobsAsStartDoes(service)).Wait()
 
         Dim anywhere As New AnswerChangingHandler(_site, Function() JobsRunning(), answers)

@@ -106,9 +106,11 @@ Public Class SyncTests
     End Sub
 
     ''' <summary>
-    ''' S8: RefreshRegister reads the attendance of SIMS groups 7 and 8 for the datastore's pupils, and the
-    ''' next pupil pass carries the marks, and the auto-account the absence mark "M" gives, into the
-    ''' pupils' Cloudant documents, which the pass before had written without marks.
+    ''' S8: RefreshRegister reads the attendance of SIMS groups 7 and 8 (one mark with an empty Minute)
+    ''' for the datastore's pupils, and the next pupil pass carries the marks, and the auto-account the
+    ''' absence mark "M" gives, into the pupils' Cloudant documents, which the pass before had written
+    ''' without marks. A pupil who signs out between a pass's pupil push and its club push is in the
+    ''' next pupil push.
     ''' </summary>
     <Fact>
     Public Sub RegisterSyncCarriesSimsMarksIntoPupilDocuments()
@@ -133,6 +135,11 @@ Public Class SyncTests
         Assert.Equal({"/", "False", "L", "False", "M", "True", "OUT", "True"},
                      {amy("mis_am_mark"), amy("auto_account"), ben("mis_am_mark"), ben("auto_account"), eve("mis_am_mark"), eve("auto_account"), eve("norletra_action"), eve("counted")}.Select(Function(v) CStr(v)))
         Assert.StartsWith(Date.UtcNow.ToString("yyyy-MM-dd"), CStr(amy("mis_am_mark_time")))
+
+        Site.AddPupilEvent("P-7101", "OUT")
+        Site.Invoke("PushClubChanges", Today)
+        Site.Invoke("PushPupilChanges", Today)
+        Assert.Equal("OUT", CStr(Site.CloudantGet("P-7101")("norletra_action")))
     End Sub
 
     ''' <summary>
@@ -179,14 +186,20 @@ Public Class SyncTests
         Assert.True(BehindLicence.WaitUntil(Function() Site.Datastore.GetSetting("<CloudantLastSeq>") = Site.CloudantSeq()), "the last sequence was not stored")
     End Sub
 
-    ''' <summary>After its first run PushDBSRecords reads one changed record's document alone: a person
-    ''' new to Cloudant then gets a personnel document.</summary>
+    ''' <summary>A first PushDBSRecords that fails (Cloudant unreachable) leaves its records to the next,
+    ''' which writes them. After its first run PushDBSRecords reads one changed record's document alone: a
+    ''' person new to Cloudant then gets a personnel document.</summary>
     <Fact>
     Public Sub OneNewStaffRecordAfterTheFirstRunReachesCloudant()
         Site.NewService()
         Site.ConnectCloudant()
         Site.LoadSyncSettings()
-        Site.Invoke("PushDBSRecords", Site.Datastore.GetDBSChanged(Date.Parse("1900-01-01")))
+        Dim records = Site.Datastore.GetDBSChanged(Date.Parse("1900-01-01")), engine = Site.Field("_cloudantEngine")
+        Site.Field("_cloudantEngine") = New CloudantEngine("http://127.0.0.1:9", BehindLicence.Eid, "key", "password", Nothing)
+        Assert.False(CBool(Site.Invoke("PushDBSRecords", records)))
+        Site.Field("_cloudantEngine") = engine
+        Site.Invoke("PushDBSRecords", records)
+        Assert.Equal("Grace", CStr(Site.CloudantGet("S-2001")?("first_name")))
         Dim newcomer As New DBSRecord With {.ID = "S-2004", .FirstName = "Ada", .Surname = "Nwosu", .EmailAddress = "a.nwosu@school.example", .MemberOfStaff = True,
             .StaffPosition = "Teacher", .EvacuationGroup = "Maths", .EnableRecord = True, .LastActivity = "IN", .LastActivityDate = Now, .LastEventLocation = "Staff Entrance"}
         Assert.True(CBool(Site.Invoke("PushDBSRecords", New List(Of DBSRecord) From {newcomer})))
@@ -195,7 +208,8 @@ Public Class SyncTests
     End Sub
 
     ''' <summary>Change sync, run by its SyncManager as Start makes it, gets a new datastore token with the
-    ''' stored credentials when the token is lost, and then runs its pass.</summary>
+    ''' stored credentials when the token is lost, and then runs its pass. Stopped and started again
+    ''' while it waits for its next pass, it goes on as one loop: that pass comes 10 s after the first.</summary>
     <Fact>
     Public Sub ChangeSyncGetsANewTokenWhenItsTokenIsLost()
         Site.NewService()
@@ -203,11 +217,19 @@ Public Class SyncTests
         Site.LoadSyncSettings()
         Dim datastore = CType(Site.Field("_datastoreClient"), DatastoreClient)
         datastore.NetworkDetails.securityToken = Nothing
-        Dim changeSync = Site.NewChangeSync()
-        ' Off xunit's thread, so that the loop (an Async Sub) is not an operation of the test that xunit waits for.
+        Dim passEnds As New Concurrent.ConcurrentQueue(Of Date)
+        Dim changeSync = Site.NewChangeSync(Sub() passEnds.Enqueue(Now))
+        ' Off xunit's thread, so that the loop is not an operation of the test that xunit waits for.
         Task.Run(Sub() BehindLicence.Invoke(changeSync, "Start")).Wait()
-        Assert.True(BehindLicence.WaitUntil(Function() Site.CloudantGet("S-2001") IsNot Nothing), "change sync did not run")
+        Assert.True(BehindLicence.WaitUntil(Function() passEnds.Count = 1), "change sync did not run")
+        Assert.NotNull(Site.CloudantGet("S-2001"))
         Assert.Equal(32, datastore.NetworkDetails.securityToken.Length)
+
+        For Each name In {"Stop", "Start"}
+            Task.Run(Sub() BehindLicence.Invoke(changeSync, name)).Wait()
+        Next
+        Assert.True(BehindLicence.WaitUntil(Function() passEnds.Count >= 2), "change sync did not go on")
+        Assert.InRange((passEnds.ElementAt(1) - passEnds.First()).TotalSeconds, 9.5, 30)
     End Sub
 
 End Class
