@@ -40,7 +40,7 @@ namespace GallaLia
 			return Helpers.RunWebRequest<Dictionary<string, string>>(request);
 		}
 
-		private static string EscapePathSegment(string value)
+		internal static string EscapePathSegment(string value)
 		{
 			return value == null ? string.Empty : Uri.EscapeDataString(value);
 		}

@@ -48,7 +48,7 @@ namespace GallaLia.Core
         {
             // Name and location go into the path escaped, so a slash in either stays inside its
             // own segment.
-            var request = Helpers.CreateWebRequest(networkInfo, "PUT", string.Format("RegisterCore/{0}/{1}/{2}", hardwareID, Uri.EscapeDataString(name), Uri.EscapeDataString(locationName)), true);
+            var request = Helpers.CreateWebRequest(networkInfo, "PUT", string.Format("RegisterCore/{0}/{1}/{2}", hardwareID, ClientFunctions.EscapePathSegment(name), ClientFunctions.EscapePathSegment(locationName)), true);
             var result = Helpers.GetResult<SelvoNia.RegisteredCore>(request);
             return result;
         }
