@@ -12,6 +12,6 @@ echo $! > core.pid
 until grep -q "ready on" core.out; do sleep 0.2; done
 cat core.out
 MONO_IOMAP=all MONO_EVENTLOG_TYPE="local:$root/run/eventlog" \
-  mono-service --no-daemon -l:"$root/run/service.lock" "$root/005_PeltaRix/src/bin/Debug/net48/PeltaRix.exe" &
+  mono-service --no-daemon -l:"$root/run/service.lock" "$root/PeltaRix/src/bin/Debug/net48/PeltaRix.exe" &
 echo "Service started; its EventLog entries: $root/run/eventlog/Application/*.log"
 wait

@@ -8,7 +8,7 @@ Public Class ServiceStartTests
     Public Sub ServiceConnectsThenWaitsForItsAnywhereLicence()
         Using core = StandInProcess.StartCore()
             Dim eventLog = Path.Combine(core.Folder, "eventlog")
-            Dim info As New ProcessStartInfo("mono-service", $"--no-daemon -l:""{Path.Combine(core.Folder, "service.lock")}"" ""{Path.Combine(StandInProcess.Root, "005_PeltaRix", "src", "bin", "Debug", "net48", "PeltaRix.exe")}""") With {
+            Dim info As New ProcessStartInfo("mono-service", $"--no-daemon -l:""{Path.Combine(core.Folder, "service.lock")}"" ""{Path.Combine(StandInProcess.Root, "PeltaRix", "src", "bin", "Debug", "net48", "PeltaRix.exe")}""") With {
                 .WorkingDirectory = core.Folder, .UseShellExecute = False}
             info.EnvironmentVariables("MONO_IOMAP") = "all"
             info.EnvironmentVariables("MONO_EVENTLOG_TYPE") = "local:" & eventLog
