@@ -21,9 +21,9 @@ Public Class PasswordReset
 
                 Dim FoundUser As SearchResult = Searcher.FindOne
                 If Not FoundUser Is Nothing Then
-                    Using UserAccountControl As DirectoryEntry = FoundUser.GetDirectoryEntry
+                    Using UserEntry As DirectoryEntry = FoundUser.GetDirectoryEntry
                         ' ChangePassword takes the old password first, then the new one.
-                        UserAccountControl.Invoke("ChangePassword", New Object() {Password, NewPassword})
+                        UserEntry.Invoke("ChangePassword", New Object() {Password, NewPassword})
                     End Using
 
                     Result.Success = True
