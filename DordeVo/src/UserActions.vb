@@ -208,14 +208,14 @@ Public Class UserActions
                 ' limit still arrive.
                 Searcher.PageSize = 25000
                 Using SearchResults = Searcher.FindAll
-                    For Each UserArray As SearchResult In SearchResults
+                    For Each FoundUser As SearchResult In SearchResults
                         Dim UserStruct As New UserRecord
-                        Dim DistinguishedName As String = UserArray.Properties("distinguishedName").Item(0)
+                        Dim DistinguishedName As String = FoundUser.Properties("distinguishedName").Item(0)
                         Dim OUName As String = ActiveDirectoryOrganisationUnit.GenerateSafeOrganisationUnitName(DistinguishedName)
-                        Dim CitrixVDAHasOrganisationUnitsFilter As Boolean = (Not OrganisationUnits Is Nothing) AndAlso OrganisationUnits.Count > 0
+                        Dim HasOrganisationUnitsFilter As Boolean = (Not OrganisationUnits Is Nothing) AndAlso OrganisationUnits.Count > 0
                         ' A user is kept when any listed unit appears, ignoring case, inside the generated
                         ' unit name.
-                        If CitrixVDAHasOrganisationUnitsFilter AndAlso String.IsNullOrWhiteSpace(OrganisationUnits.Find(Function(t) OUName.ToLower.Contains(t.ToLower))) Then
+                        If HasOrganisationUnitsFilter AndAlso String.IsNullOrWhiteSpace(OrganisationUnits.Find(Function(t) OUName.ToLower.Contains(t.ToLower))) Then
                             Continue For
                         End If
 
@@ -224,12 +224,12 @@ Public Class UserActions
                             ' is case-sensitive. Each mapped field is set only when the attribute has a
                             ' value, so an object without userAccountControl keeps EnableRecord False.
                             If Property_Map.StructureFieldName.ToLower = "enablerecord" Then
-                                If UserArray.Properties.Contains(Property_Map.ActiveDirectoryFieldName) Then
-                                    UserStruct.GetType.GetProperty(Property_Map.StructureFieldName).SetValue(UserStruct, IsAccountEnabled(UserArray.Properties(Property_Map.ActiveDirectoryFieldName).Item(0)))
+                                If FoundUser.Properties.Contains(Property_Map.ActiveDirectoryFieldName) Then
+                                    UserStruct.GetType.GetProperty(Property_Map.StructureFieldName).SetValue(UserStruct, IsAccountEnabled(FoundUser.Properties(Property_Map.ActiveDirectoryFieldName).Item(0)))
                                 End If
                             Else
-                                If UserArray.Properties.Contains(Property_Map.ActiveDirectoryFieldName) Then
-                                    UserStruct.GetType.GetProperty(Property_Map.StructureFieldName).SetValue(UserStruct, UserArray.Properties(Property_Map.ActiveDirectoryFieldName).Item(0))
+                                If FoundUser.Properties.Contains(Property_Map.ActiveDirectoryFieldName) Then
+                                    UserStruct.GetType.GetProperty(Property_Map.StructureFieldName).SetValue(UserStruct, FoundUser.Properties(Property_Map.ActiveDirectoryFieldName).Item(0))
                                 End If
                             End If
                         Next
