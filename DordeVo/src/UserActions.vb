@@ -180,7 +180,7 @@ Public Class UserActions
 
                 If Not AdditionalProperties Is Nothing Then
                     Dim CheckUserAccountControl = AdditionalProperties.ToList.Find(Function(t) t.ActiveDirectoryFieldName = "userAccountControl")
-                    If CheckUserAccountControl Is Nothing OrElse String.IsNullOrWhiteSpace("userAccountControl") Then
+                    If CheckUserAccountControl Is Nothing Then
                         ' This adds to the caller's list, which must be a List(Of
                         ' AdditionalActiveDirectoryProperty). It ensures every record gets an
                         ' EnableRecord value.
