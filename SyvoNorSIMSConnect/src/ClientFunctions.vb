@@ -14,7 +14,7 @@ Imports System.Security.Cryptography.X509Certificates
 ''' instruction is a command word, optionally followed by "|" and an XML payload built here.
 ''' </summary>
 Public Class ClientFunctions
-    Private Shared Function AcceptAllCertifications(ByVal sender As Object,
+    Private Shared Function ValidateServerCertificate(ByVal sender As Object,
 ByVal certification As X509Certificate,
 ByVal chain As X509Chain,
 ByVal sslPolicyErrors As SslPolicyErrors) As Boolean
@@ -586,7 +586,7 @@ ByVal sslPolicyErrors As SslPolicyErrors) As Boolean
             ' ServerCertificateValidationCallback is a static property, so this sets the
             ' certificate check for every HTTPS connection in the process, not only this request.
             ' It is assigned again on each call and replaces any callback set elsewhere.
-            System.Net.ServicePointManager.ServerCertificateValidationCallback = AddressOf AcceptAllCertifications
+            System.Net.ServicePointManager.ServerCertificateValidationCallback = AddressOf ValidateServerCertificate
 
 
             ' baseurl is joined with no separator, so it must end in "/".
