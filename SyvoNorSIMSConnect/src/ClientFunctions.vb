@@ -450,36 +450,33 @@ ByVal sslPolicyErrors As SslPolicyErrors) As Boolean
         Return MakeRequest(ConnectorDetails, "DOESMARKEXIST|" + PupilList.OuterXml)
     End Function
 
-    ''' <summary>
-    ''' The variable names say Pupil, but the elements sent are Groups, Group and GroupID.
-    ''' </summary>
     Public Shared Function GetSessionAttendanceByGroup(ConnectorDetails As NetworkInfo, GroupID As String, SessionDate As Date) As XmlDocument
-        Dim PupilList As New XmlDocument
+        Dim GroupList As New XmlDocument
 
 
-        Dim RootElement As XmlElement = PupilList.CreateElement("root")
-        Dim PupilsElement As XmlElement = PupilList.CreateElement("Groups")
+        Dim RootElement As XmlElement = GroupList.CreateElement("root")
+        Dim GroupsElement As XmlElement = GroupList.CreateElement("Groups")
 
 
-        Dim PupilElement As XmlElement = PupilList.CreateElement("Group")
-        Dim PupilIDElement As XmlElement = PupilList.CreateElement("GroupID")
-        PupilIDElement.InnerText = GroupID
-        PupilElement.AppendChild(PupilIDElement)
+        Dim GroupElement As XmlElement = GroupList.CreateElement("Group")
+        Dim GroupIDElement As XmlElement = GroupList.CreateElement("GroupID")
+        GroupIDElement.InnerText = GroupID
+        GroupElement.AppendChild(GroupIDElement)
 
-        Dim SessionDateElement As XmlElement = PupilList.CreateElement("SessionDate")
+        Dim SessionDateElement As XmlElement = GroupList.CreateElement("SessionDate")
         ' Only the date part is kept. Under Option Strict Off the Date converts implicitly to a
         ' string in the current culture, and a midnight value converts without its time.
         SessionDateElement.InnerText = SessionDate.Date
-        PupilElement.AppendChild(SessionDateElement)
+        GroupElement.AppendChild(SessionDateElement)
 
-        PupilsElement.AppendChild(PupilElement)
-
-
-        RootElement.AppendChild(PupilsElement)
-        PupilList.AppendChild(RootElement)
+        GroupsElement.AppendChild(GroupElement)
 
 
-        Return MakeRequest(ConnectorDetails, "GETSESSIONATTENDANCEBYGROUP|" + PupilList.OuterXml)
+        RootElement.AppendChild(GroupsElement)
+        GroupList.AppendChild(RootElement)
+
+
+        Return MakeRequest(ConnectorDetails, "GETSESSIONATTENDANCEBYGROUP|" + GroupList.OuterXml)
     End Function
 
     Public Shared Function WriteSIMSSessionMarks(ConnectorDetails As NetworkInfo, SessionMarks As List(Of SelvoNia.Structures.ExtendedPupil)) As XmlDocument
@@ -550,25 +547,25 @@ ByVal sslPolicyErrors As SslPolicyErrors) As Boolean
     ''' Same shape again, with Employees, Employee and EmployeeID elements.
     ''' </summary>
     Public Shared Function GetEmployeeImages(networkInfo As NetworkInfo, IDList As List(Of String)) As XmlDocument
-        Dim StudentList As New XmlDocument
+        Dim EmployeeList As New XmlDocument
 
 
-        Dim RootElement As XmlElement = StudentList.CreateElement("root")
-        Dim EmployeesElement As XmlElement = StudentList.CreateElement("Employees")
+        Dim RootElement As XmlElement = EmployeeList.CreateElement("root")
+        Dim EmployeesElement As XmlElement = EmployeeList.CreateElement("Employees")
 
-        For Each StudentID In IDList
-            Dim EmployeeElement As XmlElement = StudentList.CreateElement("Employee")
-            Dim EmployeeIDElement As XmlElement = StudentList.CreateElement("EmployeeID")
-            EmployeeIDElement.InnerText = StudentID
+        For Each EmployeeID In IDList
+            Dim EmployeeElement As XmlElement = EmployeeList.CreateElement("Employee")
+            Dim EmployeeIDElement As XmlElement = EmployeeList.CreateElement("EmployeeID")
+            EmployeeIDElement.InnerText = EmployeeID
             EmployeeElement.AppendChild(EmployeeIDElement)
             EmployeesElement.AppendChild(EmployeeElement)
         Next
 
         RootElement.AppendChild(EmployeesElement)
-        StudentList.AppendChild(RootElement)
+        EmployeeList.AppendChild(RootElement)
 
 
-        Return MakeRequest(networkInfo, "GETEMPLOYEEIMAGES|" + StudentList.OuterXml)
+        Return MakeRequest(networkInfo, "GETEMPLOYEEIMAGES|" + EmployeeList.OuterXml)
     End Function
 
 
