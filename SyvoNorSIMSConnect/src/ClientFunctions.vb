@@ -481,7 +481,6 @@ ByVal sslPolicyErrors As SslPolicyErrors) As Boolean
 
     Public Shared Function WriteSIMSSessionMarks(ConnectorDetails As NetworkInfo, SessionMarks As List(Of SelvoNia.Structures.ExtendedPupil)) As XmlDocument
         Dim PupilList As New XmlDocument
-        Dim tempString As New StringBuilder
 
         Dim RootElement As XmlNode = PupilList.CreateElement("SessionAttendances")
 
@@ -503,20 +502,18 @@ ByVal sslPolicyErrors As SslPolicyErrors) As Boolean
     End Function
 
     Public Shared Function WriteLessonMarks(ConnectorDetails As NetworkInfo, LessonMarks As List(Of SelvoNia.Structures.LessonMark))
-        Dim tempString As New StringBuilder
-
         Dim outXML As New XmlDocument
 
-        Dim TempBuilder As New StringBuilder
+        Dim LessonMarkFragments As New StringBuilder
 
         For Each mark In LessonMarks
-            TempBuilder.Append(InternalFunctions.formatLessonMark(mark.AttendanceMark, mark.PupilID, mark.EventInstanceID, mark.MinsLate, mark.Comment))
+            LessonMarkFragments.Append(InternalFunctions.formatLessonMark(mark.AttendanceMark, mark.PupilID, mark.EventInstanceID, mark.MinsLate, mark.Comment))
         Next
 
         ' Setting InnerXml parses the joined fragments. Malformed text throws here, outside
         ' MakeRequest's error handling, and reaches the caller as an exception instead of an error
         ' document.
-        outXML.InnerXml = InternalFunctions.WrapLessonAttendances(TempBuilder.ToString)
+        outXML.InnerXml = InternalFunctions.WrapLessonAttendances(LessonMarkFragments.ToString)
 
         Return MakeRequest(ConnectorDetails, "WRITELESSONMARKS|" + outXML.OuterXml)
     End Function
