@@ -7,8 +7,8 @@ Public NotInheritable Class DatabaseTableNameAttribute
 
     Public Property TableName As String
 
-    Public Sub New(p1 As String)
-        TableName = p1
+    Public Sub New(Name As String)
+        TableName = Name
     End Sub
 End Class
 
@@ -17,16 +17,16 @@ Public NotInheritable Class DatabaseFieldNameAttribute
 
     Public Property FieldName As String
 
-    Public Sub New(p1 As String)
-        FieldName = p1
+    Public Sub New(Name As String)
+        FieldName = Name
     End Sub
 End Class
 
 Public NotInheritable Class DisplayTypeAttribute
     Inherits System.Attribute
 
-    Public Sub New(p1 As System.Type)
-        TypeToDisplay = p1
+    Public Sub New(DisplayType As System.Type)
+        TypeToDisplay = DisplayType
     End Sub
 
     Public Property TypeToDisplay As Type
@@ -47,8 +47,8 @@ Public NotInheritable Class DatabaseFieldTypeAttribute
     ''' <summary>
     ''' DbType here is System.Data.DbType.
     ''' </summary>
-    Public Sub New(p1 As DbType)
-        DatabaseType = p1
+    Public Sub New(FieldType As DbType)
+        DatabaseType = FieldType
     End Sub
 
     Public Property DatabaseType As DbType
