@@ -12,7 +12,7 @@ Public Class Question
     ''' Serialized under "qtext", so the JSON name, not this field name, must stay fixed.
     ''' </summary>
     <JsonProperty(PropertyName:="qtext")>
-    Public b As String
+    Public QuestionText As String
 
     <JsonProperty(PropertyName:="mandatory")>
     Public IsMandatory As Boolean
