@@ -1,4 +1,4 @@
-// Stand-in for the NorletraCore API: the routes of GallaLia's ClientFunctions.6-11, AssetFunctions and Checkpoint
+// Stand-in for the NorletraCore API: the routes of GallaLia's ClientFunctions partial files after .ReportsDashboardsAndTrusts.cs (errors, clubs, groups, orders, messages, door access), AssetFunctions and Checkpoint
 // (Admin group), one handler each, sharing the store. Files, club members, visitor lists, languages, recurring
 // events, trip summaries, staff events by kind, assets, checkpoint actions and the system's plain answers:
 // files below the stand-in's working directory, its start time, the licences and settings it holds, and a

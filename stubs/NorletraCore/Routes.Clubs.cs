@@ -1,4 +1,4 @@
-// Stand-in for the NorletraCore API: the requests that GallaLia's ClientFunctions.7.cs and ClientFunctions.8.cs build by hand
+// Stand-in for the NorletraCore API: the requests that GallaLia's ClientFunctions.ClubsIncidentsAndLanguages.cs and ClientFunctions.PupilGroupsTrackingAndMarks.cs build by hand
 // (Clubs group), one handler each, sharing the store. Recurring clubs and their members and actions, incidents by type and
 // their locations, groups of invitees, pupil groups, destinations, recurring events and external marks deleted or listed;
 // the MIS and NorleTra Anywhere tests answered from the settings held (nothing is contacted), MIS updates recorded in

@@ -1,4 +1,4 @@
-// Stand-in for the NorletraCore API: the requests that GallaLia's ClientFunctions.5.cs and ClientFunctions.6.cs build by hand
+// Stand-in for the NorletraCore API: the requests that GallaLia's ClientFunctions.ReportsDashboardsAndTrusts.cs and ClientFunctions.SystemErrorsReportsAndNotifications.cs build by hand
 // (Dashboard group), one handler each, sharing the store. Dashboard widgets, layouts and system rules; groups of invitees
 // taken off an event and clubs deleted with their members; QuickScan devices and the trust's scan codes; staff signed in
 // and face data by day; processed system errors purged; scheduled reports, their history, favourite reports; notifications.

@@ -1,4 +1,4 @@
-// Stand-in for the NorletraCore API: the requests that GallaLia's ClientFunctions.9.cs to ClientFunctions.11.cs build by hand
+// Stand-in for the NorletraCore API: the requests that GallaLia's ClientFunctions.OrdersBadgesAndGuides.cs, .MessagesChangesAndAbsences.cs and .HolidaysDoorAccessAndSystem.cs build by hand
 // (Orders group), one handler each, sharing the store.
 // Orders, badge orders and saved badge orders, staff records for the trust, guides (seed.json) and phrases, HUD messages,
 // user settings, departments' working hours and door access levels, absence types, MIS marks by date and form attendance.

@@ -1,4 +1,4 @@
-// Stand-in for the NorletraCore API: the requests that GallaLia's ClientFunctions.cs to ClientFunctions.4.cs build by hand
+// Stand-in for the NorletraCore API: the requests that GallaLia's ClientFunctions.cs, .StaffRecordsPrebooksAndEvents.cs, .PupilsAndCustomQuestions.cs and .SitesScanCodesAndStaffEvents.cs build by hand
 // (Pupils group), one handler each, sharing the store. Pupils changed, photographed and deleted, pupil events updated and
 // read as session marks, custom questions, reasons, sites, MIS rules, staff absent or still signed in on a day, visitor
 // lists and comments; and plain answers from the store: a table's columns, the tables a query names as XML, and the

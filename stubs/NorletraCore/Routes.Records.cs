@@ -1,4 +1,4 @@
-// Stand-in for the NorletraCore API: the routes of GallaLia's ClientFunctions.2-4 (Records group), one handler each, sharing the store.
+// Stand-in for the NorletraCore API: the routes of GallaLia's ClientFunctions.StaffRecordsPrebooksAndEvents.cs, .PupilsAndCustomQuestions.cs and .SitesScanCodesAndStaffEvents.cs (Records group), one handler each, sharing the store.
 // Staff records and events in bulk, staff photos, visitors' signatures, face data, event groups, attendees and
 // questions, prebooked visitors' first sign-in and images, pupil events, custom questions, sites, scan codes
 // in bulk, and the clock. A record in a bulk route goes through the single route's handler (With).
