@@ -18,7 +18,7 @@ namespace GallaLia
         /// <returns></returns>
         public static List<NotificationHistory> GetHistoryByNotificationId(NetworkInfo networkInfo, string NotificationID)
         {
-            ServicePointManager.ServerCertificateValidationCallback = new global::System.Net.Security.RemoteCertificateValidationCallback(AcceptAllCertifications);
+            ServicePointManager.ServerCertificateValidationCallback = ValidateServerCertificate;
             HttpWebRequest httpWebRequest = (HttpWebRequest)WebRequest.Create(networkInfo.baseUrl + "GetHistoryByNotificationId/" + NotificationID);
             httpWebRequest.Method = "GET";
             httpWebRequest.Headers.Add("Username", networkInfo.userName);
@@ -41,7 +41,7 @@ namespace GallaLia
         /// <returns></returns>
         public static Dictionary<string, string> AddRecurringClub(NetworkInfo networkInfo, RecurringClub RecurringClub)
         {
-            ServicePointManager.ServerCertificateValidationCallback = new global::System.Net.Security.RemoteCertificateValidationCallback(AcceptAllCertifications);
+            ServicePointManager.ServerCertificateValidationCallback = ValidateServerCertificate;
             HttpWebRequest httpWebRequest = (HttpWebRequest)WebRequest.Create(networkInfo.baseUrl + "AddRecurringClub");
             httpWebRequest.ContentType = "application/json";
             httpWebRequest.Method = "POST";
@@ -74,7 +74,7 @@ namespace GallaLia
         /// <returns></returns>
         public static List<RecurringClub> ListRecurringClubs(NetworkInfo networkInfo)
         {
-            ServicePointManager.ServerCertificateValidationCallback = new global::System.Net.Security.RemoteCertificateValidationCallback(AcceptAllCertifications);
+            ServicePointManager.ServerCertificateValidationCallback = ValidateServerCertificate;
             HttpWebRequest httpWebRequest = (HttpWebRequest)WebRequest.Create(networkInfo.baseUrl + "ListRecurringClubs");
             httpWebRequest.Method = "GET";
             httpWebRequest.Headers.Add("Username", networkInfo.userName);
@@ -97,7 +97,7 @@ namespace GallaLia
         /// <returns></returns>
         public static Dictionary<string, string> DeleteRecurringClub(NetworkInfo networkInfo, string ClubId)
         {
-            ServicePointManager.ServerCertificateValidationCallback = new global::System.Net.Security.RemoteCertificateValidationCallback(AcceptAllCertifications);
+            ServicePointManager.ServerCertificateValidationCallback = ValidateServerCertificate;
             HttpWebRequest httpWebRequest = (HttpWebRequest)WebRequest.Create(networkInfo.baseUrl + "DeleteRecurringClub/" + ClubId);
             httpWebRequest.ContentType = "application/json";
             httpWebRequest.Method = "DELETE";
@@ -123,7 +123,7 @@ namespace GallaLia
         /// <returns></returns>
         public static Dictionary<string, string> AddClubMember(NetworkInfo networkInfo, ClubMember ClubMember)
         {
-            ServicePointManager.ServerCertificateValidationCallback = new global::System.Net.Security.RemoteCertificateValidationCallback(AcceptAllCertifications);
+            ServicePointManager.ServerCertificateValidationCallback = ValidateServerCertificate;
             HttpWebRequest httpWebRequest = (HttpWebRequest)WebRequest.Create(networkInfo.baseUrl + "AddClubMember");
             httpWebRequest.ContentType = "application/json";
             httpWebRequest.Method = "POST";
@@ -172,7 +172,7 @@ namespace GallaLia
         /// <returns></returns>
         public static List<ClubMember> ListClubMembersByClubs(NetworkInfo networkInfo, Boolean ReturnActions, Boolean ReturnPupilInfo, List<string> clubs)
         {
-            ServicePointManager.ServerCertificateValidationCallback = new global::System.Net.Security.RemoteCertificateValidationCallback(AcceptAllCertifications);
+            ServicePointManager.ServerCertificateValidationCallback = ValidateServerCertificate;
             HttpWebRequest httpWebRequest = (HttpWebRequest)WebRequest.Create(networkInfo.baseUrl + "ListClubMembersByClubs/" + ReturnActions.ToString() + "/" + ReturnPupilInfo.ToString());
             httpWebRequest.ContentType = "application/json";
             httpWebRequest.Method = "POST";
@@ -208,7 +208,7 @@ namespace GallaLia
         /// <returns></returns>
         public static Dictionary<string, string> DeleteClubMember(NetworkInfo networkInfo, string ClubId, string PupilId)
         {
-            ServicePointManager.ServerCertificateValidationCallback = new global::System.Net.Security.RemoteCertificateValidationCallback(AcceptAllCertifications);
+            ServicePointManager.ServerCertificateValidationCallback = ValidateServerCertificate;
             HttpWebRequest httpWebRequest = (HttpWebRequest)WebRequest.Create(networkInfo.baseUrl + "DeleteClubMember/" + ClubId + "/" + PupilId);
             httpWebRequest.ContentType = "application/json";
             httpWebRequest.Method = "DELETE";
@@ -233,7 +233,7 @@ namespace GallaLia
         /// <returns></returns>
         public static List<ClubActions> GetClubActions(NetworkInfo networkInfo, string ClubId)
         {
-            ServicePointManager.ServerCertificateValidationCallback = new global::System.Net.Security.RemoteCertificateValidationCallback(AcceptAllCertifications);
+            ServicePointManager.ServerCertificateValidationCallback = ValidateServerCertificate;
             HttpWebRequest httpWebRequest = (HttpWebRequest)WebRequest.Create(networkInfo.baseUrl + "GetClubActions/" + ClubId);
             httpWebRequest.Method = "GET";
             httpWebRequest.Headers.Add("Username", networkInfo.userName);
@@ -256,7 +256,7 @@ namespace GallaLia
         /// <returns></returns>
         public static Dictionary<string, string> AddIncident(NetworkInfo networkInfo, Incident Incident)
         {
-            ServicePointManager.ServerCertificateValidationCallback = new global::System.Net.Security.RemoteCertificateValidationCallback(AcceptAllCertifications);
+            ServicePointManager.ServerCertificateValidationCallback = ValidateServerCertificate;
             HttpWebRequest httpWebRequest = (HttpWebRequest)WebRequest.Create(networkInfo.baseUrl + "AddIncident");
             httpWebRequest.ContentType = "application/json";
             httpWebRequest.Method = "POST";
@@ -291,7 +291,7 @@ namespace GallaLia
         /// <returns></returns>
         public static Dictionary<string, string> DeleteIncident(NetworkInfo networkInfo, string IncidentID)
         {
-            ServicePointManager.ServerCertificateValidationCallback = new global::System.Net.Security.RemoteCertificateValidationCallback(AcceptAllCertifications);
+            ServicePointManager.ServerCertificateValidationCallback = ValidateServerCertificate;
             HttpWebRequest httpWebRequest = (HttpWebRequest)WebRequest.Create(networkInfo.baseUrl + "DeleteIncident/" + IncidentID);
             httpWebRequest.ContentType = "application/json";
             httpWebRequest.Method = "DELETE";
@@ -318,7 +318,7 @@ namespace GallaLia
         /// <returns></returns>
         public static List<Incident> GetIncidentsByDateRange(NetworkInfo networkInfo, DateTime DateFrom, DateTime DateTo)
         {
-            ServicePointManager.ServerCertificateValidationCallback = new global::System.Net.Security.RemoteCertificateValidationCallback(AcceptAllCertifications);
+            ServicePointManager.ServerCertificateValidationCallback = ValidateServerCertificate;
             HttpWebRequest httpWebRequest = (HttpWebRequest)WebRequest.Create(networkInfo.baseUrl + "GetIncidentsByDateRange/" + DateFrom.ToString("yyyy-MM-dd HH:mm:ss.fff", CultureInfo.InvariantCulture) + "/" + DateTo.ToString("yyyy-MM-dd HH:mm:ss.fff", CultureInfo.InvariantCulture));
             httpWebRequest.Method = "GET";
             httpWebRequest.Headers.Add("Username", networkInfo.userName);
@@ -365,7 +365,7 @@ namespace GallaLia
         /// <returns></returns>
         public static List<Incident> GetIncidentByType(NetworkInfo networkInfo, string PType)
         {
-            ServicePointManager.ServerCertificateValidationCallback = new global::System.Net.Security.RemoteCertificateValidationCallback(AcceptAllCertifications);
+            ServicePointManager.ServerCertificateValidationCallback = ValidateServerCertificate;
             HttpWebRequest httpWebRequest = (HttpWebRequest)WebRequest.Create(networkInfo.baseUrl + "GetIncidentByType/" + PType);
             httpWebRequest.Method = "GET";
             httpWebRequest.Headers.Add("Username", networkInfo.userName);
@@ -388,7 +388,7 @@ namespace GallaLia
         /// <returns></returns>
         public static List<String> IncidentTypes(NetworkInfo networkInfo)
         {
-            ServicePointManager.ServerCertificateValidationCallback = new global::System.Net.Security.RemoteCertificateValidationCallback(AcceptAllCertifications);
+            ServicePointManager.ServerCertificateValidationCallback = ValidateServerCertificate;
             HttpWebRequest httpWebRequest = (HttpWebRequest)WebRequest.Create(networkInfo.baseUrl + "IncidentTypes");
             httpWebRequest.Method = "GET";
             httpWebRequest.Headers.Add("Username", networkInfo.userName);
@@ -410,7 +410,7 @@ namespace GallaLia
         /// <returns></returns>
         public static List<String> IncidentLocations(NetworkInfo networkInfo)
         {
-            ServicePointManager.ServerCertificateValidationCallback = new global::System.Net.Security.RemoteCertificateValidationCallback(AcceptAllCertifications);
+            ServicePointManager.ServerCertificateValidationCallback = ValidateServerCertificate;
             HttpWebRequest httpWebRequest = (HttpWebRequest)WebRequest.Create(networkInfo.baseUrl + "IncidentLocations");
             httpWebRequest.Method = "GET";
             httpWebRequest.Headers.Add("Username", networkInfo.userName);
@@ -483,7 +483,7 @@ namespace GallaLia
 
         public static Dictionary<string, string> SetLanguageInUse(NetworkInfo networkInfo, string IsoCode, bool InUse)
         {
-            ServicePointManager.ServerCertificateValidationCallback = new global::System.Net.Security.RemoteCertificateValidationCallback(AcceptAllCertifications);
+            ServicePointManager.ServerCertificateValidationCallback = ValidateServerCertificate;
             HttpWebRequest httpWebRequest = (HttpWebRequest)WebRequest.Create(networkInfo.baseUrl + "SetLanguageInUse/" + IsoCode + "/" + InUse.ToString());
             httpWebRequest.Method = "GET";
             httpWebRequest.Headers.Add("Username", networkInfo.userName);
@@ -507,7 +507,7 @@ namespace GallaLia
         /// <returns></returns>
         public static Dictionary<string, string> DeleteGroupMember(NetworkInfo networkInfo, string MemberId)
         {
-            ServicePointManager.ServerCertificateValidationCallback = new global::System.Net.Security.RemoteCertificateValidationCallback(AcceptAllCertifications);
+            ServicePointManager.ServerCertificateValidationCallback = ValidateServerCertificate;
             HttpWebRequest httpWebRequest = (HttpWebRequest)WebRequest.Create(networkInfo.baseUrl + "DeleteGroupMember/" + MemberId);
             httpWebRequest.Method = "GET";
             httpWebRequest.Headers.Add("Username", networkInfo.userName);
@@ -530,7 +530,7 @@ namespace GallaLia
         /// <returns></returns> 
         public static Dictionary<string, string> DeleteGroup(NetworkInfo networkInfo, string GroupId)
         {
-            ServicePointManager.ServerCertificateValidationCallback = new global::System.Net.Security.RemoteCertificateValidationCallback(AcceptAllCertifications);
+            ServicePointManager.ServerCertificateValidationCallback = ValidateServerCertificate;
             HttpWebRequest httpWebRequest = (HttpWebRequest)WebRequest.Create(networkInfo.baseUrl + "DeleteGroup/" + GroupId);
             httpWebRequest.ContentType = "application/json";
             httpWebRequest.Method = "DELETE";
@@ -554,7 +554,7 @@ namespace GallaLia
         /// <returns></returns>
         public static bool UploadReportToCloud(NetworkInfo networkInfo, UploadReportToCloudObject reportData)
         {
-            ServicePointManager.ServerCertificateValidationCallback = new global::System.Net.Security.RemoteCertificateValidationCallback(AcceptAllCertifications);
+            ServicePointManager.ServerCertificateValidationCallback = ValidateServerCertificate;
             HttpWebRequest httpWebRequest = (HttpWebRequest)WebRequest.Create(networkInfo.baseUrl + "UploadReportToCloud");
             httpWebRequest.ContentType = "application/json";
             httpWebRequest.Method = "POST";
@@ -590,7 +590,7 @@ namespace GallaLia
         /// <returns></returns>
         public static string GenerateReport(NetworkInfo networkInfo, string Eid, string ReportId)
         {
-            ServicePointManager.ServerCertificateValidationCallback = new global::System.Net.Security.RemoteCertificateValidationCallback(AcceptAllCertifications);
+            ServicePointManager.ServerCertificateValidationCallback = ValidateServerCertificate;
             HttpWebRequest httpWebRequest = (HttpWebRequest)WebRequest.Create(networkInfo.baseUrl + "GenerateReport/" + Eid + "/" + ReportId);
             httpWebRequest.Method = "GET";
             httpWebRequest.Headers.Add("Username", networkInfo.userName);
@@ -614,7 +614,7 @@ namespace GallaLia
         /// <returns></returns>
         public static bool RemoveReportFromCloud(NetworkInfo networkInfo, string Eid, string ReportId)
         {
-            ServicePointManager.ServerCertificateValidationCallback = new global::System.Net.Security.RemoteCertificateValidationCallback(AcceptAllCertifications);
+            ServicePointManager.ServerCertificateValidationCallback = ValidateServerCertificate;
             HttpWebRequest httpWebRequest = (HttpWebRequest)WebRequest.Create(networkInfo.baseUrl + "RemoveReportFromCloud/" + Eid + "/" + ReportId);
             httpWebRequest.Method = "GET";
             httpWebRequest.Headers.Add("Username", networkInfo.userName);

@@ -14,7 +14,7 @@ namespace GallaLia
 		//External stuff
 		public static List<ExternalMark> GetExternalMarksByDate(NetworkInfo networkInfo, DateTime MarkDate)
 		{
-			ServicePointManager.ServerCertificateValidationCallback = AcceptAllCertifications;
+			ServicePointManager.ServerCertificateValidationCallback = ValidateServerCertificate;
 
 			string webDateString = WebUtility.HtmlEncode(MarkDate.ToString("yyyy-MM-dd HH:mm:ss.fff", CultureInfo.InvariantCulture));
 
@@ -41,7 +41,7 @@ namespace GallaLia
 
 		public static Dictionary<string, string> AddOrder(NetworkInfo networkInfo, Order Ord)
 		{
-			ServicePointManager.ServerCertificateValidationCallback = AcceptAllCertifications;
+			ServicePointManager.ServerCertificateValidationCallback = ValidateServerCertificate;
 
 			HttpWebRequest request = (HttpWebRequest)WebRequest.Create(networkInfo.baseUrl + "AddOrder");
 			request.ContentType = "application/json";
@@ -69,7 +69,7 @@ namespace GallaLia
 
 		public static Dictionary<string, string> DeleteOrder(NetworkInfo networkInfo, string OrderID)
 		{
-			ServicePointManager.ServerCertificateValidationCallback = AcceptAllCertifications;
+			ServicePointManager.ServerCertificateValidationCallback = ValidateServerCertificate;
 
 			HttpWebRequest request = (HttpWebRequest)WebRequest.Create(networkInfo.baseUrl + "DeleteOrder/" + OrderID);
 			request.ContentType = "application/json";
@@ -89,7 +89,7 @@ namespace GallaLia
 
 		public static List<Order> GetOrders(NetworkInfo networkInfo)
 		{
-			ServicePointManager.ServerCertificateValidationCallback = AcceptAllCertifications;
+			ServicePointManager.ServerCertificateValidationCallback = ValidateServerCertificate;
 
 			HttpWebRequest request = (HttpWebRequest)WebRequest.Create(networkInfo.baseUrl + "GetOrders");
 			request.Method = "GET";
@@ -109,7 +109,7 @@ namespace GallaLia
 		//BMT Stuff
 		public static Dictionary<string, string> AddBadgeOrder(NetworkInfo networkInfo, BadgeOrder BO)
 		{
-			ServicePointManager.ServerCertificateValidationCallback = AcceptAllCertifications;
+			ServicePointManager.ServerCertificateValidationCallback = ValidateServerCertificate;
 
 			HttpWebRequest request = (HttpWebRequest)WebRequest.Create(networkInfo.baseUrl + "AddBadgeOrder");
 			request.ContentType = "application/json";
@@ -137,7 +137,7 @@ namespace GallaLia
 
 		public static Dictionary<string, string> DeleteBadgeOrder(NetworkInfo networkInfo, string OrderID)
 		{
-			ServicePointManager.ServerCertificateValidationCallback = AcceptAllCertifications;
+			ServicePointManager.ServerCertificateValidationCallback = ValidateServerCertificate;
 
 			HttpWebRequest request = (HttpWebRequest)WebRequest.Create(networkInfo.baseUrl + "DeleteBadgeOrder/" + OrderID);
 			request.ContentType = "application/json";
@@ -157,7 +157,7 @@ namespace GallaLia
 
 		public static List<BadgeOrder> GetBadgeOrders(NetworkInfo networkInfo, string badgetype)
 		{
-			ServicePointManager.ServerCertificateValidationCallback = AcceptAllCertifications;
+			ServicePointManager.ServerCertificateValidationCallback = ValidateServerCertificate;
 
 			HttpWebRequest request = (HttpWebRequest)WebRequest.Create(networkInfo.baseUrl + "GetBadgeOrders/" + badgetype);
 			request.Method = "GET";
@@ -177,7 +177,7 @@ namespace GallaLia
 
 		public static Dictionary<string, string> AddSavedBadgeOrder(NetworkInfo networkInfo, SavedBadgeOrder Ord)
 		{
-			ServicePointManager.ServerCertificateValidationCallback = AcceptAllCertifications;
+			ServicePointManager.ServerCertificateValidationCallback = ValidateServerCertificate;
 
 			HttpWebRequest request = (HttpWebRequest)WebRequest.Create(networkInfo.baseUrl + "AddSavedBadgeOrder");
 			request.ContentType = "application/json";
@@ -205,7 +205,7 @@ namespace GallaLia
 
 		public static Dictionary<string, string> DeleteSavedBadgeOrder(NetworkInfo networkInfo, string OrderID)
 		{
-			ServicePointManager.ServerCertificateValidationCallback = AcceptAllCertifications;
+			ServicePointManager.ServerCertificateValidationCallback = ValidateServerCertificate;
 
 			HttpWebRequest request = (HttpWebRequest)WebRequest.Create(networkInfo.baseUrl + "DeleteSavedBadgeOrder/" + OrderID);
 			request.ContentType = "application/json";
@@ -225,7 +225,7 @@ namespace GallaLia
 
 		public static List<SavedBadgeOrder> GetSavedBadgeOrders(NetworkInfo networkInfo)
 		{
-			ServicePointManager.ServerCertificateValidationCallback = AcceptAllCertifications;
+			ServicePointManager.ServerCertificateValidationCallback = ValidateServerCertificate;
 
 			HttpWebRequest request = (HttpWebRequest)WebRequest.Create(networkInfo.baseUrl + "GetSavedBadgeOrders");
 			request.Method = "GET";
@@ -245,7 +245,7 @@ namespace GallaLia
 		//Trust stuff
 		public static DBSRecord GetPersonnelRecordForTrust(NetworkInfo networkInfo, string ID)
 		{
-			ServicePointManager.ServerCertificateValidationCallback = AcceptAllCertifications;
+			ServicePointManager.ServerCertificateValidationCallback = ValidateServerCertificate;
 
 			HttpWebRequest request = (HttpWebRequest)WebRequest.Create(networkInfo.baseUrl + "GetPersonnelRecordForTrust/" + ID);
 			request.Method = "GET";
@@ -270,7 +270,7 @@ namespace GallaLia
 
 		public static Dictionary<string, string> ForceMISStaff(NetworkInfo networkInfo)
 		{
-			ServicePointManager.ServerCertificateValidationCallback = AcceptAllCertifications;
+			ServicePointManager.ServerCertificateValidationCallback = ValidateServerCertificate;
 
 			HttpWebRequest request = (HttpWebRequest)WebRequest.Create(networkInfo.baseUrl + "ForceMISStaff");
 			request.Method = "GET";
@@ -289,7 +289,7 @@ namespace GallaLia
 
 		public static Dictionary<string, string> ForceMISPupils(NetworkInfo networkInfo)
 		{
-			ServicePointManager.ServerCertificateValidationCallback = AcceptAllCertifications;
+			ServicePointManager.ServerCertificateValidationCallback = ValidateServerCertificate;
 
 			HttpWebRequest request = (HttpWebRequest)WebRequest.Create(networkInfo.baseUrl + "ForceMISPupils");
 			request.Method = "GET";
@@ -308,7 +308,7 @@ namespace GallaLia
 
 		public static DateTime GetLastTrustUpdate(NetworkInfo networkInfo)
 		{
-			ServicePointManager.ServerCertificateValidationCallback = AcceptAllCertifications;
+			ServicePointManager.ServerCertificateValidationCallback = ValidateServerCertificate;
 
 			HttpWebRequest request = (HttpWebRequest)WebRequest.Create(networkInfo.baseUrl + "GetLastTrustUpdate");
 			request.Method = "GET";
@@ -327,7 +327,7 @@ namespace GallaLia
 
 		public static List<BadgeOrder> GetSavedBadgeOrder(NetworkInfo networkInfo, string SavedOrder)
 		{
-			ServicePointManager.ServerCertificateValidationCallback = AcceptAllCertifications;
+			ServicePointManager.ServerCertificateValidationCallback = ValidateServerCertificate;
 
 			HttpWebRequest request = (HttpWebRequest)WebRequest.Create(networkInfo.baseUrl + "GetSavedBadgeOrder/" + SavedOrder);
 			request.ContentType = "application/json";
@@ -351,7 +351,7 @@ namespace GallaLia
 
 		public static List<BadgeOrder> NewDBSBadgeOrder(NetworkInfo networkInfo)
 		{
-			ServicePointManager.ServerCertificateValidationCallback = AcceptAllCertifications;
+			ServicePointManager.ServerCertificateValidationCallback = ValidateServerCertificate;
 
 			HttpWebRequest request = (HttpWebRequest)WebRequest.Create(networkInfo.baseUrl + "NewDBSBadgeOrder");
 			request.Method = "GET";
@@ -371,7 +371,7 @@ namespace GallaLia
 		//InvGuide
 		public static List<Guide> GetGuideList(NetworkInfo networkInfo)
 		{
-			ServicePointManager.ServerCertificateValidationCallback = AcceptAllCertifications;
+			ServicePointManager.ServerCertificateValidationCallback = ValidateServerCertificate;
 
 			HttpWebRequest request = (HttpWebRequest)WebRequest.Create(networkInfo.baseUrl + "GetGuideList");
 			request.Method = "GET";
@@ -390,7 +390,7 @@ namespace GallaLia
 
 		public static string GetGuide(NetworkInfo networkInfo, string GuideID)
 		{
-			ServicePointManager.ServerCertificateValidationCallback = AcceptAllCertifications;
+			ServicePointManager.ServerCertificateValidationCallback = ValidateServerCertificate;
 
 			HttpWebRequest request = (HttpWebRequest)WebRequest.Create(networkInfo.baseUrl + "GetGuide/" + GuideID);
 			request.ContentType = "application/json";
@@ -416,7 +416,7 @@ namespace GallaLia
 		//TransTool
 		public static List<string> GetUniquePhrases(NetworkInfo networkInfo)
 		{
-			ServicePointManager.ServerCertificateValidationCallback = AcceptAllCertifications;
+			ServicePointManager.ServerCertificateValidationCallback = ValidateServerCertificate;
 
 			HttpWebRequest request = (HttpWebRequest)WebRequest.Create(networkInfo.baseUrl + "GetUniquePhrases");
 			request.Method = "GET";
@@ -435,7 +435,7 @@ namespace GallaLia
 
 		public static List<TranslatedPhrase> GetFullTranslation(NetworkInfo networkInfo, string LangID)
 		{
-			ServicePointManager.ServerCertificateValidationCallback = AcceptAllCertifications;
+			ServicePointManager.ServerCertificateValidationCallback = ValidateServerCertificate;
 
 			HttpWebRequest request = (HttpWebRequest)WebRequest.Create(networkInfo.baseUrl + "GetFullTranslation/" + LangID);
 			request.ContentType = "application/json";
@@ -460,7 +460,7 @@ namespace GallaLia
 
 		public static Dictionary<string, string> UpdateTranslation(NetworkInfo networkInfo, TranslatedPhrase Trans)
 		{
-			ServicePointManager.ServerCertificateValidationCallback = AcceptAllCertifications;
+			ServicePointManager.ServerCertificateValidationCallback = ValidateServerCertificate;
 
 			HttpWebRequest request = (HttpWebRequest)WebRequest.Create(networkInfo.baseUrl + "UpdateTranslation");
 			request.ContentType = "application/json";
@@ -489,7 +489,7 @@ namespace GallaLia
 		//HUDMessages
 		public static Dictionary<string, string> AddHUDMessage(NetworkInfo networkInfo, HUDMessage Msg)
 		{
-			ServicePointManager.ServerCertificateValidationCallback = AcceptAllCertifications;
+			ServicePointManager.ServerCertificateValidationCallback = ValidateServerCertificate;
 
 			HttpWebRequest request = (HttpWebRequest)WebRequest.Create(networkInfo.baseUrl + "AddHUDMessage");
 			request.ContentType = "application/json";
@@ -517,7 +517,7 @@ namespace GallaLia
 
 		public static List<HUDMessage> CheckNewHUDMessages(NetworkInfo networkInfo)
 		{
-			ServicePointManager.ServerCertificateValidationCallback = AcceptAllCertifications;
+			ServicePointManager.ServerCertificateValidationCallback = ValidateServerCertificate;
 
 			HttpWebRequest request = (HttpWebRequest)WebRequest.Create(networkInfo.baseUrl + "CheckNewHUDMessages");
 			request.Method = "GET";

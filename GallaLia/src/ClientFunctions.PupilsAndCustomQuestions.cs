@@ -24,7 +24,7 @@ namespace GallaLia
 		#region ChangePupil
 		public static Dictionary<string, string> ChangePupil(NetworkInfo networkInfo, PupilRecord pupil)
 		{
-			ServicePointManager.ServerCertificateValidationCallback = AcceptAllCertifications;
+			ServicePointManager.ServerCertificateValidationCallback = ValidateServerCertificate;
 			HttpWebRequest request = (HttpWebRequest)WebRequest.Create(networkInfo.baseUrl + "ChangePupil");
 			request.ContentType = "application/json";
 			request.Method = "POST";
@@ -60,7 +60,7 @@ namespace GallaLia
 		#region DisablePupil
 		public static Dictionary<string, string> DisablePupil(NetworkInfo networkInfo, string PupilID)
 		{
-			ServicePointManager.ServerCertificateValidationCallback = AcceptAllCertifications;
+			ServicePointManager.ServerCertificateValidationCallback = ValidateServerCertificate;
 			HttpWebRequest request = (HttpWebRequest)WebRequest.Create(networkInfo.baseUrl + "DisablePupil/" + PupilID);
 			request.ContentType = "application/json";
 			request.Method = "POST";
@@ -87,7 +87,7 @@ namespace GallaLia
 		//Web request, doesn't change remote database
 		public static string GetPupilImage(NetworkInfo networkInfo, string Id)
 		{
-			ServicePointManager.ServerCertificateValidationCallback = AcceptAllCertifications;
+			ServicePointManager.ServerCertificateValidationCallback = ValidateServerCertificate;
 			HttpWebRequest request = (HttpWebRequest)WebRequest.Create(networkInfo.baseUrl + "GetPupilImage/" + Id);
 			request.Method = "GET";
 			request.Headers.Add("Username", networkInfo.userName);
@@ -108,7 +108,7 @@ namespace GallaLia
 		#region GetPupilCovert
 		public static string GetPupilCovert(NetworkInfo networkInfo, string EventId)
 		{
-			ServicePointManager.ServerCertificateValidationCallback = AcceptAllCertifications;
+			ServicePointManager.ServerCertificateValidationCallback = ValidateServerCertificate;
 			HttpWebRequest request = (HttpWebRequest)WebRequest.Create(networkInfo.baseUrl + "GetPupilCovert/" + EventId);
 			request.Method = "GET";
 			request.Headers.Add("Username", networkInfo.userName);
@@ -129,7 +129,7 @@ namespace GallaLia
 		#region GetDBSCovert
 		public static string GetDBSCovert(NetworkInfo networkInfo, string EventId)
 		{
-			ServicePointManager.ServerCertificateValidationCallback = AcceptAllCertifications;
+			ServicePointManager.ServerCertificateValidationCallback = ValidateServerCertificate;
 			HttpWebRequest request = (HttpWebRequest)WebRequest.Create(networkInfo.baseUrl + "GetDBSCovert/" + EventId);
 			request.Method = "GET";
 			request.Headers.Add("Username", networkInfo.userName);
@@ -150,7 +150,7 @@ namespace GallaLia
 		#region GetUniqueChecks
 		public static List<string> GetUniqueChecks(NetworkInfo networkInfo)
 		{
-			ServicePointManager.ServerCertificateValidationCallback = AcceptAllCertifications;
+			ServicePointManager.ServerCertificateValidationCallback = ValidateServerCertificate;
 			HttpWebRequest request = (HttpWebRequest)WebRequest.Create(networkInfo.baseUrl + "GetUniqueChecks");
 			request.Method = "GET";
 			request.Headers.Add("Username", networkInfo.userName);
@@ -171,7 +171,7 @@ namespace GallaLia
 		#region GetUniqueCustomFields
 		public static List<string> GetUniqueCustomFields(NetworkInfo networkInfo)
 		{
-			ServicePointManager.ServerCertificateValidationCallback = AcceptAllCertifications;
+			ServicePointManager.ServerCertificateValidationCallback = ValidateServerCertificate;
 			HttpWebRequest request = (HttpWebRequest)WebRequest.Create(networkInfo.baseUrl + "GetUniqueCustomFields");
 			request.Method = "GET";
 			request.Headers.Add("Username", networkInfo.userName);
@@ -192,7 +192,7 @@ namespace GallaLia
 		#region ReplacePupilImage
 		public static Dictionary<string, string> ReplacePupilImage(NetworkInfo networkInfo, string PupilID, string PupilImage)
 		{
-			ServicePointManager.ServerCertificateValidationCallback = AcceptAllCertifications;
+			ServicePointManager.ServerCertificateValidationCallback = ValidateServerCertificate;
 			HttpWebRequest request = (HttpWebRequest)WebRequest.Create(networkInfo.baseUrl + "ReplacePupilImage/" + PupilID);
 			request.ContentType = "application/json";
 			request.Method = "POST";
@@ -237,7 +237,7 @@ namespace GallaLia
 		/// </summary>
 		public static Dictionary<string, string> UpdatePupilEvents(NetworkInfo networkInfo, List<PupilEvent> PupilEvent)
 		{
-			ServicePointManager.ServerCertificateValidationCallback = AcceptAllCertifications;
+			ServicePointManager.ServerCertificateValidationCallback = ValidateServerCertificate;
 			HttpWebRequest request = (HttpWebRequest)WebRequest.Create(networkInfo.baseUrl + "UpdatePupilEvents");
 			request.ContentType = "application/json";
 			request.Method = "POST";
@@ -270,7 +270,7 @@ namespace GallaLia
 		/// </summary>
 		public static Dictionary<string, string> AddPupilLastActivityInformation(NetworkInfo networkInfo, List<PupilRecord> PupilRecord)
 		{
-			ServicePointManager.ServerCertificateValidationCallback = AcceptAllCertifications;
+			ServicePointManager.ServerCertificateValidationCallback = ValidateServerCertificate;
 			HttpWebRequest request = (HttpWebRequest)WebRequest.Create(networkInfo.baseUrl + "AddPupilLastActivityInformation");
 			request.ContentType = "application/json";
 			request.Method = "POST";
@@ -300,7 +300,7 @@ namespace GallaLia
 		#region DeletePupil
 		public static Dictionary<string, string> DeletePupil(NetworkInfo networkInfo, string PupilId)
 		{
-			ServicePointManager.ServerCertificateValidationCallback = AcceptAllCertifications;
+			ServicePointManager.ServerCertificateValidationCallback = ValidateServerCertificate;
 			HttpWebRequest request = (HttpWebRequest)WebRequest.Create(networkInfo.baseUrl + "DeletePupil/" + PupilId);
 			request.ContentType = "application/json";
 			request.Method = "DELETE";
@@ -326,7 +326,7 @@ namespace GallaLia
 		#region DeleteAllPupils
 		public static Dictionary<string, string> DeleteAllPupils(NetworkInfo networkInfo)
 		{
-			ServicePointManager.ServerCertificateValidationCallback = AcceptAllCertifications;
+			ServicePointManager.ServerCertificateValidationCallback = ValidateServerCertificate;
 			HttpWebRequest request = (HttpWebRequest)WebRequest.Create(networkInfo.baseUrl + "DeleteAllPupils");
 			request.ContentType = "application/json";
 			request.Method = "DELETE";
@@ -359,7 +359,7 @@ namespace GallaLia
 		public static Dictionary<string, string> AddCustomQuestion(NetworkInfo networkInfo, CustomQuestions Question)
 		{
 
-			ServicePointManager.ServerCertificateValidationCallback = AcceptAllCertifications;
+			ServicePointManager.ServerCertificateValidationCallback = ValidateServerCertificate;
 			HttpWebRequest request = (HttpWebRequest)WebRequest.Create(networkInfo.baseUrl + "AddCustomQuestion");
 			request.ContentType = "application/json";
 			request.Method = "POST";
@@ -389,7 +389,7 @@ namespace GallaLia
 		#region DeleteCustomQuestion
 		public static Dictionary<string, string> DeleteCustomQuestion(NetworkInfo networkInfo, int QuestionId)
 		{
-			ServicePointManager.ServerCertificateValidationCallback = AcceptAllCertifications;
+			ServicePointManager.ServerCertificateValidationCallback = ValidateServerCertificate;
 			HttpWebRequest request = (HttpWebRequest)WebRequest.Create(networkInfo.baseUrl + "DeleteCustomQuestion/" + QuestionId.ToString());
 			request.ContentType = "application/json";
 			request.Method = "DELETE";
@@ -421,7 +421,7 @@ namespace GallaLia
 		#region IsCustomQuestionUsedInEvents
 		public static bool IsCustomQuestionUsedInEvents(NetworkInfo networkInfo, int QuestionId)
 		{
-			ServicePointManager.ServerCertificateValidationCallback = AcceptAllCertifications;
+			ServicePointManager.ServerCertificateValidationCallback = ValidateServerCertificate;
 			HttpWebRequest request = (HttpWebRequest)WebRequest.Create(networkInfo.baseUrl + "IsCustomQuestionUsedInEvents/" + QuestionId.ToString());
 			request.Method = "GET";
 			request.Headers.Add("Username", networkInfo.userName);
@@ -442,7 +442,7 @@ namespace GallaLia
 		#region HasQuestionBeenUsed
 		public static bool HasQuestionBeenUsed(NetworkInfo networkInfo, int QuestionId)
 		{
-			ServicePointManager.ServerCertificateValidationCallback = AcceptAllCertifications;
+			ServicePointManager.ServerCertificateValidationCallback = ValidateServerCertificate;
 			HttpWebRequest request = (HttpWebRequest)WebRequest.Create(networkInfo.baseUrl + "HasQuestionBeenUsed/" + QuestionId.ToString());
 			request.Method = "GET";
 			request.Headers.Add("Username", networkInfo.userName);
@@ -483,7 +483,7 @@ namespace GallaLia
 		#region LastDBSTableUpdate
 		public static DateTime LastDBSTableUpdate(NetworkInfo networkInfo)
 		{
-			ServicePointManager.ServerCertificateValidationCallback = AcceptAllCertifications;
+			ServicePointManager.ServerCertificateValidationCallback = ValidateServerCertificate;
 			HttpWebRequest request = (HttpWebRequest)WebRequest.Create(networkInfo.baseUrl + "LastDBSTableUpdate");
 			request.Method = "GET";
 			request.Headers.Add("Username", networkInfo.userName);
@@ -505,7 +505,7 @@ namespace GallaLia
 		public static Dictionary<string, string> AddReason(NetworkInfo networkInfo, Reason Reason)
 		{
 
-			ServicePointManager.ServerCertificateValidationCallback = AcceptAllCertifications;
+			ServicePointManager.ServerCertificateValidationCallback = ValidateServerCertificate;
 			HttpWebRequest request = (HttpWebRequest)WebRequest.Create(networkInfo.baseUrl + "AddReason");
 			request.ContentType = "application/json";
 			request.Method = "POST";
@@ -535,7 +535,7 @@ namespace GallaLia
 		#region GetPupilsWithEvents
 		public static List<PupilWithEvents> GetPupilsWithEvents(NetworkInfo networkInfo, DateTime StartDate, DateTime EndDate, bool IncludeDisabledPupils, bool IncludeImages)
 		{
-			ServicePointManager.ServerCertificateValidationCallback = AcceptAllCertifications;
+			ServicePointManager.ServerCertificateValidationCallback = ValidateServerCertificate;
 			string start = WebUtility.HtmlEncode(StartDate.ToString("yyyy-MM-dd"));
 			string end = WebUtility.HtmlEncode(EndDate.ToString("yyyy-MM-dd"));
 			HttpWebRequest request = (HttpWebRequest)WebRequest.Create(networkInfo.baseUrl + "GetPupilsWithEvents/" + start + "/" + end + "/" + IncludeDisabledPupils.ToString() + "/" + IncludeImages.ToString());

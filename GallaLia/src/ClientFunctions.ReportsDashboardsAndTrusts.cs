@@ -12,7 +12,7 @@ namespace GallaLia
     {
         public static List<MISRule> GetMISRules(NetworkInfo networkInfo)
         {
-            ServicePointManager.ServerCertificateValidationCallback = AcceptAllCertifications;
+            ServicePointManager.ServerCertificateValidationCallback = ValidateServerCertificate;
 
             HttpWebRequest request = (HttpWebRequest)WebRequest.Create(networkInfo.baseUrl + "GetMISRules");
             request.Method = "GET";
@@ -44,7 +44,7 @@ namespace GallaLia
 
         public static Dictionary<string, string> AddReport(NetworkInfo networkInfo, NorleTraReport rpt)
         {
-            ServicePointManager.ServerCertificateValidationCallback = AcceptAllCertifications;
+            ServicePointManager.ServerCertificateValidationCallback = ValidateServerCertificate;
             HttpWebRequest request = (HttpWebRequest)WebRequest.Create(networkInfo.baseUrl + "AddReport");
             request.ContentType = "application/json";
             request.Method = "POST";
@@ -73,7 +73,7 @@ namespace GallaLia
 
         public static Dictionary<string, string> DeleteReport(NetworkInfo networkInfo, string ReportID)
         {
-            ServicePointManager.ServerCertificateValidationCallback = AcceptAllCertifications;
+            ServicePointManager.ServerCertificateValidationCallback = ValidateServerCertificate;
             HttpWebRequest request = (HttpWebRequest)WebRequest.Create(networkInfo.baseUrl + "DeleteReport/" + ReportID);
             request.ContentType = "application/json";
             request.Method = "DELETE";
@@ -96,7 +96,7 @@ namespace GallaLia
 
         public static List<NorleTraReport> GetAllReports(NetworkInfo networkInfo)
         {
-            ServicePointManager.ServerCertificateValidationCallback = AcceptAllCertifications;
+            ServicePointManager.ServerCertificateValidationCallback = ValidateServerCertificate;
 
             HttpWebRequest request = (HttpWebRequest)WebRequest.Create(networkInfo.baseUrl + "GetAllReports");
             request.Method = "GET";
@@ -119,7 +119,7 @@ namespace GallaLia
 
         public static Dictionary<string, string> AddWidget(NetworkInfo networkInfo, Widget Widget)
         {
-            ServicePointManager.ServerCertificateValidationCallback = AcceptAllCertifications;
+            ServicePointManager.ServerCertificateValidationCallback = ValidateServerCertificate;
             HttpWebRequest request = (HttpWebRequest)WebRequest.Create(networkInfo.baseUrl + "AddWidget");
             request.ContentType = "application/json";
             request.Method = "POST";
@@ -148,7 +148,7 @@ namespace GallaLia
 
         public static Dictionary<string, string> DeleteWidget(NetworkInfo networkInfo, string WidgetID)
         {
-            ServicePointManager.ServerCertificateValidationCallback = AcceptAllCertifications;
+            ServicePointManager.ServerCertificateValidationCallback = ValidateServerCertificate;
             HttpWebRequest request = (HttpWebRequest)WebRequest.Create(networkInfo.baseUrl + "DeleteWidget/" + WidgetID);
             request.ContentType = "application/json";
             request.Method = "DELETE";
@@ -171,7 +171,7 @@ namespace GallaLia
 
         public static List<Widget> GetAllWidgets(NetworkInfo networkInfo)
         {
-            ServicePointManager.ServerCertificateValidationCallback = AcceptAllCertifications;
+            ServicePointManager.ServerCertificateValidationCallback = ValidateServerCertificate;
 
             HttpWebRequest request = (HttpWebRequest)WebRequest.Create(networkInfo.baseUrl + "GetAllWidgets");
             request.Method = "GET";
@@ -194,7 +194,7 @@ namespace GallaLia
 
         public static Dictionary<string, string> AddSystemRule(NetworkInfo networkInfo, SystemRule Layout)
         {
-            ServicePointManager.ServerCertificateValidationCallback = AcceptAllCertifications;
+            ServicePointManager.ServerCertificateValidationCallback = ValidateServerCertificate;
             HttpWebRequest request = (HttpWebRequest)WebRequest.Create(networkInfo.baseUrl + "AddSystemRule");
             request.ContentType = "application/json";
             request.Method = "POST";
@@ -223,7 +223,7 @@ namespace GallaLia
 
         public static List<SystemRule> GetSystemRules(NetworkInfo networkInfo)
         {
-            ServicePointManager.ServerCertificateValidationCallback = AcceptAllCertifications;
+            ServicePointManager.ServerCertificateValidationCallback = ValidateServerCertificate;
 
             HttpWebRequest request = (HttpWebRequest)WebRequest.Create(networkInfo.baseUrl + "GetSystemRules");
             request.Method = "GET";
@@ -246,7 +246,7 @@ namespace GallaLia
 
         public static Dictionary<string, string> DeleteSystemRule(NetworkInfo networkInfo, string ID)
         {
-            ServicePointManager.ServerCertificateValidationCallback = AcceptAllCertifications;
+            ServicePointManager.ServerCertificateValidationCallback = ValidateServerCertificate;
             HttpWebRequest request = (HttpWebRequest)WebRequest.Create(networkInfo.baseUrl + "DeleteSystemRule/" + ID);
             request.ContentType = "application/json";
             request.Method = "DELETE";
@@ -269,7 +269,7 @@ namespace GallaLia
 
         public static Dictionary<string, string> AddDashboardLayout(NetworkInfo networkInfo, DashboardLayout Layout)
         {
-            ServicePointManager.ServerCertificateValidationCallback = AcceptAllCertifications;
+            ServicePointManager.ServerCertificateValidationCallback = ValidateServerCertificate;
             HttpWebRequest request = (HttpWebRequest)WebRequest.Create(networkInfo.baseUrl + "AddDashboardLayout");
             request.ContentType = "application/json";
             request.Method = "POST";
@@ -298,7 +298,7 @@ namespace GallaLia
 
         public static List<DashboardLayout> GetDashboardLayouts(NetworkInfo networkInfo)
         {
-            ServicePointManager.ServerCertificateValidationCallback = AcceptAllCertifications;
+            ServicePointManager.ServerCertificateValidationCallback = ValidateServerCertificate;
 
             HttpWebRequest request = (HttpWebRequest)WebRequest.Create(networkInfo.baseUrl + "GetDashboardLayouts");
             request.Method = "GET";
@@ -321,7 +321,7 @@ namespace GallaLia
 
         public static Dictionary<string, string> DeleteDashboardLayout(NetworkInfo networkInfo, string LayID)
         {
-            ServicePointManager.ServerCertificateValidationCallback = AcceptAllCertifications;
+            ServicePointManager.ServerCertificateValidationCallback = ValidateServerCertificate;
             HttpWebRequest request = (HttpWebRequest)WebRequest.Create(networkInfo.baseUrl + "DeleteDashboardLayout/" + LayID);
             request.ContentType = "application/json";
             request.Method = "DELETE";
@@ -344,7 +344,7 @@ namespace GallaLia
 
         public static DashboardLayout GetDashboardLayoutByUserID(NetworkInfo networkInfo, string UserId)
         {
-            ServicePointManager.ServerCertificateValidationCallback = AcceptAllCertifications;
+            ServicePointManager.ServerCertificateValidationCallback = ValidateServerCertificate;
 
             HttpWebRequest request = (HttpWebRequest)WebRequest.Create(networkInfo.baseUrl + "GetDashboardLayoutByUserID/" + UserId);
             request.Method = "GET";
@@ -372,7 +372,7 @@ namespace GallaLia
 
         public static bool WidgetInUse(NetworkInfo networkInfo, int WidgetID)
         {
-            ServicePointManager.ServerCertificateValidationCallback = AcceptAllCertifications;
+            ServicePointManager.ServerCertificateValidationCallback = ValidateServerCertificate;
 
             HttpWebRequest request = (HttpWebRequest)WebRequest.Create(networkInfo.baseUrl + "WidgetInUse/" + WidgetID);
             request.Method = "GET";
@@ -395,7 +395,7 @@ namespace GallaLia
 
         public static List<GroupDetails> GetGroups(NetworkInfo networkInfo)
         {
-            ServicePointManager.ServerCertificateValidationCallback = AcceptAllCertifications;
+            ServicePointManager.ServerCertificateValidationCallback = ValidateServerCertificate;
 
             HttpWebRequest request = (HttpWebRequest)WebRequest.Create(networkInfo.baseUrl + "GetGroups");
             request.Method = "GET";
@@ -418,7 +418,7 @@ namespace GallaLia
 
         public static Dictionary<string, string> AddTrust(NetworkInfo networkInfo, Trust Trust)
         {
-            ServicePointManager.ServerCertificateValidationCallback = AcceptAllCertifications;
+            ServicePointManager.ServerCertificateValidationCallback = ValidateServerCertificate;
             HttpWebRequest request = (HttpWebRequest)WebRequest.Create(networkInfo.baseUrl + "AddTrust");
             request.ContentType = "application/json";
             request.Method = "POST";
@@ -447,7 +447,7 @@ namespace GallaLia
 
         public static Dictionary<string, string> DeleteTrust(NetworkInfo networkInfo, string TrustId)
         {
-            ServicePointManager.ServerCertificateValidationCallback = AcceptAllCertifications;
+            ServicePointManager.ServerCertificateValidationCallback = ValidateServerCertificate;
             HttpWebRequest request = (HttpWebRequest)WebRequest.Create(networkInfo.baseUrl + "DeleteTrust/" + TrustId);
             request.ContentType = "application/json";
             request.Method = "DELETE";
@@ -470,7 +470,7 @@ namespace GallaLia
 
         public static List<Trust> GetTrusts(NetworkInfo networkInfo)
         {
-            ServicePointManager.ServerCertificateValidationCallback = AcceptAllCertifications;
+            ServicePointManager.ServerCertificateValidationCallback = ValidateServerCertificate;
 
             HttpWebRequest request = (HttpWebRequest)WebRequest.Create(networkInfo.baseUrl + "GetTrusts");
             request.Method = "GET";
@@ -493,7 +493,7 @@ namespace GallaLia
 
         public static Dictionary<string, string> UpdateQS(NetworkInfo networkInfo, QuickScan QS)
         {
-            ServicePointManager.ServerCertificateValidationCallback = AcceptAllCertifications;
+            ServicePointManager.ServerCertificateValidationCallback = ValidateServerCertificate;
             HttpWebRequest request = (HttpWebRequest)WebRequest.Create(networkInfo.baseUrl + "UpdateQS");
             request.ContentType = "application/json";
             request.Method = "POST";
@@ -522,7 +522,7 @@ namespace GallaLia
 
         public static Dictionary<string, string> DeleteQuickScan(NetworkInfo networkInfo, string MacAddress)
         {
-            ServicePointManager.ServerCertificateValidationCallback = AcceptAllCertifications;
+            ServicePointManager.ServerCertificateValidationCallback = ValidateServerCertificate;
             HttpWebRequest request = (HttpWebRequest)WebRequest.Create(networkInfo.baseUrl + "DeleteQuickScan/" + MacAddress);
             request.ContentType = "application/json";
             request.Method = "DELETE";
@@ -545,7 +545,7 @@ namespace GallaLia
 
         public static List<QuickScan> GetQuickScans(NetworkInfo networkInfo)
         {
-            ServicePointManager.ServerCertificateValidationCallback = AcceptAllCertifications;
+            ServicePointManager.ServerCertificateValidationCallback = ValidateServerCertificate;
 
             HttpWebRequest request = (HttpWebRequest)WebRequest.Create(networkInfo.baseUrl + "GetQuickScans");
             request.Method = "GET";
@@ -568,7 +568,7 @@ namespace GallaLia
 
         public static List<ScanInfo> GetTrustScanCodes(NetworkInfo networkInfo)
         {
-            ServicePointManager.ServerCertificateValidationCallback = AcceptAllCertifications;
+            ServicePointManager.ServerCertificateValidationCallback = ValidateServerCertificate;
 
             HttpWebRequest request = (HttpWebRequest)WebRequest.Create(networkInfo.baseUrl + "GetTrustScanCodes");
             request.Method = "GET";

@@ -18,7 +18,7 @@ namespace GallaLia
     {
         public static Dictionary<string, string> GetColumns(NetworkInfo networkInfo, string Table)
         {
-            ServicePointManager.ServerCertificateValidationCallback = new RemoteCertificateValidationCallback(AcceptAllCertifications);
+            ServicePointManager.ServerCertificateValidationCallback = ValidateServerCertificate;
 
             HttpWebRequest webRequest = (HttpWebRequest)HttpWebRequest.Create(networkInfo.baseUrl + "getColumns/" + Table);
             webRequest.Method = "GET";
@@ -38,7 +38,7 @@ namespace GallaLia
 
         public static string GetXMLData(NetworkInfo networkInfo, GetXMLDataObject GetXMLDataObject)
         {
-            ServicePointManager.ServerCertificateValidationCallback = new RemoteCertificateValidationCallback(AcceptAllCertifications);
+            ServicePointManager.ServerCertificateValidationCallback = ValidateServerCertificate;
 
             HttpWebRequest webRequest = (HttpWebRequest)HttpWebRequest.Create(networkInfo.baseUrl + "GetXMLData");
             webRequest.ContentType = "application/json";
@@ -68,7 +68,7 @@ namespace GallaLia
 
         public static string GetXMLJoin(NetworkInfo networkInfo, GetXMLJoinObject GetXMLJoinObject)
         {
-            ServicePointManager.ServerCertificateValidationCallback = new RemoteCertificateValidationCallback(AcceptAllCertifications);
+            ServicePointManager.ServerCertificateValidationCallback = ValidateServerCertificate;
 
             HttpWebRequest webRequest = (HttpWebRequest)HttpWebRequest.Create(networkInfo.baseUrl + "GetXMLJoin");
             webRequest.ContentType = "application/json";
@@ -116,7 +116,7 @@ namespace GallaLia
 
         public static List<DBSEvent> GetDBSEventsImg(NetworkInfo networkInfo, string dbsId, DateTime StartDate, DateTime EndDate)
         {
-            ServicePointManager.ServerCertificateValidationCallback = new RemoteCertificateValidationCallback(AcceptAllCertifications);
+            ServicePointManager.ServerCertificateValidationCallback = ValidateServerCertificate;
 
             string StartDateString = WebUtility.HtmlEncode(StartDate.ToString("yyyy-MM-dd"));
             string EndDateString = WebUtility.HtmlEncode(EndDate.ToString("yyyy-MM-dd"));
@@ -138,7 +138,7 @@ namespace GallaLia
 
         public static Dictionary<string, string> IsEmailInUse(NetworkInfo networkInfo, string Email, string DBSID)
         {
-            ServicePointManager.ServerCertificateValidationCallback = new RemoteCertificateValidationCallback(AcceptAllCertifications);
+            ServicePointManager.ServerCertificateValidationCallback = ValidateServerCertificate;
 
             HttpWebRequest webRequest = (HttpWebRequest)HttpWebRequest.Create(networkInfo.baseUrl + "IsEmailInUse/" +
                 EscapePathSegment(Email) + "/" + EscapePathSegment(DBSID));
@@ -159,7 +159,7 @@ namespace GallaLia
 
         public static List<string> GetAllUniqueEvacGroups(NetworkInfo networkInfo)
         {
-            ServicePointManager.ServerCertificateValidationCallback = new RemoteCertificateValidationCallback(AcceptAllCertifications);
+            ServicePointManager.ServerCertificateValidationCallback = ValidateServerCertificate;
 
             HttpWebRequest webRequest = (HttpWebRequest)HttpWebRequest.Create(networkInfo.baseUrl + "GetAllUniqueEvacGroups");
             webRequest.Method = "GET";
@@ -178,7 +178,7 @@ namespace GallaLia
 
         public static List<string> GetAllUniqueCustomFields(NetworkInfo networkInfo)
         {
-            ServicePointManager.ServerCertificateValidationCallback = new RemoteCertificateValidationCallback(AcceptAllCertifications);
+            ServicePointManager.ServerCertificateValidationCallback = ValidateServerCertificate;
 
             HttpWebRequest webRequest = (HttpWebRequest)HttpWebRequest.Create(networkInfo.baseUrl + "GetAllUniqueCustomFields");
             webRequest.Method = "GET";
@@ -197,7 +197,7 @@ namespace GallaLia
 
         public static Dictionary<string, string> AddSite(NetworkInfo networkInfo, SiteInfo site)
         {
-            ServicePointManager.ServerCertificateValidationCallback = new RemoteCertificateValidationCallback(AcceptAllCertifications);
+            ServicePointManager.ServerCertificateValidationCallback = ValidateServerCertificate;
 
             HttpWebRequest webRequest = (HttpWebRequest)HttpWebRequest.Create(networkInfo.baseUrl + "AddSite");
             webRequest.ContentType = "application/json";
@@ -227,7 +227,7 @@ namespace GallaLia
 
         public static Dictionary<string, string> DeleteSite(NetworkInfo networkInfo, string siteId)
         {
-            ServicePointManager.ServerCertificateValidationCallback = new RemoteCertificateValidationCallback(AcceptAllCertifications);
+            ServicePointManager.ServerCertificateValidationCallback = ValidateServerCertificate;
 
             HttpWebRequest webRequest = (HttpWebRequest)HttpWebRequest.Create(networkInfo.baseUrl + "DeleteSite/" + siteId);
             webRequest.ContentType = "application/json";
@@ -258,7 +258,7 @@ namespace GallaLia
 
         public static List<SiteInfo> GetSites(NetworkInfo networkInfo)
         {
-            ServicePointManager.ServerCertificateValidationCallback = new RemoteCertificateValidationCallback(AcceptAllCertifications);
+            ServicePointManager.ServerCertificateValidationCallback = ValidateServerCertificate;
 
             HttpWebRequest webRequest = (HttpWebRequest)HttpWebRequest.Create(networkInfo.baseUrl + "GetSites");
             webRequest.Method = "GET";
@@ -304,7 +304,7 @@ namespace GallaLia
 
         public static Dictionary<string, int> GetDBSReasonFrequencies(NetworkInfo networkInfo, DateTime startDate, DateTime endDate)
         {
-            ServicePointManager.ServerCertificateValidationCallback = new RemoteCertificateValidationCallback(AcceptAllCertifications);
+            ServicePointManager.ServerCertificateValidationCallback = ValidateServerCertificate;
 
             string StartDateString = WebUtility.HtmlEncode(startDate.ToString("yyyy-MM-dd"));
             string EndDateString = WebUtility.HtmlEncode(endDate.ToString("yyyy-MM-dd"));
@@ -328,7 +328,7 @@ namespace GallaLia
 
         public static List<DBSRecord> GetDBSAbsences(NetworkInfo networkInfo, DateTime absenceDate)
         {
-            ServicePointManager.ServerCertificateValidationCallback = new RemoteCertificateValidationCallback(AcceptAllCertifications);
+            ServicePointManager.ServerCertificateValidationCallback = ValidateServerCertificate;
 
             string absenceDateToPass = WebUtility.HtmlEncode(absenceDate.ToString("yyyy-MM-dd"));
 
@@ -351,7 +351,7 @@ namespace GallaLia
 
         public static List<DBSRecord> GetStayedSignedInDBS(NetworkInfo networkInfo, DateTime forDate)
         {
-            ServicePointManager.ServerCertificateValidationCallback = new RemoteCertificateValidationCallback(AcceptAllCertifications);
+            ServicePointManager.ServerCertificateValidationCallback = ValidateServerCertificate;
 
             string absenceDateToPass = WebUtility.HtmlEncode(forDate.ToString("yyyy-MM-dd"));
 
@@ -372,7 +372,7 @@ namespace GallaLia
 
         public static DateTime FirstVisitorDate(NetworkInfo networkInfo)
         {
-            ServicePointManager.ServerCertificateValidationCallback = new RemoteCertificateValidationCallback(AcceptAllCertifications);
+            ServicePointManager.ServerCertificateValidationCallback = ValidateServerCertificate;
 
             HttpWebRequest webRequest = (HttpWebRequest)HttpWebRequest.Create(networkInfo.baseUrl + "FirstVisitorDate");
             webRequest.Method = "GET";
@@ -392,7 +392,7 @@ namespace GallaLia
 
         public static List<FullVisitorDetails> GetFullVisitorList(NetworkInfo networkInfo, DateTime fromDate, DateTime toDate, bool withPictures)
         {
-            ServicePointManager.ServerCertificateValidationCallback = new RemoteCertificateValidationCallback(AcceptAllCertifications);
+            ServicePointManager.ServerCertificateValidationCallback = ValidateServerCertificate;
 
             string FromDate = WebUtility.HtmlEncode(fromDate.ToString("yyyy-MM-dd"));
             string ToDate = WebUtility.HtmlEncode(toDate.ToString("yyyy-MM-dd"));
@@ -414,7 +414,7 @@ namespace GallaLia
 
         public static Dictionary<string, string> UpdateVisitorComment(NetworkInfo networkInfo, VisitorComment vComment)
         {
-            ServicePointManager.ServerCertificateValidationCallback = new RemoteCertificateValidationCallback(AcceptAllCertifications);
+            ServicePointManager.ServerCertificateValidationCallback = ValidateServerCertificate;
 
             HttpWebRequest webRequest = (HttpWebRequest)HttpWebRequest.Create(networkInfo.baseUrl + "UpdateVisitorComment");
             webRequest.ContentType = "application/json";
@@ -457,7 +457,7 @@ namespace GallaLia
         /// <param name="IncludeSixthForm">Include the Sixth Form in the query</param>
         public static List<ExtendedPupil> GetPupilExtended(NetworkInfo networkInfo, DateTime fromDate, DateTime toDate, string pupIld, string activityType, bool IncludeLowerSchool, bool IncludeSixthForm)
         {
-            ServicePointManager.ServerCertificateValidationCallback = new RemoteCertificateValidationCallback(AcceptAllCertifications);
+            ServicePointManager.ServerCertificateValidationCallback = ValidateServerCertificate;
 
             string FromDate = WebUtility.HtmlEncode(fromDate.ToString("yyyy-MM-dd HH:mm:ss.fff", CultureInfo.InvariantCulture));
             string ToDate = WebUtility.HtmlEncode(toDate.ToString("yyyy-MM-dd HH:mm:ss.fff", CultureInfo.InvariantCulture));
@@ -479,7 +479,7 @@ namespace GallaLia
 
         public static Dictionary<string, string> AddMISRule(NetworkInfo networkInfo, MISRule rule)
         {
-            ServicePointManager.ServerCertificateValidationCallback = new RemoteCertificateValidationCallback(AcceptAllCertifications);
+            ServicePointManager.ServerCertificateValidationCallback = ValidateServerCertificate;
 
             HttpWebRequest webRequest = (HttpWebRequest)HttpWebRequest.Create(networkInfo.baseUrl + "AddMISRule");
             webRequest.ContentType = "application/json";
@@ -509,7 +509,7 @@ namespace GallaLia
 
         public static Dictionary<string, string> DeleteMISRule(NetworkInfo networkInfo, string ruleId)
         {
-            ServicePointManager.ServerCertificateValidationCallback = new RemoteCertificateValidationCallback(AcceptAllCertifications);
+            ServicePointManager.ServerCertificateValidationCallback = ValidateServerCertificate;
 
             HttpWebRequest webRequest = (HttpWebRequest)HttpWebRequest.Create(networkInfo.baseUrl + "DeleteMISRule/" + ruleId);
             webRequest.ContentType = "application/json";

@@ -22,7 +22,7 @@ namespace GallaLia
         /// </summary>
         public static List<DBSRecord> GetSignedInPersonnel(NetworkInfo networkInfo)
         {
-            ServicePointManager.ServerCertificateValidationCallback = AcceptAllCertifications;
+            ServicePointManager.ServerCertificateValidationCallback = ValidateServerCertificate;
             HttpWebRequest httpWebRequest = (HttpWebRequest)WebRequest.Create(networkInfo.baseUrl + "GetSignedInPersonnel");
             httpWebRequest.Method = "GET";
 
@@ -50,7 +50,7 @@ namespace GallaLia
         {
             string dateString = WebUtility.HtmlEncode(DateNeeded.Date.ToString("yyyy-MM-dd", CultureInfo.InvariantCulture));
 
-            ServicePointManager.ServerCertificateValidationCallback = AcceptAllCertifications;
+            ServicePointManager.ServerCertificateValidationCallback = ValidateServerCertificate;
             HttpWebRequest httpWebRequest = (HttpWebRequest)WebRequest.Create(networkInfo.baseUrl + "GetFaceDataByDate/" + dateString);
             httpWebRequest.Method = "GET";
 
@@ -80,7 +80,7 @@ namespace GallaLia
         /// </param>
         public static Dictionary<string, string> RemoveGroupMembersFromEvent(NetworkInfo networkInfo, int GroupID, string EventID)
         {
-            ServicePointManager.ServerCertificateValidationCallback = AcceptAllCertifications;
+            ServicePointManager.ServerCertificateValidationCallback = ValidateServerCertificate;
             HttpWebRequest httpWebRequest = (HttpWebRequest)WebRequest.Create(networkInfo.baseUrl + "RemoveGroupMembersFromEvent/" + GroupID.ToString() + "/" + EventID);
             httpWebRequest.ContentType = "application/json";
             httpWebRequest.Method = "DELETE";
@@ -134,7 +134,7 @@ namespace GallaLia
         /// </param>
         public static Dictionary<string, string> AddSystemError(NetworkInfo networkInfo, SystemError errorObject)
         {
-            ServicePointManager.ServerCertificateValidationCallback = AcceptAllCertifications;
+            ServicePointManager.ServerCertificateValidationCallback = ValidateServerCertificate;
             HttpWebRequest httpWebRequest = (HttpWebRequest)WebRequest.Create(networkInfo.baseUrl + "AddSystemError");
             httpWebRequest.ContentType = "application/json";
             httpWebRequest.Method = "POST";
@@ -224,7 +224,7 @@ namespace GallaLia
         {
             string dateString = WebUtility.HtmlEncode(DateToPurgeBefore.ToString("yyyy-MM-dd HH:mm:ss.fff", CultureInfo.InvariantCulture));
 
-            ServicePointManager.ServerCertificateValidationCallback = AcceptAllCertifications;
+            ServicePointManager.ServerCertificateValidationCallback = ValidateServerCertificate;
             HttpWebRequest httpWebRequest = (HttpWebRequest)WebRequest.Create(networkInfo.baseUrl + "PurgeSystemErrorsBefore/" + dateString);
             httpWebRequest.ContentType = "application/json";
             httpWebRequest.Method = "PUT";
@@ -260,7 +260,7 @@ namespace GallaLia
         /// </param>
         public static Dictionary<string, string> addClub(NetworkInfo networkInfo, Club Club)
         {
-            ServicePointManager.ServerCertificateValidationCallback = AcceptAllCertifications;
+            ServicePointManager.ServerCertificateValidationCallback = ValidateServerCertificate;
             HttpWebRequest httpWebRequest = (HttpWebRequest)WebRequest.Create(networkInfo.baseUrl + "addClub");
             httpWebRequest.ContentType = "application/json";
             httpWebRequest.Method = "POST";
@@ -331,7 +331,7 @@ namespace GallaLia
         /// </returns>
         public static Dictionary<string, string> DeleteClub(NetworkInfo networkInfo, string ClubId)
         {
-            ServicePointManager.ServerCertificateValidationCallback = AcceptAllCertifications;
+            ServicePointManager.ServerCertificateValidationCallback = ValidateServerCertificate;
             HttpWebRequest httpWebRequest = (HttpWebRequest)WebRequest.Create(networkInfo.baseUrl + "DeleteClub/" + ClubId);
             httpWebRequest.ContentType = "application/json";
             httpWebRequest.Method = "DELETE";
@@ -352,7 +352,7 @@ namespace GallaLia
         /// </summary>
         public static Dictionary<string, string> AddScheduledReport(NetworkInfo networkInfo, ScheduledReport Report)
         {
-            ServicePointManager.ServerCertificateValidationCallback = AcceptAllCertifications;
+            ServicePointManager.ServerCertificateValidationCallback = ValidateServerCertificate;
             HttpWebRequest httpWebRequest = (HttpWebRequest)WebRequest.Create(networkInfo.baseUrl + "AddScheduledReport");
             httpWebRequest.ContentType = "application/json";
             httpWebRequest.Method = "POST";
@@ -388,7 +388,7 @@ namespace GallaLia
         /// </returns>
         public static List<ScheduledReport> GetScheduledReports(NetworkInfo networkInfo)
         {
-            ServicePointManager.ServerCertificateValidationCallback = AcceptAllCertifications;
+            ServicePointManager.ServerCertificateValidationCallback = ValidateServerCertificate;
 
             HttpWebRequest httpWebRequest = (HttpWebRequest)WebRequest.Create(networkInfo.baseUrl + "GetScheduledReports");
             httpWebRequest.Method = "GET";
@@ -408,7 +408,7 @@ namespace GallaLia
 
         public static Dictionary<string, string> DeleteScheduledReport(NetworkInfo networkInfo, int Id)
         {
-            ServicePointManager.ServerCertificateValidationCallback = AcceptAllCertifications;
+            ServicePointManager.ServerCertificateValidationCallback = ValidateServerCertificate;
             HttpWebRequest httpWebRequest = (HttpWebRequest)WebRequest.Create(networkInfo.baseUrl + "DeleteScheduledReport/" + Id.ToString());
             httpWebRequest.ContentType = "application/json";
             httpWebRequest.Method = "DELETE";
@@ -437,7 +437,7 @@ namespace GallaLia
         /// </returns>
         public static Dictionary<string, string> AddReportHistory(NetworkInfo networkInfo, ReportHistory RptHist)
         {
-            ServicePointManager.ServerCertificateValidationCallback = AcceptAllCertifications;
+            ServicePointManager.ServerCertificateValidationCallback = ValidateServerCertificate;
             HttpWebRequest httpWebRequest = (HttpWebRequest)WebRequest.Create(networkInfo.baseUrl + "AddReportHistory");
             httpWebRequest.ContentType = "application/json";
             httpWebRequest.Method = "POST";
@@ -477,7 +477,7 @@ namespace GallaLia
         /// </returns>
         public static List<ReportHistory> GetHistoryByReportId(NetworkInfo networkInfo, string ReportID)
         {
-            ServicePointManager.ServerCertificateValidationCallback = AcceptAllCertifications;
+            ServicePointManager.ServerCertificateValidationCallback = ValidateServerCertificate;
 
             HttpWebRequest httpWebRequest = (HttpWebRequest)WebRequest.Create(networkInfo.baseUrl + "GetHistoryByReportId/" + ReportID);
             httpWebRequest.Method = "GET";
@@ -507,7 +507,7 @@ namespace GallaLia
         /// </returns>
         public static List<ReportHistory> GetHistoryByScheduledID(NetworkInfo networkInfo, int ScheduledID)
         {
-            ServicePointManager.ServerCertificateValidationCallback = AcceptAllCertifications;
+            ServicePointManager.ServerCertificateValidationCallback = ValidateServerCertificate;
             HttpWebRequest httpWebRequest = (HttpWebRequest)WebRequest.Create(networkInfo.baseUrl + "GetHistoryByScheduledID/" + ScheduledID.ToString());
             httpWebRequest.Method = "GET";
 
@@ -526,7 +526,7 @@ namespace GallaLia
 
         public static Dictionary<string, string> AddFavouriteReport(NetworkInfo networkInfo, string ReportID, string UserID)
         {
-            ServicePointManager.ServerCertificateValidationCallback = AcceptAllCertifications;
+            ServicePointManager.ServerCertificateValidationCallback = ValidateServerCertificate;
             HttpWebRequest httpWebRequest = (HttpWebRequest)WebRequest.Create(networkInfo.baseUrl + "AddFavouriteReport/" + ReportID + "/" + UserID);
             httpWebRequest.ContentType = "application/json";
             httpWebRequest.Method = "POST";
@@ -566,7 +566,7 @@ namespace GallaLia
         /// </returns>
         public static Dictionary<string, string> DeleteFavouriteReport(NetworkInfo networkInfo, string UserID, string ReportID)
         {
-            ServicePointManager.ServerCertificateValidationCallback = AcceptAllCertifications;
+            ServicePointManager.ServerCertificateValidationCallback = ValidateServerCertificate;
             HttpWebRequest httpWebRequest = (HttpWebRequest)WebRequest.Create(networkInfo.baseUrl + "DeleteFavouriteReport/" + UserID + "/" + ReportID);
             httpWebRequest.ContentType = "application/json";
             httpWebRequest.Method = "DELETE";
@@ -596,7 +596,7 @@ namespace GallaLia
         /// </returns>
         public static List<string> ListFavouriteReports(NetworkInfo networkInfo, string UserID)
         {
-            ServicePointManager.ServerCertificateValidationCallback = AcceptAllCertifications;
+            ServicePointManager.ServerCertificateValidationCallback = ValidateServerCertificate;
             HttpWebRequest httpWebRequest = (HttpWebRequest)WebRequest.Create(networkInfo.baseUrl + "ListFavouriteReports/" + UserID);
             httpWebRequest.Method = "GET";
 
@@ -626,7 +626,7 @@ namespace GallaLia
         /// </returns>
         public static Dictionary<string, string> AddNotification(NetworkInfo networkInfo, Notification Notification)
         {
-            ServicePointManager.ServerCertificateValidationCallback = AcceptAllCertifications;
+            ServicePointManager.ServerCertificateValidationCallback = ValidateServerCertificate;
             HttpWebRequest httpWebRequest = (HttpWebRequest)WebRequest.Create(networkInfo.baseUrl + "AddNotification");
             httpWebRequest.ContentType = "application/json";
             httpWebRequest.Method = "POST";
@@ -662,7 +662,7 @@ namespace GallaLia
         /// </returns>
         public static List<Notification> GetNotifications(NetworkInfo networkInfo)
         {
-            ServicePointManager.ServerCertificateValidationCallback = AcceptAllCertifications;
+            ServicePointManager.ServerCertificateValidationCallback = ValidateServerCertificate;
 
             HttpWebRequest httpWebRequest = (HttpWebRequest)WebRequest.Create(networkInfo.baseUrl + "GetNotifications");
             httpWebRequest.Method = "GET";
@@ -693,7 +693,7 @@ namespace GallaLia
         /// </returns>
         public static Dictionary<string, string> DeleteNotification(NetworkInfo networkInfo, string NotificationId)
         {
-            ServicePointManager.ServerCertificateValidationCallback = AcceptAllCertifications;
+            ServicePointManager.ServerCertificateValidationCallback = ValidateServerCertificate;
             HttpWebRequest httpWebRequest = (HttpWebRequest)WebRequest.Create(networkInfo.baseUrl + "DeleteNotification/" + NotificationId);
             httpWebRequest.ContentType = "application/json";
             httpWebRequest.Method = "DELETE";
@@ -722,7 +722,7 @@ namespace GallaLia
         /// </returns>
         public static Dictionary<string, string> AddNotificationHistory(NetworkInfo networkInfo, NotificationHistory NotHist)
         {
-            ServicePointManager.ServerCertificateValidationCallback = AcceptAllCertifications;
+            ServicePointManager.ServerCertificateValidationCallback = ValidateServerCertificate;
             HttpWebRequest httpWebRequest = (HttpWebRequest)WebRequest.Create(networkInfo.baseUrl + "AddNotificationHistory");
             httpWebRequest.ContentType = "application/json";
             httpWebRequest.Method = "POST";

@@ -45,7 +45,7 @@ namespace GallaLia
 			return value == null ? string.Empty : Uri.EscapeDataString(value);
 		}
 
-		private static bool AcceptAllCertifications(object sender, X509Certificate certification, X509Chain chain, SslPolicyErrors sslPolicyErrors)
+		private static bool ValidateServerCertificate(object sender, X509Certificate certification, X509Chain chain, SslPolicyErrors sslPolicyErrors)
 		{
 			// As in the SIMS Connect client: the server certificate is accepted only when the
 			// platform found no policy errors.
