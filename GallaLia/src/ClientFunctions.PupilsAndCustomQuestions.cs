@@ -33,7 +33,7 @@ namespace GallaLia
 			request.Headers.Add("PartnerId", networkInfo.partnerId);
 			request.Headers.Add("SecurityToken", networkInfo.securityToken);
 
-			request.Proxy = (IWebProxy)Helpers.ConfigureProxy(networkInfo);
+			request.Proxy = Helpers.ConfigureProxy(networkInfo);
 
 			using (StreamWriter streamWriter = new StreamWriter(request.GetRequestStream()))
 			{
@@ -69,7 +69,7 @@ namespace GallaLia
 			request.Headers.Add("PartnerId", networkInfo.partnerId);
 			request.Headers.Add("SecurityToken", networkInfo.securityToken);
 
-			request.Proxy = (IWebProxy)Helpers.ConfigureProxy(networkInfo);
+			request.Proxy = Helpers.ConfigureProxy(networkInfo);
 
 			using (StreamWriter streamWriter = new StreamWriter(request.GetRequestStream()))
 			{
@@ -95,7 +95,7 @@ namespace GallaLia
 			request.Headers.Add("PartnerId", networkInfo.partnerId);
 			request.Headers.Add("SecurityToken", networkInfo.securityToken);
 
-			request.Proxy = (IWebProxy)Helpers.ConfigureProxy(networkInfo);
+			request.Proxy = Helpers.ConfigureProxy(networkInfo);
 
 			var httpResponse = (HttpWebResponse)request.GetResponse();
 			using (var streamReader = new StreamReader(httpResponse.GetResponseStream()))
@@ -116,7 +116,7 @@ namespace GallaLia
 			request.Headers.Add("PartnerId", networkInfo.partnerId);
 			request.Headers.Add("SecurityToken", networkInfo.securityToken);
 
-			request.Proxy = (IWebProxy)Helpers.ConfigureProxy(networkInfo);
+			request.Proxy = Helpers.ConfigureProxy(networkInfo);
 
 			var httpResponse = (HttpWebResponse)request.GetResponse();
 			using (var streamReader = new StreamReader(httpResponse.GetResponseStream()))
@@ -137,7 +137,7 @@ namespace GallaLia
 			request.Headers.Add("PartnerId", networkInfo.partnerId);
 			request.Headers.Add("SecurityToken", networkInfo.securityToken);
 
-			request.Proxy = (IWebProxy)Helpers.ConfigureProxy(networkInfo);
+			request.Proxy = Helpers.ConfigureProxy(networkInfo);
 
 			var httpResponse = (HttpWebResponse)request.GetResponse();
 			using (var streamReader = new StreamReader(httpResponse.GetResponseStream()))
@@ -158,7 +158,7 @@ namespace GallaLia
 			request.Headers.Add("PartnerId", networkInfo.partnerId);
 			request.Headers.Add("SecurityToken", networkInfo.securityToken);
 
-			request.Proxy = (IWebProxy)Helpers.ConfigureProxy(networkInfo);
+			request.Proxy = Helpers.ConfigureProxy(networkInfo);
 
 			var httpResponse = (HttpWebResponse)request.GetResponse();
 			using (var streamReader = new StreamReader(httpResponse.GetResponseStream()))
@@ -179,7 +179,7 @@ namespace GallaLia
 			request.Headers.Add("PartnerId", networkInfo.partnerId);
 			request.Headers.Add("SecurityToken", networkInfo.securityToken);
 
-			request.Proxy = (IWebProxy)Helpers.ConfigureProxy(networkInfo);
+			request.Proxy = Helpers.ConfigureProxy(networkInfo);
 
 			var httpResponse = (HttpWebResponse)request.GetResponse();
 			using (var streamReader = new StreamReader(httpResponse.GetResponseStream()))
@@ -201,7 +201,7 @@ namespace GallaLia
 			request.Headers.Add("PartnerId", networkInfo.partnerId);
 			request.Headers.Add("SecurityToken", networkInfo.securityToken);
 
-			request.Proxy = (IWebProxy)Helpers.ConfigureProxy(networkInfo);
+			request.Proxy = Helpers.ConfigureProxy(networkInfo);
 
 			using (StreamWriter streamWriter = new StreamWriter(request.GetRequestStream()))
 			{
@@ -246,7 +246,7 @@ namespace GallaLia
 			request.Headers.Add("PartnerId", networkInfo.partnerId);
 			request.Headers.Add("SecurityToken", networkInfo.securityToken);
 
-			request.Proxy = (IWebProxy)Helpers.ConfigureProxy(networkInfo);
+			request.Proxy = Helpers.ConfigureProxy(networkInfo);
 
 			using (StreamWriter streamWriter = new StreamWriter(request.GetRequestStream()))
 			{
@@ -279,7 +279,7 @@ namespace GallaLia
 			request.Headers.Add("PartnerId", networkInfo.partnerId);
 			request.Headers.Add("SecurityToken", networkInfo.securityToken);
 
-			request.Proxy = (IWebProxy)Helpers.ConfigureProxy(networkInfo);
+			request.Proxy = Helpers.ConfigureProxy(networkInfo);
 
 			using (StreamWriter streamWriter = new StreamWriter(request.GetRequestStream()))
 			{
@@ -309,7 +309,7 @@ namespace GallaLia
 			request.Headers.Add("PartnerId", networkInfo.partnerId);
 			request.Headers.Add("SecurityToken", networkInfo.securityToken);
 
-			request.Proxy = (IWebProxy)Helpers.ConfigureProxy(networkInfo);
+			request.Proxy = Helpers.ConfigureProxy(networkInfo);
 
 			using (StreamWriter streamWriter = new StreamWriter(request.GetRequestStream()))
 			{
@@ -335,7 +335,7 @@ namespace GallaLia
 			request.Headers.Add("PartnerId", networkInfo.partnerId);
 			request.Headers.Add("SecurityToken", networkInfo.securityToken);
 
-			request.Proxy = (IWebProxy)Helpers.ConfigureProxy(networkInfo);
+			request.Proxy = Helpers.ConfigureProxy(networkInfo);
 
 			using (StreamWriter streamWriter = new StreamWriter(request.GetRequestStream()))
 			{
@@ -368,7 +368,7 @@ namespace GallaLia
 			request.Headers.Add("PartnerId", networkInfo.partnerId);
 			request.Headers.Add("SecurityToken", networkInfo.securityToken);
 
-			request.Proxy = (IWebProxy)Helpers.ConfigureProxy(networkInfo);
+			request.Proxy = Helpers.ConfigureProxy(networkInfo);
 
 			using (StreamWriter streamWriter = new StreamWriter(request.GetRequestStream()))
 			{
@@ -398,7 +398,7 @@ namespace GallaLia
 			request.Headers.Add("PartnerId", networkInfo.partnerId);
 			request.Headers.Add("SecurityToken", networkInfo.securityToken);
 
-			request.Proxy = (IWebProxy)Helpers.ConfigureProxy(networkInfo);
+			request.Proxy = Helpers.ConfigureProxy(networkInfo);
 
 			using (StreamWriter streamWriter = new StreamWriter(request.GetRequestStream()))
 			{
@@ -429,7 +429,7 @@ namespace GallaLia
 			request.Headers.Add("PartnerId", networkInfo.partnerId);
 			request.Headers.Add("SecurityToken", networkInfo.securityToken);
 
-			request.Proxy = (IWebProxy)Helpers.ConfigureProxy(networkInfo);
+			request.Proxy = Helpers.ConfigureProxy(networkInfo);
 
 			var httpResponse = (HttpWebResponse)request.GetResponse();
 			using (var streamReader = new StreamReader(httpResponse.GetResponseStream()))
@@ -450,7 +450,7 @@ namespace GallaLia
 			request.Headers.Add("PartnerId", networkInfo.partnerId);
 			request.Headers.Add("SecurityToken", networkInfo.securityToken);
 
-			request.Proxy = (IWebProxy)Helpers.ConfigureProxy(networkInfo);
+			request.Proxy = Helpers.ConfigureProxy(networkInfo);
 
 			var httpResponse = (HttpWebResponse)request.GetResponse();
 			using (var streamReader = new StreamReader(httpResponse.GetResponseStream()))
@@ -491,7 +491,7 @@ namespace GallaLia
 			request.Headers.Add("PartnerId", networkInfo.partnerId);
 			request.Headers.Add("SecurityToken", networkInfo.securityToken);
 
-			request.Proxy = (IWebProxy)Helpers.ConfigureProxy(networkInfo);
+			request.Proxy = Helpers.ConfigureProxy(networkInfo);
 
 			var httpResponse = (HttpWebResponse)request.GetResponse();
 			using (var streamReader = new StreamReader(httpResponse.GetResponseStream()))
@@ -514,7 +514,7 @@ namespace GallaLia
 			request.Headers.Add("PartnerId", networkInfo.partnerId);
 			request.Headers.Add("SecurityToken", networkInfo.securityToken);
 
-			request.Proxy = (IWebProxy)Helpers.ConfigureProxy(networkInfo);
+			request.Proxy = Helpers.ConfigureProxy(networkInfo);
 
 			using (StreamWriter streamWriter = new StreamWriter(request.GetRequestStream()))
 			{
@@ -545,7 +545,7 @@ namespace GallaLia
 			request.Headers.Add("PartnerId", networkInfo.partnerId);
 			request.Headers.Add("SecurityToken", networkInfo.securityToken);
 
-			request.Proxy = (IWebProxy)Helpers.ConfigureProxy(networkInfo);
+			request.Proxy = Helpers.ConfigureProxy(networkInfo);
 
 			var httpResponse = (HttpWebResponse)request.GetResponse();
 			using (var streamReader = new StreamReader(httpResponse.GetResponseStream()))
