@@ -53,13 +53,13 @@ namespace GallaLia
         {
             // The date is formatted to millisecond precision; for example 2nd March 2020 at
             // 14:05:09.123 becomes "2020-03-02 14:05:09.123" in the path.
-            string DAte1 = WebUtility.HtmlEncode(startDate.ToString("yyyy-MM-dd HH:mm:ss.fff"));
-            string DAte2 = WebUtility.HtmlEncode(endDate.ToString("yyyy-MM-dd HH:mm:ss.fff"));
+            string startString = WebUtility.HtmlEncode(startDate.ToString("yyyy-MM-dd HH:mm:ss.fff"));
+            string endString = WebUtility.HtmlEncode(endDate.ToString("yyyy-MM-dd HH:mm:ss.fff"));
             // Each flag becomes "True" or "False" in the path, in the order the server route
             // expects, so arguments must not be reordered.
-            string dates = $"GetAllDbsEvents/{DAte1}/{DAte2}/{includeStaff}/{includeNonStaff}/{includeImage}/{central}";
-            HttpWebRequest response = Helpers.CreateWebRequest(networkInfo, "GET", dates, true);
-            return Helpers.GetResult<List<DBSEvent>>(response);
+            string urlPath = $"GetAllDbsEvents/{startString}/{endString}/{includeStaff}/{includeNonStaff}/{includeImage}/{central}";
+            HttpWebRequest request = Helpers.CreateWebRequest(networkInfo, "GET", urlPath, true);
+            return Helpers.GetResult<List<DBSEvent>>(request);
         }
 
         /// <summary>
@@ -68,38 +68,38 @@ namespace GallaLia
         /// </summary>
         public static async Task<List<DBSEvent>> GetAllDbsEventsAsync(NetworkInfo networkInfo, DateTime startDate, DateTime endDate, bool includeStaff, bool includeNonStaff, bool includeImage, bool central)
         {
-            string DAte1 = WebUtility.HtmlEncode(startDate.ToString("yyyy-MM-dd HH:mm:ss.fff"));
-            string DAte2 = WebUtility.HtmlEncode(endDate.ToString("yyyy-MM-dd HH:mm:ss.fff"));
-            string dates = $"GetAllDbsEvents/{DAte1}/{DAte2}/{includeStaff}/{includeNonStaff}/{includeImage}/{central}";
-            HttpWebRequest response = Helpers.CreateWebRequest(networkInfo, "GET", dates, true);
-            return await Helpers.GetResultAsync<List<DBSEvent>>(response);
+            string startString = WebUtility.HtmlEncode(startDate.ToString("yyyy-MM-dd HH:mm:ss.fff"));
+            string endString = WebUtility.HtmlEncode(endDate.ToString("yyyy-MM-dd HH:mm:ss.fff"));
+            string urlPath = $"GetAllDbsEvents/{startString}/{endString}/{includeStaff}/{includeNonStaff}/{includeImage}/{central}";
+            HttpWebRequest request = Helpers.CreateWebRequest(networkInfo, "GET", urlPath, true);
+            return await Helpers.GetResultAsync<List<DBSEvent>>(request);
         }
 
         public static async Task<List<DBSEvent>> GetDbsEvents(NetworkInfo networkInfo, DateTime startDate, DateTime endDate, string dbsId)
         {
             // Unlike GetAllDbsEvents, this route takes seconds precision only, so milliseconds are
             // dropped and the range ends on a whole second.
-            string DAte1 = WebUtility.HtmlEncode(startDate.ToString("yyyy-MM-dd HH:mm:ss"));
-            string DAte2 = WebUtility.HtmlEncode(endDate.ToString("yyyy-MM-dd HH:mm:ss"));
+            string startString = WebUtility.HtmlEncode(startDate.ToString("yyyy-MM-dd HH:mm:ss"));
+            string endString = WebUtility.HtmlEncode(endDate.ToString("yyyy-MM-dd HH:mm:ss"));
             // The record id comes before the dates here, which is the reverse of the
             // GetAllDbsEvents layout.
-            string dates = $"GetDBSEvents/{dbsId}/{DAte1}/{DAte2}";
-            HttpWebRequest response = Helpers.CreateWebRequest(networkInfo, "GET", dates, true);
-            return await Helpers.RunWebRequestAsync<List<DBSEvent>>(response);
+            string urlPath = $"GetDBSEvents/{dbsId}/{startString}/{endString}";
+            HttpWebRequest request = Helpers.CreateWebRequest(networkInfo, "GET", urlPath, true);
+            return await Helpers.RunWebRequestAsync<List<DBSEvent>>(request);
         }
 
         //MIS
 
         public static string GetSimsConnectorVersionNumber(NetworkInfo networkInfo)
         {
-            HttpWebRequest response = Helpers.CreateWebRequest(networkInfo, "GET", $"MIS/GetSimsConnectorVersionNumber", true);
-            return Helpers.RunWebRequest<string>(response);
+            HttpWebRequest request = Helpers.CreateWebRequest(networkInfo, "GET", $"MIS/GetSimsConnectorVersionNumber", true);
+            return Helpers.RunWebRequest<string>(request);
         }
 
         public static bool UpdateVisitorFeedbackDetails(NetworkInfo networkInfo, BasicVisitorDetails visitor)
         {
-            HttpWebRequest response = Helpers.WriteToWebRequest(Helpers.CreateWebRequest(networkInfo, "PUT", $"Visitors/UpdateVisitorFeedbackDetails", true), visitor);
-            return Helpers.GetResult<bool>(response);
+            HttpWebRequest request = Helpers.WriteToWebRequest(Helpers.CreateWebRequest(networkInfo, "PUT", $"Visitors/UpdateVisitorFeedbackDetails", true), visitor);
+            return Helpers.GetResult<bool>(request);
         }
 
         // DoorAccess

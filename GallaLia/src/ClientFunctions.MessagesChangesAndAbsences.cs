@@ -77,10 +77,10 @@ namespace GallaLia
                 // it above is what ends the JSON body first.
                 using (var streamReader = new StreamReader(httpWebRequest.GetResponse().GetResponseStream()))
                 {
-                    string responseStreamReader = streamReader.ReadToEnd();
+                    string responseText = streamReader.ReadToEnd();
                     // The server replies with a flat string map; per the summary a "success" entry
                     // holds the outcome as text, so callers compare strings, not a bool.
-                    var responseObject = JsonConvert.DeserializeObject<Dictionary<string, string>>(responseStreamReader);
+                    var responseObject = JsonConvert.DeserializeObject<Dictionary<string, string>>(responseText);
                     return responseObject;
                 }
             }
@@ -111,8 +111,8 @@ namespace GallaLia
 
             using (var streamReader = new StreamReader(httpWebRequest.GetResponse().GetResponseStream()))
             {
-                string responseStreamReader = streamReader.ReadToEnd();
-                var responseObject = JsonConvert.DeserializeObject<List<UserSettings>>(responseStreamReader);
+                string responseText = streamReader.ReadToEnd();
+                var responseObject = JsonConvert.DeserializeObject<List<UserSettings>>(responseText);
 
                 return responseObject;
             }
@@ -148,8 +148,8 @@ namespace GallaLia
 
                 using (var streamReader = new StreamReader(httpWebRequest.GetResponse().GetResponseStream()))
                 {
-                    var responseStreamReader = streamReader.ReadToEnd();
-                    var responseObject = JsonConvert.DeserializeObject<Dictionary<string, string>>(responseStreamReader);
+                    var responseText = streamReader.ReadToEnd();
+                    var responseObject = JsonConvert.DeserializeObject<Dictionary<string, string>>(responseText);
 
                     return responseObject;
                 }
@@ -170,12 +170,12 @@ namespace GallaLia
             // so 1 March 2024 becomes "2024-03-01 00:00:00" whatever the machine's culture; the
             // space and colons go into the URL as they stand because HtmlEncode only rewrites HTML
             // characters such as & < > and quotes, not URL-reserved ones.
-            var _date1 = WebUtility.HtmlEncode(startdate.ToString("yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture));
-            var _date2 = WebUtility.HtmlEncode(enddate.ToString("yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture));
+            var startString = WebUtility.HtmlEncode(startdate.ToString("yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture));
+            var endString = WebUtility.HtmlEncode(enddate.ToString("yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture));
 
             var httpWebRequest =
                 (HttpWebRequest)
-                    WebRequest.Create(networkInfo.baseUrl + "GetInViewMessages/" + _date1 + "/" + _date2);
+                    WebRequest.Create(networkInfo.baseUrl + "GetInViewMessages/" + startString + "/" + endString);
             
             httpWebRequest.ContentType = "application/json";
             httpWebRequest.Method = "GET";
@@ -188,8 +188,8 @@ namespace GallaLia
             
             using (var streamReader = new StreamReader(httpWebRequest.GetResponse().GetResponseStream()))
             {
-                var responseStreamReader = streamReader.ReadToEnd();
-                var responseObject = JsonConvert.DeserializeObject<List<InViewMessage>>(responseStreamReader);
+                var responseText = streamReader.ReadToEnd();
+                var responseObject = JsonConvert.DeserializeObject<List<InViewMessage>>(responseText);
 
                 return responseObject;
             }
@@ -220,9 +220,9 @@ namespace GallaLia
 
             using (var streamReader = new StreamReader(httpWebRequest.GetResponse().GetResponseStream()))
             {
-                var responseStreamReader = streamReader.ReadToEnd();
+                var responseText = streamReader.ReadToEnd();
                 var responseObject =
-                    JsonConvert.DeserializeObject<List<ClassMarkSessionMark>>(responseStreamReader);
+                    JsonConvert.DeserializeObject<List<ClassMarkSessionMark>>(responseText);
 
                 return responseObject;
             }
@@ -256,10 +256,10 @@ namespace GallaLia
 
                 using (var streamReader = new StreamReader(httpWebRequest.GetResponse().GetResponseStream()))
                 {
-                    var responseStreamReader = streamReader.ReadToEnd();
+                    var responseText = streamReader.ReadToEnd();
                     // The reply is a bare JSON true or false; any other body makes
                     // DeserializeObject throw instead of returning false.
-                    var responseObject = JsonConvert.DeserializeObject<bool>(responseStreamReader);
+                    var responseObject = JsonConvert.DeserializeObject<bool>(responseText);
 
                     return responseObject;
                 }
@@ -289,8 +289,8 @@ namespace GallaLia
 
             using (var streamReader = new StreamReader(httpWebRequest.GetResponse().GetResponseStream()))
             {
-                var responseStreamReader = streamReader.ReadToEnd();
-                var responseObject = JsonConvert.DeserializeObject<List<FormAttendance>>(responseStreamReader);
+                var responseText = streamReader.ReadToEnd();
+                var responseObject = JsonConvert.DeserializeObject<List<FormAttendance>>(responseText);
 
                 return responseObject;
             }
@@ -430,8 +430,8 @@ namespace GallaLia
 
                 using (var streamReader = new StreamReader(httpWebRequest.GetResponse().GetResponseStream()))
                 {
-                    var responseStreamReader = streamReader.ReadToEnd();
-                    var responseObject = JsonConvert.DeserializeObject<Dictionary<string, string>>(responseStreamReader);
+                    var responseText = streamReader.ReadToEnd();
+                    var responseObject = JsonConvert.DeserializeObject<Dictionary<string, string>>(responseText);
                     return responseObject;
                 }
             }
@@ -517,8 +517,8 @@ namespace GallaLia
 
                 using (var streamReader = new StreamReader(httpWebRequest.GetResponse().GetResponseStream()))
                 {
-                    var responseStreamReader = streamReader.ReadToEnd();
-                    var responseObject = JsonConvert.DeserializeObject<Dictionary<string, string>>(responseStreamReader);
+                    var responseText = streamReader.ReadToEnd();
+                    var responseObject = JsonConvert.DeserializeObject<Dictionary<string, string>>(responseText);
                     return responseObject;
                 }
             }
@@ -607,8 +607,8 @@ namespace GallaLia
 
                 using (var streamReader = new StreamReader(httpWebRequest.GetResponse().GetResponseStream()))
                 {
-                    var responseStreamReader = streamReader.ReadToEnd();
-                    var responseObject = JsonConvert.DeserializeObject<Dictionary<string, string>>(responseStreamReader);
+                    var responseText = streamReader.ReadToEnd();
+                    var responseObject = JsonConvert.DeserializeObject<Dictionary<string, string>>(responseText);
                     return responseObject;
                 }
             }
@@ -692,8 +692,8 @@ namespace GallaLia
 
                 using (var streamReader = new StreamReader(httpWebRequest.GetResponse().GetResponseStream()))
                 {
-                    var responseStreamReader = streamReader.ReadToEnd();
-                    var responseObject = JsonConvert.DeserializeObject<Dictionary<string, string>>(responseStreamReader);
+                    var responseText = streamReader.ReadToEnd();
+                    var responseObject = JsonConvert.DeserializeObject<Dictionary<string, string>>(responseText);
                     return responseObject;
                 }
             }

@@ -10,9 +10,9 @@ namespace GallaLia
         {
             // WriteToWebRequest fills the body of the same request object, so it must run before
             // RunWebRequest sends it.
-            var response = Helpers.CreateWebRequest(networkInfo, "PUT", $"AddCoreInstruction", true);
-            Helpers.WriteToWebRequest(response, coreInstruction);
-            return Helpers.RunWebRequest<Dictionary<string, string>>(response);
+            var request = Helpers.CreateWebRequest(networkInfo, "PUT", $"AddCoreInstruction", true);
+            Helpers.WriteToWebRequest(request, coreInstruction);
+            return Helpers.RunWebRequest<Dictionary<string, string>>(request);
         }
 
         public static IEnumerable<CoreInstruction> GetCoreInstructions(NetworkInfo networkInfo, Guid coreId)

@@ -177,8 +177,8 @@ namespace GallaLia
 
 		internal static HttpWebRequest WriteToWebRequest(HttpWebRequest httpWebRequest, object value)
 		{
-			var utf8EncodingRebadged = new UTF8Encoding();
-			byte[] data = utf8EncodingRebadged.GetBytes(JsonConvert.SerializeObject(value));
+			var utf8Encoding = new UTF8Encoding();
+			byte[] data = utf8Encoding.GetBytes(JsonConvert.SerializeObject(value));
 			httpWebRequest.ContentLength = data.Length;
 			httpWebRequest.Expect = _appJson;
 
@@ -194,8 +194,8 @@ namespace GallaLia
 
 		internal async static Task<HttpWebRequest> WriteToWebRequestAsync(HttpWebRequest httpWebRequest, object value)
 		{
-			var utf8EncodingRebadged = new UTF8Encoding();
-			byte[] data = utf8EncodingRebadged.GetBytes(JsonConvert.SerializeObject(value));
+			var utf8Encoding = new UTF8Encoding();
+			byte[] data = utf8Encoding.GetBytes(JsonConvert.SerializeObject(value));
 			httpWebRequest.ContentLength = data.Length;
 			httpWebRequest.Expect = _appJson;
 

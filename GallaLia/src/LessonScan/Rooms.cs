@@ -11,21 +11,21 @@ namespace GallaLia.LessonScan
         {
             // The query string is built up piece by piece; with no filters the request becomes
             // "LessonScan/Rooms?", and each filter leaves a trailing "&".
-            var httpWebRequest = "LessonScan/Rooms?";
+            var urlPath = "LessonScan/Rooms?";
 
             if (roomId.HasValue)
             {
-                httpWebRequest += $"RoomId={roomId}&";
+                urlPath += $"RoomId={roomId}&";
             }
 
             if (recordEnabled.HasValue)
             {
                 // The parameter is named RoomEnabled even though the argument is recordEnabled;
                 // the bool is sent as "True" or "False".
-                httpWebRequest += $"RoomEnabled={recordEnabled}&";
+                urlPath += $"RoomEnabled={recordEnabled}&";
             }
 
-            return await Helpers.GetResultAsync<List<Room>>(Helpers.CreateWebRequest(networkInfo, "GET", httpWebRequest, true));
+            return await Helpers.GetResultAsync<List<Room>>(Helpers.CreateWebRequest(networkInfo, "GET", urlPath, true));
         }
 
         public static async Task<Dictionary<string, string>> SaveLessonScanRooms(NetworkInfo networkInfo, List<Room> rooms)

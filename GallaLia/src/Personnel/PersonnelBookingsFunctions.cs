@@ -14,8 +14,8 @@ namespace GallaLia.Personnel
         /// </summary>
         public static List<PersonnelBookings> GetPersonnelPrebooks(NetworkInfo networkInfo, string linkId, DateTime dateFrom, DateTime dateTo)
         {
-            var HttpWebRequest = Helpers.CreateWebRequest(networkInfo, "GET", @"Personnel/Prebook/" + linkId + "/" + global::System.Net.WebUtility.HtmlEncode(dateFrom.ToString("yyyy-MM-dd HH:mm:ss")) + "/" + global::System.Net.WebUtility.HtmlEncode(dateTo.ToString("yyyy-MM-dd HH:mm:ss")), true);
-            return Helpers.GetResult<List<PersonnelBookings>>(HttpWebRequest);
+            var request = Helpers.CreateWebRequest(networkInfo, "GET", @"Personnel/Prebook/" + linkId + "/" + global::System.Net.WebUtility.HtmlEncode(dateFrom.ToString("yyyy-MM-dd HH:mm:ss")) + "/" + global::System.Net.WebUtility.HtmlEncode(dateTo.ToString("yyyy-MM-dd HH:mm:ss")), true);
+            return Helpers.GetResult<List<PersonnelBookings>>(request);
         }
 
         public static Dictionary<string, string> DeletePersonnelPrebook(NetworkInfo networkInfo, Guid id)

@@ -14,10 +14,10 @@ namespace GallaLia.QuestionAnswer
         /// </summary>
         public static async Task<Dictionary<string, string>> UpdateQuestionIndex(NetworkInfo networkInfo, Dictionary<int, int> questionsToUpdate)
         {
-            var HttpWebRequest = Helpers.CreateWebRequest(networkInfo, "PUT", @"UpdateQuestionIndex", true);
-            Helpers.WriteToWebRequest(HttpWebRequest, questionsToUpdate);
+            var request = Helpers.CreateWebRequest(networkInfo, "PUT", @"UpdateQuestionIndex", true);
+            Helpers.WriteToWebRequest(request, questionsToUpdate);
 
-            return await Helpers.GetResultAsync<Dictionary<string, string>>(HttpWebRequest);
+            return await Helpers.GetResultAsync<Dictionary<string, string>>(request);
         }
     }
 }

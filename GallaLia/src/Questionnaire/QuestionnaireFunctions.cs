@@ -23,10 +23,10 @@ namespace GallaLia.Questionnaire
             // The trailing true is passed on every call in this group except the company-member
             // ones further down, so those build their request with the helper's default for that
             // flag.
-            var HttpWebRequest = Helpers.CreateWebRequest(networkInfo, "PUT", @"AddQuestionnaireTemplate", true);
-            Helpers.WriteToWebRequest(HttpWebRequest, questionnaireTemplate);
+            var request = Helpers.CreateWebRequest(networkInfo, "PUT", @"AddQuestionnaireTemplate", true);
+            Helpers.WriteToWebRequest(request, questionnaireTemplate);
 
-            return Helpers.GetResult<Dictionary<string, string>>(HttpWebRequest);
+            return Helpers.GetResult<Dictionary<string, string>>(request);
         }
 
         /// <summary>
@@ -35,8 +35,8 @@ namespace GallaLia.Questionnaire
         /// </summary>
         public static List<QuestionnaireTemplate> GetQuestionnaireTemplates(NetworkInfo networkInfo, string id)
         {
-            var HttpWebRequest = Helpers.CreateWebRequest(networkInfo, "GET", @"GetQuestionnaireTemplates/" + id, true);
-            return Helpers.GetResult<List<QuestionnaireTemplate>>(HttpWebRequest);
+            var request = Helpers.CreateWebRequest(networkInfo, "GET", @"GetQuestionnaireTemplates/" + id, true);
+            return Helpers.GetResult<List<QuestionnaireTemplate>>(request);
         }
 
         /// <summary>
@@ -55,14 +55,14 @@ namespace GallaLia.Questionnaire
         /// </summary>
         public static async Task<bool> CheckForOutstandingQuestionnairesAgainstPersonnel(NetworkInfo networkInfo, string dbsId)
         {
-            var HttpWebRequest = Helpers.CreateWebRequest(networkInfo, "GET", @"CheckForOutstandingQuestionnairesAgainstPersonnel/" + dbsId, true);
-            return await Helpers.GetResultAsync<bool>(HttpWebRequest);
+            var request = Helpers.CreateWebRequest(networkInfo, "GET", @"CheckForOutstandingQuestionnairesAgainstPersonnel/" + dbsId, true);
+            return await Helpers.GetResultAsync<bool>(request);
         }
 
         public static async Task<bool> CheckForOutstandingQuestionnaireAgainstCompany(NetworkInfo networkInfo, string companyId)
         {
-            var HttpWebRequest = Helpers.CreateWebRequest(networkInfo, "GET", @"CheckForOutstandingQuestionnaireAgainstCompany/" + companyId, true);
-            return await Helpers.GetResultAsync<bool>(HttpWebRequest);
+            var request = Helpers.CreateWebRequest(networkInfo, "GET", @"CheckForOutstandingQuestionnaireAgainstCompany/" + companyId, true);
+            return await Helpers.GetResultAsync<bool>(request);
         }
 
         /// <summary>
@@ -71,28 +71,28 @@ namespace GallaLia.Questionnaire
         /// </summary>
         public static Dictionary<string, string> AddQuestionnaire(NetworkInfo networkInfo, Questionnaire questionnaire)
         {
-            var HttpWebRequest = Helpers.CreateWebRequest(networkInfo, "PUT", @"AddQuestionnaire", true);
-            Helpers.WriteToWebRequest(HttpWebRequest, questionnaire);
+            var request = Helpers.CreateWebRequest(networkInfo, "PUT", @"AddQuestionnaire", true);
+            Helpers.WriteToWebRequest(request, questionnaire);
 
-            return Helpers.GetResult<Dictionary<string, string>>(HttpWebRequest);
+            return Helpers.GetResult<Dictionary<string, string>>(request);
         }
 
         public static List<Survey> GetAvailableSurveys(NetworkInfo networkInfo)
         {
-            var HttpWebRequest = Helpers.CreateWebRequest(networkInfo, "GET", @"GetAvailableSurveys", true);
-            return Helpers.GetResult<List<Survey>>(HttpWebRequest);
+            var request = Helpers.CreateWebRequest(networkInfo, "GET", @"GetAvailableSurveys", true);
+            return Helpers.GetResult<List<Survey>>(request);
         }
 
         public static List<Questionnaire> GetQuestionnaires(NetworkInfo networkInfo, string id)
         {
-            var HttpWebRequest = Helpers.CreateWebRequest(networkInfo, "GET", @"GetQuestionnaires/" + id, true);
-            return Helpers.GetResult<List<Questionnaire>>(HttpWebRequest);
+            var request = Helpers.CreateWebRequest(networkInfo, "GET", @"GetQuestionnaires/" + id, true);
+            return Helpers.GetResult<List<Questionnaire>>(request);
         }
 
         public static List<Questionnaire> GetUnauthorisedQuestionnaires(NetworkInfo networkInfo)
         {
-            var HttpWebRequest = Helpers.CreateWebRequest(networkInfo, "GET", @"GetUnauthorisedQuestionnaires", true);
-            return Helpers.GetResult<List<Questionnaire>>(HttpWebRequest);
+            var request = Helpers.CreateWebRequest(networkInfo, "GET", @"GetUnauthorisedQuestionnaires", true);
+            return Helpers.GetResult<List<Questionnaire>>(request);
         }
 
         /// <summary>
@@ -101,8 +101,8 @@ namespace GallaLia.Questionnaire
         /// </summary>
         public static Dictionary<string, string> GetQuestionnaireFiles(NetworkInfo networkInfo, Guid id)
         {
-            var HttpWebRequest = Helpers.CreateWebRequest(networkInfo, "GET", $"GetQuestionnaireFiles/{id}", true);
-            return Helpers.GetResult<Dictionary<string, string>>(HttpWebRequest);
+            var request = Helpers.CreateWebRequest(networkInfo, "GET", $"GetQuestionnaireFiles/{id}", true);
+            return Helpers.GetResult<Dictionary<string, string>>(request);
         }
 
         public static Dictionary<string, string> DeleteQuestionnaire(NetworkInfo networkInfo, Guid id)
@@ -122,16 +122,16 @@ namespace GallaLia.Questionnaire
 
         public static Dictionary<string, string> AddRegistrationQuestionnaire(NetworkInfo networkInfo, RegistrationQuestionnaire registrationQuestionnaire)
         {
-            var HttpWebRequest = Helpers.CreateWebRequest(networkInfo, "PUT", @"AddRegistrationQuestionnaire", true);
-            Helpers.WriteToWebRequest(HttpWebRequest, registrationQuestionnaire);
+            var request = Helpers.CreateWebRequest(networkInfo, "PUT", @"AddRegistrationQuestionnaire", true);
+            Helpers.WriteToWebRequest(request, registrationQuestionnaire);
 
-            return Helpers.GetResult<Dictionary<string, string>>(HttpWebRequest);
+            return Helpers.GetResult<Dictionary<string, string>>(request);
         }
 
         public static List<RegistrationQuestionnaire> GetRegistrationQuestionnaires(NetworkInfo networkInfo, string id)
         {
-            var HttpWebRequest = Helpers.CreateWebRequest(networkInfo, "GET", @"GetRegistrationQuestionnaires/" + id, true);
-            return Helpers.GetResult<List<RegistrationQuestionnaire>>(HttpWebRequest);
+            var request = Helpers.CreateWebRequest(networkInfo, "GET", @"GetRegistrationQuestionnaires/" + id, true);
+            return Helpers.GetResult<List<RegistrationQuestionnaire>>(request);
         }
 
         public static Dictionary<string, string> DeleteRegistrationQuestionnaire(NetworkInfo networkInfo, Guid id)
@@ -232,14 +232,14 @@ namespace GallaLia.Questionnaire
         /// </summary>
         public static List<QuestionnaireTemplate> GetQuestionnaireTemplates(NetworkInfo networkInfo)
         {
-            var HttpWebRequest = Helpers.CreateWebRequest(networkInfo, "GET", @"GetQuestionnaireTemplates");
-            return Helpers.GetResult<List<QuestionnaireTemplate>>(HttpWebRequest);
+            var request = Helpers.CreateWebRequest(networkInfo, "GET", @"GetQuestionnaireTemplates");
+            return Helpers.GetResult<List<QuestionnaireTemplate>>(request);
         }
 
         public static List<Questionnaire> GetQuestionnaires(NetworkInfo networkInfo)
         {
-            var HttpWebRequest = Helpers.CreateWebRequest(networkInfo, "GET", @"GetQuestionnaires");
-            return Helpers.GetResult<List<Questionnaire>>(HttpWebRequest);
+            var request = Helpers.CreateWebRequest(networkInfo, "GET", @"GetQuestionnaires");
+            return Helpers.GetResult<List<Questionnaire>>(request);
         }
     }
 }

@@ -6,9 +6,9 @@ namespace GallaLia.Visitors
     {
         public static Dictionary<string, string> ValidateNhsCovidPass(NetworkInfo networkInfo, string covidPass)
         {
-            var httpWbRequest = Helpers.CreateWebRequest(networkInfo, "POST", "Visitors/ValidateNhsCovidPass", true);
-            Helpers.WriteToWebRequest(httpWbRequest, covidPass);
-            return Helpers.RunWebRequest<Dictionary<string, string>>(httpWbRequest);
+            var httpWebRequest = Helpers.CreateWebRequest(networkInfo, "POST", "Visitors/ValidateNhsCovidPass", true);
+            Helpers.WriteToWebRequest(httpWebRequest, covidPass);
+            return Helpers.RunWebRequest<Dictionary<string, string>>(httpWebRequest);
         }
 
         public static Dictionary<string, string> SendPrebookCovidApprovalNotification(NetworkInfo networkInfo, string id)
