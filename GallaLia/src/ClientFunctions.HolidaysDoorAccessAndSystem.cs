@@ -176,27 +176,23 @@ namespace GallaLia
 
         public static string SystemRefreshBackupCompleted(NetworkInfo networkInfo, string refreshId)
         {
-            string BackedUpData = Helpers.RunWebRequest<string>(Helpers.CreateWebRequest(networkInfo, "POST", $"SystemRefreshBackupCompleted/{refreshId}", true));
-            return BackedUpData;
+            return Helpers.RunWebRequest<string>(Helpers.CreateWebRequest(networkInfo, "POST", $"SystemRefreshBackupCompleted/{refreshId}", true));
         }
 
         public static string GetColLength(NetworkInfo networkInfo, string tblName, string colName)
         {
-            string colLength = Helpers.RunWebRequest<string>(Helpers.CreateWebRequest(networkInfo, "GET", $"GetColLength/{tblName}/{colName}", true));
-            return colLength;
+            return Helpers.RunWebRequest<string>(Helpers.CreateWebRequest(networkInfo, "GET", $"GetColLength/{tblName}/{colName}", true));
         }
 
         public static async Task<bool> UpdateEvacAssistForDBSRecord(NetworkInfo networkInfo, string DBSID, bool EvacAssistance)
         {
             // The bool is sent as "True" or "False" inside the route.
-            bool success = await Helpers.GetResultAsync<bool>(Helpers.CreateWebRequest(networkInfo, "PUT", $"UpdateEvacAssistForDBSRecord/{DBSID}/{EvacAssistance}", true));
-            return success;
+            return await Helpers.GetResultAsync<bool>(Helpers.CreateWebRequest(networkInfo, "PUT", $"UpdateEvacAssistForDBSRecord/{DBSID}/{EvacAssistance}", true));
         }
 
         public static bool ExportBitmapToFilePath(NetworkInfo networkInfo, BitmapExport bitmapToExport)
         {
-            bool successfulProcess = Helpers.RunWebRequest<bool>(Helpers.WriteToWebRequest(Helpers.CreateWebRequest(networkInfo, "POST", $"ExportBitmapToFilePath", true), bitmapToExport));
-            return successfulProcess;
+            return Helpers.RunWebRequest<bool>(Helpers.WriteToWebRequest(Helpers.CreateWebRequest(networkInfo, "POST", $"ExportBitmapToFilePath", true), bitmapToExport));
         }
 
         public static void DeleteFileAtPath(NetworkInfo networkInfo, Uri filepath)

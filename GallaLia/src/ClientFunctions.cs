@@ -402,9 +402,8 @@ namespace GallaLia
 		public static async Task<bool> DeleteScancodesAsync(NetworkInfo networkInfo, IEnumerable<string> scanIds)
 		{
 			HttpWebRequest request = Helpers.CreateWebRequest(networkInfo, "DELETE", "DeleteScancodes", true);
-			var webResponse = await Helpers.WriteToWebRequestAsync(request, scanIds);
-			var taskResult = await Helpers.GetResultAsync<bool>(webResponse);
-			return taskResult;
+			await Helpers.WriteToWebRequestAsync(request, scanIds);
+			return await Helpers.GetResultAsync<bool>(request);
 		}
 
 		public static List<ScanInfo> GetScanCodesByUserID(NetworkInfo networkInfo, string UserId)
