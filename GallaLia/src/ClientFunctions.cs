@@ -45,7 +45,7 @@ namespace GallaLia
 			return value == null ? string.Empty : Uri.EscapeDataString(value);
 		}
 
-		private static bool AcceptAllCertifications(object sender, X509Certificate certification, X509Chain chain, SslPolicyErrors sslPolicyErrors)
+		private static bool ValidateServerCertificate(object sender, X509Certificate certification, X509Chain chain, SslPolicyErrors sslPolicyErrors)
 		{
 			// As in the SIMS Connect client: the server certificate is accepted only when the
 			// platform found no policy errors.
@@ -402,9 +402,8 @@ namespace GallaLia
 		public static async Task<bool> DeleteScancodesAsync(NetworkInfo networkInfo, IEnumerable<string> scanIds)
 		{
 			HttpWebRequest request = Helpers.CreateWebRequest(networkInfo, "DELETE", "DeleteScancodes", true);
-			var webResponse = await Helpers.WriteToWebRequestAsync(request, scanIds);
-			var taskResult = await Helpers.GetResultAsync<bool>(webResponse);
-			return taskResult;
+			await Helpers.WriteToWebRequestAsync(request, scanIds);
+			return await Helpers.GetResultAsync<bool>(request);
 		}
 
 		public static List<ScanInfo> GetScanCodesByUserID(NetworkInfo networkInfo, string UserId)
