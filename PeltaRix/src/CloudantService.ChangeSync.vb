@@ -1,11 +1,6 @@
 Imports System.Net.Mail
 Imports System.Runtime.InteropServices
 Imports System.ServiceProcess
-Imports CoreAPIClient
-Imports EasilyNETQ
-Imports EasilyNETQ.API_Classes
-Imports EasilyNETQ.Queries
-Imports HardwareFingerprint
 Imports SelvoNia.Structures
 Imports Newtonsoft.Json
 Imports RestSharp

@@ -10,7 +10,6 @@ Imports SyvoNor
 Imports Newtonsoft.Json.Linq
 Imports RestSharp
 Imports SelvoNia.Structures
-Imports SelvoNia.Constants
 Imports EncDecLib
 Imports System.Configuration.Install
 Imports HardwareFingerprintGenerator

@@ -1,11 +1,8 @@
 Imports System.ComponentModel
 Imports System.Configuration.Install
-Imports System.DirectoryServices.AccountManagement
 Imports System.Management
 Imports System.ServiceProcess
 Imports System.Threading
-Imports SelvoNia.Interfaces
-Imports hw
 Imports SelvoNia.Structures
 Imports Newtonsoft.Json
 Imports Newtonsoft.Json.Linq

@@ -7,7 +7,6 @@ Imports System.Data.OleDb
 Imports System.Configuration.Install
 Imports Newtonsoft.Json.Linq
 Imports RestSharp.Serialization.Json
-Imports RestSharp.Contrib
 Imports System.Drawing
 Imports System.Drawing.Drawing2D
 Imports SelvoNia

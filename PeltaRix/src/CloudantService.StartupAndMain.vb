@@ -2,8 +2,7 @@ Imports System.Drawing
 Imports System.IO
 Imports System.Net
 Imports System.Threading
-Imports selvoNia
-Imports NorletraAPIClient
+Imports SelvoNia
 Imports SyvoNor
 Imports Newtonsoft.Json
 Imports Newtonsoft.Json.Linq

@@ -7,10 +7,7 @@ Imports System.ServiceProcess
 Imports System.Text
 Imports System.Threading
 Imports EncDecLib
-Imports Norletra
-Imports PeltaRix.Localisation
 Imports GallaLia
-Imports GallaLia.Extensions
 Imports SelvoNia
 Imports SelvoNia.Structures
 Imports Microsoft.VisualBasic.ApplicationServices
