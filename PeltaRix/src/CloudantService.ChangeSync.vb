@@ -164,7 +164,7 @@ End Class
 ''' </summary>
 <JsonObject(MemberSerialization.OptIn)>
 Public Class CloudantPrebooked
-    Inherits Preboooked
+    Inherits Prebooked
     <JsonProperty(PropertyName:="_rev")>
     Public Property Revision As String
 

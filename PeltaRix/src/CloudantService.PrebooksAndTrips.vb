@@ -62,7 +62,7 @@ Partial Public Class CloudantService
                     Dim previousActivity As VisitorActivity = previousLatest.FirstOrDefault(Function(a) a.PreBookedID = activity.PreBookedID)
                     If previousActivity.ToSerializedString() = activity.ToSerializedString() Then Continue For
                 End If
-                Dim prebookDocument As Preboooked = cloudantPrebooks.FirstOrDefault(Function(p) p.Id = activity.PreBookedID)
+                Dim prebookDocument As Prebooked = cloudantPrebooks.FirstOrDefault(Function(p) p.Id = activity.PreBookedID)
                 If prebookDocument Is Nothing Then
                     Dim prebook As BasicPreBookedDetails = prebooks?.FirstOrDefault(Function(p) p.PreBookedID = activity.PreBookedID)
                     If prebook Is Nothing Then Continue For
@@ -119,8 +119,8 @@ Partial Public Class CloudantService
     ''' <summary>
     ''' A new prebookedVisitor document, not yet acted on.
     ''' </summary>
-    Private Function CreatePrebookedDocument(prebook As BasicPreBookedDetails) As Preboooked
-        Dim prebookDocument As New Preboooked With {
+    Private Function CreatePrebookedDocument(prebook As BasicPreBookedDetails) As Prebooked
+        Dim prebookDocument As New Prebooked With {
             .Id = prebook.PreBookedID,
             .Type = "prebookedVisitor",
             .AppType = "evac",
@@ -135,7 +135,7 @@ Partial Public Class CloudantService
         Return prebookDocument
     End Function
 
-    Private Sub CopyPrebookDetails(prebook As BasicPreBookedDetails, prebookDocument As Preboooked)
+    Private Sub CopyPrebookDetails(prebook As BasicPreBookedDetails, prebookDocument As Prebooked)
         prebookDocument.FirstName = If(prebook.FirstName, String.Empty)
         prebookDocument.LastName = If(prebook.Surname, String.Empty)
         prebookDocument.FullName = $"{prebook.FirstName} {prebook.Surname}".Trim()

@@ -9,7 +9,7 @@ Imports System.Configuration.Install
 ''' so renaming one leaves existing documents unreadable for that field.
 ''' </summary>
 <JsonObject(MemberSerialization.OptIn)>
-Public Class Preboooked
+Public Class Prebooked
     Inherits CloudantObject
     Public Sub New()
 
