@@ -212,11 +212,11 @@ Partial Public Class CloudantService
     ''' Returns true only when there are no SSL policy errors
     ''' </summary>
     ''' <param name="sender"></param>
-    ''' <param name="certification"></param>
+    ''' <param name="certificate"></param>
     ''' <param name="chain"></param>
     ''' <param name="sslPolicyErrors"></param>
     ''' <returns></returns>
-    Public Function AcceptAllCertifications(sender As Object, certification As X509Certificate, chain As X509Chain, sslPolicyErrors As System.Net.Security.SslPolicyErrors) As Boolean
+    Public Function AcceptValidCertificates(sender As Object, certificate As X509Certificate, chain As X509Chain, sslPolicyErrors As System.Net.Security.SslPolicyErrors) As Boolean
         ' Returns False for any SSL policy error, including a name mismatch or a broken chain.
         Return sslPolicyErrors = System.Net.Security.SslPolicyErrors.None
     End Function
