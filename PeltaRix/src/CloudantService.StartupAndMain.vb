@@ -219,7 +219,7 @@ Partial Public Class CloudantService
             _cloudantLongPoll.Start()
 
             ' The heartbeat fires every 60 seconds. AutoReset keeps it repeating.
-            _heartbeatTimer = New System.Timers.Timer(60000)
+            _heartbeatTimer = New System.Timers.Timer(HEARTBEAT_INTERVAL)
             _heartbeatTimer.AutoReset = True
             AddHandler _heartbeatTimer.Elapsed, AddressOf Heartbeat
             _heartbeatTimer.Enabled = True
