@@ -55,7 +55,6 @@ Partial Public Class CloudantService
     Private _latestSyncAdvancedTripEnabled As Boolean
     Private _personnelFirstTimeRun As Boolean = True
     Private _pupilFirstTimeRun As Boolean = True
-    Private _refreshRegisterSync As Boolean = False
 
     Private ReadOnly _attendanceRegisterLock As New SemaphoreSlim(1, 1)
 
@@ -107,7 +106,6 @@ Partial Public Class CloudantService
 
     Private _hasAnywhereLicence As Boolean
     Private _anywhereLicenceExpires As String
-    Private currentSyncTime As Date = Date.Now
 
     ' Required by the Component Designer
     Private components As System.ComponentModel.IContainer
@@ -232,24 +230,23 @@ Partial Public Class CloudantService
         Try
             Dim Parsed As JToken = JObject.Parse(response)("data")
 
-            For Each singleResponse As JToken In CType(Parsed, IEnumerable(Of JToken))
+            For Each singleResponse As JToken In Parsed
                 Dim staffId As String = singleResponse("staff_id")
                 Dim permissionsToken As JToken = singleResponse("permissions")
 
-                Dim permissions As New Dictionary(Of String, String)
-                Dim loginResultDic = JsonConvert.DeserializeObject(Of Dictionary(Of String, String))(permissionsToken.ToString)
+                Dim permissions = JsonConvert.DeserializeObject(Of Dictionary(Of String, String))(permissionsToken.ToString)
 
-                If loginResultDic.ContainsKey("errorStr") Then
-                    loginResultDic.Remove("errorStr")
+                If permissions.ContainsKey("errorStr") Then
+                    permissions.Remove("errorStr")
                 End If
 
-                If Not loginResultDic.ContainsKey("DBSID") Then
-                    loginResultDic.Add("DBSID", staffId)
+                If Not permissions.ContainsKey("DBSID") Then
+                    permissions.Add("DBSID", staffId)
                 End If
 
                 'Only add the designated user back into the anywhereStaffPermissions object.
                 If DBSID = "" Or DBSID = staffId Then
-                    anywhereStaffPermissions.Add(staffId, loginResultDic)
+                    anywhereStaffPermissions.Add(staffId, permissions)
                 End If
 
 
@@ -323,7 +320,7 @@ Partial Public Class CloudantService
 
             If (norletraPermissionSet.Value Is Nothing) Then
                 If anywhereStaffPermissions.ContainsKey(norletraPermissionSet.Key) Then
-                    Dim deleteResponse As String = IAGet("deleteStaffPermissions", $"?staff_id={norletraPermissionSet.Key}")
+                    IAGet("deleteStaffPermissions", $"?staff_id={norletraPermissionSet.Key}")
                 End If
             Else
 
@@ -347,7 +344,7 @@ Partial Public Class CloudantService
         For Each anywhereUserId As KeyValuePair(Of String, Dictionary(Of String, String)) In anywhereStaffPermissions
             If Not norletraUserPermissions.ContainsKey(anywhereUserId.Key) Then
                 'user has been removed
-                Dim deleteResponse As String = IAGet("deleteStaffPermissions", $"?staff_id={anywhereUserId.Key}")
+                IAGet("deleteStaffPermissions", $"?staff_id={anywhereUserId.Key}")
             End If
         Next
 
@@ -391,14 +388,14 @@ Partial Public Class CloudantService
 
         Try
 
-            Dim serialiseData As String = JsonConvert.SerializeObject(CObj(jsonPermisions))
+            Dim serialiseData As String = JsonConvert.SerializeObject(jsonPermisions)
             Dim datastring = New StringContent(serialiseData, Encoding.UTF8, "application/json")
 
             datastring.Headers.Clear()                          ' resetting any headers as a postcondition of calling datastring's constructor.
             datastring.Headers.Add("Content-Type", "application/json")
 
             Dim result As HttpResponseMessage = _norletraAnywhereClient.PostAsync("setStaffPermissions", datastring).GetAwaiter().GetResult()
-            Dim sRes As String = result.Content.ReadAsStringAsync().GetAwaiter().GetResult()
+            result.Content.ReadAsStringAsync().GetAwaiter().GetResult()
 
         Catch ex As Exception
             _eventLog.WriteEntry($"Error communicating with NorletraAnywhere: {ex.ToString()}.")
@@ -473,9 +470,9 @@ Partial Public Class CloudantService
             Return httpClient
         End If
 
-        Dim hc2 = New HttpClient
-        hc2.BaseAddress = baseAddress
-        Return hc2
+        Dim client = New HttpClient
+        client.BaseAddress = baseAddress
+        Return client
     End Function
 
     Private Sub LoginToAnywhere(client As HttpClient)
@@ -522,8 +519,7 @@ Partial Public Class CloudantService
 
     Private Function NodeGet(url As String) As String
         Try
-            Dim iaData As String = _nodeClient.GetStringAsync(url).GetAwaiter().GetResult()
-            Return iaData
+            Return _nodeClient.GetStringAsync(url).GetAwaiter().GetResult()
         Catch ex As Exception
             _eventLog.WriteEntry($"Error communicating with NorletraAnywhere: {ex.ToString()}. See Norletra logs table for details.")
             _datastoreClient.DBLog($"Cloudant Service exception talking to NorletraAnywhere: {ex.ToString()}")
@@ -565,7 +561,7 @@ Partial Public Class CloudantService
 
         Dim ODOnOffice As String = ConvertStringBooleanToString(_datastoreClient.GetSetting("<ODEnableOfficeDay>"))
         Dim ODDisableRemote2 As String = ConvertStringBooleanToString(ODDisableRemote)
-        Dim PBisable As String = ConvertStringBooleanToString(_datastoreClient.GetSetting("<APPDisableVisitorBooking>"))
+        Dim PBDisable As String = ConvertStringBooleanToString(_datastoreClient.GetSetting("<APPDisableVisitorBooking>"))
         Dim PDisable As String = ConvertStringBooleanToString(_datastoreClient.GetSetting("<APPDisableSignedInStaff>"))
         Dim APPDisableEvac As String = ConvertStringBooleanToString(_datastoreClient.GetSetting("<APPDisablePupilEvac>"))
         Dim PupilDisable As String = ConvertStringBooleanToString(_datastoreClient.GetSetting("<DisablePupilModule>"))
@@ -577,12 +573,12 @@ Partial Public Class CloudantService
             trips = "true"
         End If
 
-        Dim disableSIS As String = "false"
+        Dim showSIS As String = "false"
         If PDisable = "true" Then
-            disableSIS = "false"
+            showSIS = "false"
         End If
         If PDisable = "false" Then
-            disableSIS = "true"
+            showSIS = "true"
         End If
 
         If (locsAsSites = "true") Then
@@ -602,7 +598,7 @@ Partial Public Class CloudantService
             hasAnywhereLicence = "false"
         End If
 
-        Dim settingURL As String = $"?disable_evac={ODisable}&disable_pupils={PupilDisable}&disable_prebooks={PBisable}&enable_loc={locsAsSites}&show_sis={disableSIS}&disable_remote={ODDisableRemote2}&disable_evac_alert={APPDisableEvacAlert}&disable_trips={trips}&disable_pupil_evac={APPDisableEvac}&has_anywhere_licence={hasAnywhereLicence}&anywhere_licence_expires={_anywhereLicenceExpires}&site_capacity={ODOnOffice}"
+        Dim settingURL As String = $"?disable_evac={ODisable}&disable_pupils={PupilDisable}&disable_prebooks={PBDisable}&enable_loc={locsAsSites}&show_sis={showSIS}&disable_remote={ODDisableRemote2}&disable_evac_alert={APPDisableEvacAlert}&disable_trips={trips}&disable_pupil_evac={APPDisableEvac}&has_anywhere_licence={hasAnywhereLicence}&anywhere_licence_expires={_anywhereLicenceExpires}&site_capacity={ODOnOffice}"
         IAGet("setAppSettings", settingURL)
 
         Dim settingURLKeys As String = $"?sku={_keys(0)}&skp={_keys(1)}"
