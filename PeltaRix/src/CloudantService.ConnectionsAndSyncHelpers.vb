@@ -18,10 +18,10 @@ Partial Public Class CloudantService
     Inherits System.ServiceProcess.ServiceBase
 
     Private Function GetLocationList() As List(Of String)
-        Dim LastSevenDays As Date = Date.Today.AddDays(-5)
+        Dim FiveDaysAgo As Date = Date.Today.AddDays(-5)
 
         ' Start with DBS Events
-        Dim DbsEvents As List(Of DBSEvent) = _datastoreClient.GetDBSEvents(LastSevenDays)
+        Dim DbsEvents As List(Of DBSEvent) = _datastoreClient.GetDBSEvents(FiveDaysAgo)
         Dim Locations As New List(Of String)
         Try
             ' If any source fails, its location list stays empty and the other sources are still
@@ -35,7 +35,7 @@ Partial Public Class CloudantService
         If Locations.Exists(Function(value) value = "Anywhere App") Then Locations.Remove("Anywhere App")
 
         'Then get all activity changed in Prebooks and add those locations
-        Dim PrebookActivities As List(Of VisitorActivity) = _datastoreClient.GetPrebookActivityChanged(LastSevenDays)
+        Dim PrebookActivities As List(Of VisitorActivity) = _datastoreClient.GetPrebookActivityChanged(FiveDaysAgo)
         Dim ActivityLocations As New List(Of String)
         Try
             ActivityLocations = PrebookActivities.Select(Function(x) x.Location).Distinct.ToList
@@ -44,7 +44,7 @@ Partial Public Class CloudantService
         End Try
 
         'Then get all activity changed in Visitor Log and add those locations
-        Dim VisitorActivities As List(Of ExtendedVisitorDetails) = _datastoreClient.GetVisitorActivityChanged(LastSevenDays)
+        Dim VisitorActivities As List(Of ExtendedVisitorDetails) = _datastoreClient.GetVisitorActivityChanged(FiveDaysAgo)
         Dim VisitorLocations As New List(Of String)
         Try
             VisitorLocations = VisitorActivities.Select(Function(x) x.BasicDetails.LastLocation).Distinct.ToList
@@ -53,7 +53,7 @@ Partial Public Class CloudantService
         End Try
 
         'Then get all Pupil Events and add those locations
-        Dim PupilEvents As List(Of PupilEvent) = _datastoreClient.GetPupilEvents(LastSevenDays, Now, "ALL", False)
+        Dim PupilEvents As List(Of PupilEvent) = _datastoreClient.GetPupilEvents(FiveDaysAgo, Now, "ALL", False)
         Dim PupilLocations As New List(Of String)
         Try
             PupilLocations = PupilEvents.Select(Function(x) x.LocID).Distinct.ToList
@@ -225,10 +225,9 @@ Partial Public Class CloudantService
         Dim PrunedEvents As New List(Of DBSEvent)
 
         For Each dbsid As String In dbsEvents.Select(Function(event1) event1.DBSID).Distinct
-            Dim staffid As String = dbsid
             ' Keeps only the latest event per DBSID. OrderBy is stable, so when two events share a
             ' time, the one later in the input wins. Empty input gives an empty list.
-            PrunedEvents.Add(dbsEvents.Where(Function(event1) event1.DBSID = staffid).OrderBy(Function(x) x.EventDateTime).Last)
+            PrunedEvents.Add(dbsEvents.Where(Function(event1) event1.DBSID = dbsid).OrderBy(Function(x) x.EventDateTime).Last)
         Next
         Return PrunedEvents
     End Function
