@@ -207,7 +207,6 @@ Partial Public Class CloudantService
                         If (Not isSixthForm) AndAlso (localPupil.LastActivity = "IN") AndAlso (localPupil.LastActivityDate > Date.Today) AndAlso (lastPupilEvent IsNot Nothing) AndAlso (String.IsNullOrWhiteSpace(lastPupilEvent.GroupTrackingID)) AndAlso (lastPupilEvent.ClubID Is Nothing) Then
                             lateArrival = True
                         End If
-                        Dim localPupilId As String = localPupil.PupilID
                         ' One-shot flag. When it is set, the current pupil is skipped and the flag
                         ' is cleared, so exactly one pupil is passed over.
                         If _isClubDoc Then
@@ -313,7 +312,7 @@ Partial Public Class CloudantService
                                                                              attendanceRegisterFailed)) Then
                                     uploadPupil.UpdatedTime =
                                         CloudantHelper.ConvertDateTimeToString(Date.Now, False)
-                                    Dim cloudantPupilObj = CloudantPupil.CreateFrom(DirectCast(uploadPupil, Pupil))
+                                    Dim cloudantPupilObj = CloudantPupil.CreateFrom(uploadPupil)
                                     ' The current cloud doc is read to copy its revision and
                                     ' created time. A Cloudant bulk update of an existing doc
                                     ' without its current _rev is rejected as a conflict.
@@ -373,8 +372,8 @@ Partial Public Class CloudantService
     Private Function ComputeAutoAccount(ByVal localDatastorePupil As PupilRecord,
                                         ByVal computeSettings As AutoAccountSettings) As Boolean
         If Not _autoAccount Then Return False
-        Dim firstFormIsSixthForm As Boolean = _sixthFormYearGroups.Contains(localDatastorePupil.Year)
-        If Not firstFormIsSixthForm Then
+        Dim isSixthForm As Boolean = _sixthFormYearGroups.Contains(localDatastorePupil.Year)
+        If Not isSixthForm Then
             If (Not computeSettings.AmStarted) Then
                 Return False
             End If
