@@ -77,8 +77,8 @@ Partial Public Class CloudantService
                     ' the first call, every record is processed.
                     Dim previousDbsRecord As DBSRecord = (From record In _cachedDatastoreDbs Where record.ID = dbsRecord.ID).FirstOrDefault()
                     Dim previousDbsRecordJson As String = previousDbsRecord.ToSerializedString()
-                    Dim currentDbsRecord = dbsRecord.ToSerializedString()
-                    If previousDbsRecordJson = currentDbsRecord Then Continue For
+                    Dim currentDbsRecordJson = dbsRecord.ToSerializedString()
+                    If previousDbsRecordJson = currentDbsRecordJson Then Continue For
                 End If
                 ' Scan codes are fetched only for changed records. The same list feeds both
                 ' the new document and the HasStaffChanged comparison.
@@ -86,7 +86,7 @@ Partial Public Class CloudantService
                 ' Match Cloudant and DBS
                 Dim cloudantStaff As CloudantStaff = Nothing
                 If cloudantPersonnel IsNot Nothing Then
-                    cloudantStaff = cloudantPersonnel.Find(Function(c) CBool(c?.Id = dbsRecord.ID))
+                    cloudantStaff = cloudantPersonnel.Find(Function(c) c?.Id = dbsRecord.ID)
                 End If
                 ' A disabled record that has no Cloudant document is never created.
                 If cloudantStaff Is Nothing Then
@@ -216,10 +216,10 @@ Partial Public Class CloudantService
             For Each dbsEvent As DBSEvent In dbsEvents
                 ' If DBS events haven't changed, then we don't want to push them
                 If _cachedDatastoreDbsEvent IsNot Nothing Then
-                    Dim previousDbsRecord As DBSEvent = (From record In _cachedDatastoreDbsEvent Where record.DBSID = dbsEvent.DBSID).FirstOrDefault()
-                    Dim previousDbsRecordJson As String = previousDbsRecord.ToSerializedString()
-                    Dim currentDbsRecord = dbsEvent.ToSerializedString()
-                    If previousDbsRecordJson = currentDbsRecord Then Continue For
+                    Dim previousDbsEvent As DBSEvent = (From record In _cachedDatastoreDbsEvent Where record.DBSID = dbsEvent.DBSID).FirstOrDefault()
+                    Dim previousDbsEventJson As String = previousDbsEvent.ToSerializedString()
+                    Dim currentDbsEventJson = dbsEvent.ToSerializedString()
+                    If previousDbsEventJson = currentDbsEventJson Then Continue For
                 End If
                 CloudantEngine.WriteLog($"PushDBSEvents pull Cloudant Staff member {dbsEvent.DBSID}")
                 ' This check fixes the occurence when you get a null reference exception when location does not exist in the event set (happens very rarely) *Observed on DBS Live values
@@ -448,16 +448,15 @@ Partial Public Class CloudantService
                     ' Otherwise the shared placeholder and an empty ProfilePic remain.
                     If visitorPhotoResult IsNot Nothing AndAlso visitorPhotoResult.Item("response") = "OK" Then
                         Dim visitorPic = visitorPhotoResult.Item("ImageData")
-                        Dim bitmapTest As Bitmap = Base64ToImage(visitorPic)
-                        visitorPic = ImageToBase64(ResizeImage(bitmapTest, 240, 180), System.Drawing.Imaging.ImageFormat.Png)
+                        Dim visitorBitmap As Bitmap = Base64ToImage(visitorPic)
+                        visitorPic = ImageToBase64(ResizeImage(visitorBitmap, 240, 180), System.Drawing.Imaging.ImageFormat.Png)
                         newVisitor.Attachments = New PictureAttachment With {
                             .Picture = New Picture() With {
                                 .ContentType = "image/png",
                                 .ImageData = visitorPic
                             }
                         }
-                        Dim newProfilePic1 As String = ImageToBase64(ResizeImage(bitmapTest, 150, 150), System.Drawing.Imaging.ImageFormat.Jpeg)
-                        newVisitor.ProfilePic = newProfilePic1
+                        newVisitor.ProfilePic = ImageToBase64(ResizeImage(visitorBitmap, 150, 150), System.Drawing.Imaging.ImageFormat.Jpeg)
                     End If
                     ' END THIS IS A WORKAROUND FOR BROKEN NEWMOVEMENT PROCESS
 
@@ -496,16 +495,15 @@ Partial Public Class CloudantService
                     Dim visitorPhotoResult As Dictionary(Of String, String) = _datastoreClient.GetVisitorPhoto(visitor.BasicDetails.VisitorID, False)
                     If visitorPhotoResult IsNot Nothing AndAlso visitorPhotoResult.Item("response") = "OK" Then
                         Dim visitorPic = visitorPhotoResult.Item("ImageData")
-                        Dim bitmapTest As Bitmap = Base64ToImage(visitorPic)
-                        visitorPic = ImageToBase64(ResizeImage(bitmapTest, 240, 180), System.Drawing.Imaging.ImageFormat.Png)
+                        Dim visitorBitmap As Bitmap = Base64ToImage(visitorPic)
+                        visitorPic = ImageToBase64(ResizeImage(visitorBitmap, 240, 180), System.Drawing.Imaging.ImageFormat.Png)
                         cloudantVisitor.Attachments = New PictureAttachment With {
                             .Picture = New Picture() With {
                                 .ContentType = "image/png",
                                 .ImageData = visitorPic
                             }
                         }
-                        Dim newProfilePic1 As String = ImageToBase64(ResizeImage(bitmapTest, 150, 150), System.Drawing.Imaging.ImageFormat.Jpeg)
-                        cloudantVisitor.ProfilePic = newProfilePic1
+                        cloudantVisitor.ProfilePic = ImageToBase64(ResizeImage(visitorBitmap, 150, 150), System.Drawing.Imaging.ImageFormat.Jpeg)
                     End If
                     ' END THIS IS A WORKAROUND FOR BROKEN NEWMOVEMENT PROCESS
                     CloudantEngine.WriteLog("Attempting to add a cloudant visitor to the changes list")
