@@ -124,7 +124,6 @@ Partial Public Class CloudantService
                     '>>>>>>>>>>>>>>>>>>
                     '>> Update last push time for the current document/Script time on successful push
                     '>>>>>>>>>>>>>>>>>>
-                    Dim lastPushTime As DateTime = _lastSyncTimes(changedItem.Key)
                     'This causes any overlap to be examined again, so minor overlap should be positive. Especially as it will only look to fetch data since last time it ran, so could do just a second every time.
                     If syncSuccess Then
                         ' Example: a pass starting at 10:00:00 stores 09:59:59, so rows changed in

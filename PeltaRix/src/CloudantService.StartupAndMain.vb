@@ -18,8 +18,7 @@ Partial Public Class CloudantService
 
             ' Any failure to save the image returns an empty string, the same as a null image.
             Using ms As New MemoryStream
-                Dim bmp = image
-                bmp.Save(ms, format)
+                image.Save(ms, format)
                 base64String = Convert.ToBase64String(ms.ToArray())
             End Using
 
