@@ -88,8 +88,8 @@ Public Class DatastoreClient
         ' Source must be set before WriteEntry is called.
         _log.Source = "NorletraAnywhereApp"
         ' Only the token length is logged, and it is 0 when no token came back.
-        Dim blah = If(NetworkDetails.securityToken?.Length, 0).ToString
-        _log.WriteEntry("NorletraAnywhereApp Connected to DataStore on " & Url & " with token length:" & blah)
+        Dim tokenLength = If(NetworkDetails.securityToken?.Length, 0).ToString
+        _log.WriteEntry("NorletraAnywhereApp Connected to DataStore on " & Url & " with token length:" & tokenLength)
 
         ' A missing token is the only failure signal.
         If (NetworkDetails.securityToken Is Nothing) Then
@@ -192,8 +192,7 @@ Public Class DatastoreClient
         Dim SearchdayTo As New Date(Now.Year, Now.Month, Now.Day, 23, 59, 59, 0)
 
         ' There is no Try here, so exceptions reach the caller.
-        Dim Clubs = ClientFunctions.ListClubs(NetworkDetails, SearchdayFrom, SearchdayTo, False)
-        Return Clubs
+        Return ClientFunctions.ListClubs(NetworkDetails, SearchdayFrom, SearchdayTo, False)
 
     End Function
 
@@ -228,12 +227,10 @@ Public Class DatastoreClient
     Public Function GetDBSChanged(SinceDT As Date) As List(Of DBSRecord)
 
         Try
-            Dim Deets As List(Of DBSRecord)
             ' The window is widened by 10 seconds on each side. For example, SinceDT 12:00:00
             ' becomes 11:59:50, and the end is now plus 10 s. Records near the edges can come back
             ' again on the next poll.
-            Deets = ClientFunctions.GetDBSChanged(NetworkDetails, SinceDT.AddSeconds(-10), Now.AddSeconds(10))
-            Return Deets
+            Return ClientFunctions.GetDBSChanged(NetworkDetails, SinceDT.AddSeconds(-10), Now.AddSeconds(10))
 
         Catch ex As Exception
             Return New List(Of DBSRecord)
@@ -254,10 +251,7 @@ Public Class DatastoreClient
     Public Function GetVisitorChanged(SinceDT As Date) As List(Of ExtendedVisitorDetails)
 
         Try
-            Dim Deets As List(Of ExtendedVisitorDetails)
-
-            Deets = ClientFunctions.GetVisitorsChanged(NetworkDetails, SinceDT, Now)
-            Return Deets
+            Return ClientFunctions.GetVisitorsChanged(NetworkDetails, SinceDT, Now)
         Catch ex As Exception
             Return New List(Of ExtendedVisitorDetails)
         End Try
@@ -267,9 +261,7 @@ Public Class DatastoreClient
     Public Function GetVisitorActivityChanged(SinceDT As Date) As List(Of ExtendedVisitorDetails)
 
         Try
-            Dim Deets As List(Of ExtendedVisitorDetails)
-            Deets = ClientFunctions.GetVisitorActivityChanged(NetworkDetails, SinceDT, Now)
-            Return Deets
+            Return ClientFunctions.GetVisitorActivityChanged(NetworkDetails, SinceDT, Now)
         Catch ex As Exception
             Return New List(Of ExtendedVisitorDetails)
         End Try
@@ -279,9 +271,7 @@ Public Class DatastoreClient
     Public Function GetVisitorPhoto(Id As String, Thumbnail As Boolean) As Dictionary(Of String, String)
 
         Try
-            Dim Ph As Dictionary(Of String, String)
-            Ph = ClientFunctions.GetVisitorPhoto(NetworkDetails, Id, Thumbnail)
-            Return Ph
+            Return ClientFunctions.GetVisitorPhoto(NetworkDetails, Id, Thumbnail)
         Catch ex As Exception
             ' Returns Nothing on failure, not an empty dictionary, so callers must check for
             ' Nothing.
@@ -308,8 +298,7 @@ Public Class DatastoreClient
         Dim SearchdayTo As Date = SearchdayFrom.AddYears(1)
 
         Try
-            Dim Prebs = ClientFunctions.GetPrebookedVisitors(NetworkDetails, SearchdayFrom, SearchdayTo, True, True, False, False)
-            Return Prebs
+            Return ClientFunctions.GetPrebookedVisitors(NetworkDetails, SearchdayFrom, SearchdayTo, True, True, False, False)
         Catch ex As Exception
             Return New List(Of ExtendedPrebookDetails)
         End Try
@@ -372,14 +361,14 @@ Public Class DatastoreClient
 
             'Goes through the full list of scan codes
             For Each Scn In Scans
-                Dim L As List(Of String)
+                Dim userScanCodes As List(Of String)
                 ' Groups scan codes by SystemID. A user with several codes gets one entry holding
                 ' all of them, and repeated codes are kept.
-                If Not RetDict.TryGetValue(Scn.SystemID, L) Then
-                    L = New List(Of String)
-                    RetDict.Add(Scn.SystemID, L)
+                If Not RetDict.TryGetValue(Scn.SystemID, userScanCodes) Then
+                    userScanCodes = New List(Of String)
+                    RetDict.Add(Scn.SystemID, userScanCodes)
                 End If
-                L.Add(Scn.ScanID)
+                userScanCodes.Add(Scn.ScanID)
             Next
             Return RetDict
 
@@ -490,11 +479,11 @@ Public Class DatastoreClient
     Public Function DBLog(Msg As String) As Boolean
 
         Try
-            Dim l As New LogEntry
+            Dim logEntry As New LogEntry
             ' Every entry written here carries this fixed log type.
-            l.LogType = "CloudantService"
-            l.LogMessage = Msg
-            Dim rslt = ClientFunctions.WriteLog(NetworkDetails, l)
+            logEntry.LogType = "CloudantService"
+            logEntry.LogMessage = Msg
+            Dim rslt = ClientFunctions.WriteLog(NetworkDetails, logEntry)
             If rslt.Item("response") = "OK" Then Return True
 
         Catch ex As Exception
