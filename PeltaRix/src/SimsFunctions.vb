@@ -7,8 +7,6 @@ Imports System.Text.RegularExpressions
 ''' PersonID.
 ''' </summary>
 Public Class SimsFunctions
-    Private Url As String
-    Private Key As String
     Private netinfo As NetworkInfo
     Private Students As List(Of PupilRecord)
     Public Sub New(ByVal SimsURL As String, ByVal SIMSKey As String)
@@ -29,53 +27,51 @@ Public Class SimsFunctions
     ''' <summary>
     ''' retrieving attendances from SIMS
     ''' </summary>
-    Public Function GetAttendances(bglist As List(Of String)) As List(Of FormAttendance)
-        Dim collections As New List(Of FormAttendance)
-        For Each abd In bglist
+    Public Function GetAttendances(groupIds As List(Of String)) As List(Of FormAttendance)
+        Dim attendances As New List(Of FormAttendance)
+        For Each groupId In groupIds
             ' A group whose fetch or parsing throws adds no rows, and the remaining groups are
             ' still collected.
             Try
-                Dim subc As List(Of FormAttendance) = SIMSGetAttendance(abd)
-                collections.AddRange(subc)
+                attendances.AddRange(SIMSGetAttendance(groupId))
             Catch ex As Exception
 
             End Try
         Next
-        Return collections
+        Return attendances
     End Function
 
     Private Function SIMSGetAttendance(Group As String) As List(Of FormAttendance)
-        Dim Mappings As New Dictionary(Of String, String)
-        Dim samL As New List(Of FormAttendance)
+        Dim attendances As New List(Of FormAttendance)
         ' Formatting and then parsing back keeps only whole seconds, e.g. 09:05:12.480 becomes
         ' 09:05:12.
         Dim TargetTime As String = Format(DateTime.Now, "yyyy-MM-ddTHH:mm:ss")
-        Dim x As XmlDocument = ClientFunctions.GetSessionAttendanceByGroup(netinfo, Group, CDate(TargetTime))
-        Dim xlist As XmlNodeList = x.GetElementsByTagName("Attendance")
-        For Each node As XmlNode In xlist
-            Dim fatt As New FormAttendance
+        Dim attendanceDocument As XmlDocument = ClientFunctions.GetSessionAttendanceByGroup(netinfo, Group, CDate(TargetTime))
+        Dim attendanceNodes As XmlNodeList = attendanceDocument.GetElementsByTagName("Attendance")
+        For Each node As XmlNode In attendanceNodes
+            Dim attendance As New FormAttendance
             For Each subnode As XmlNode In node.ChildNodes
                 If subnode.Name = "PersonID" Then
-                    fatt.MISID = subnode.InnerXml
+                    attendance.MISID = subnode.InnerXml
 
                     ' The first pupil with a matching PersonID wins. With no match, MISID is still
                     ' kept and PupilID stays unset.
-                    Dim dabas As PupilRecord = Students.Where(Function(S) S.PersonID = fatt.MISID).FirstOrDefault
-                    If dabas Is Nothing = False Then
-                        fatt.PupilID = dabas.PupilID
+                    Dim pupil As PupilRecord = Students.Where(Function(S) S.PersonID = attendance.MISID).FirstOrDefault
+                    If pupil Is Nothing = False Then
+                        attendance.PupilID = pupil.PupilID
                     End If
 
                 End If
-                If subnode.Name = "SessionName" Then fatt.Session = subnode.InnerXml
-                If subnode.Name = "AttendanceMark" Then fatt.Mark = subnode.InnerXml
+                If subnode.Name = "SessionName" Then attendance.Session = subnode.InnerXml
+                If subnode.Name = "AttendanceMark" Then attendance.Mark = subnode.InnerXml
                 ' An empty or non-numeric Minute, as for a pupil who was not late, leaves 0.
-                If subnode.Name = "Minute" Then Integer.TryParse(subnode.InnerXml, fatt.MinsLate)
-                If subnode.Name = "Comments" Then fatt.Reason = subnode.InnerXml
+                If subnode.Name = "Minute" Then Integer.TryParse(subnode.InnerXml, attendance.MinsLate)
+                If subnode.Name = "Comments" Then attendance.Reason = subnode.InnerXml
             Next
             ' Every Attendance node yields a row, even when some of its child elements are absent.
-            samL.Add(fatt)
+            attendances.Add(attendance)
         Next
 
-        Return samL
+        Return attendances
     End Function
 End Class
