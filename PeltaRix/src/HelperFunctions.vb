@@ -54,10 +54,10 @@ Public Module HelperFunctions
     End Function
 
     Public Async Function DelayServiceRestart(eventLog As EventLog, reason As String) As Task
-        Dim delay As New Random
+        Dim random As New Random
         ' The upper bound is exclusive, giving 300 to 1799 seconds (5 minutes up to just under
         ' 30).
-        Dim randomDelay As Integer = delay.Next(300, (30 * 60))
+        Dim randomDelay As Integer = random.Next(300, (30 * 60))
         eventLog.WriteEntry(($"{reason}. Restarting service in {randomDelay} seconds..."), EventLogEntryType.[Error])
         ' Task.Delay takes milliseconds; 1799 * 1000 still fits in an Integer.
         Await Task.Delay(randomDelay * 1000)

@@ -81,8 +81,6 @@
             End With
             proc.Start()
             proc.WaitForExit()
-
-            Dim exitCode = proc.ExitCode
         End Using
 
     End Sub

@@ -81,8 +81,7 @@ Class SyncManager
                 ' the token is missing.
                 If Not CheckConnection() Or _datastoreClient.NetworkDetails.securityToken Is Nothing Then
                     _datastoreClient.NetworkDetails.securityToken = Nothing
-                    Dim n As NetworkInfo = _datastoreClient.NetworkDetails
-                    n.securityToken = ReEstablishConnection().Result
+                    _datastoreClient.NetworkDetails.securityToken = ReEstablishConnection().Result
                 End If
                 _updater.Invoke()
                 ' An exception skips this delay, so the next pass starts right after logging.
