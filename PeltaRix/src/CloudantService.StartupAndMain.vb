@@ -2,8 +2,7 @@ Imports System.Drawing
 Imports System.IO
 Imports System.Net
 Imports System.Threading
-Imports selvoNia
-Imports NorletraAPIClient
+Imports SelvoNia
 Imports SyvoNor
 Imports Newtonsoft.Json
 Imports Newtonsoft.Json.Linq
@@ -19,8 +18,7 @@ Partial Public Class CloudantService
 
             ' Any failure to save the image returns an empty string, the same as a null image.
             Using ms As New MemoryStream
-                Dim bmp = image
-                bmp.Save(ms, format)
+                image.Save(ms, format)
                 base64String = Convert.ToBase64String(ms.ToArray())
             End Using
 
@@ -220,7 +218,7 @@ Partial Public Class CloudantService
             _cloudantLongPoll.Start()
 
             ' The heartbeat fires every 60 seconds. AutoReset keeps it repeating.
-            _heartbeatTimer = New System.Timers.Timer(60000)
+            _heartbeatTimer = New System.Timers.Timer(HEARTBEAT_INTERVAL)
             _heartbeatTimer.AutoReset = True
             AddHandler _heartbeatTimer.Elapsed, AddressOf Heartbeat
             _heartbeatTimer.Enabled = True
