@@ -216,7 +216,7 @@ Partial Public Class CloudantService
     ''' <param name="chain"></param>
     ''' <param name="sslPolicyErrors"></param>
     ''' <returns></returns>
-    Public Function AcceptValidCertificates(sender As Object, certificate As X509Certificate, chain As X509Chain, sslPolicyErrors As System.Net.Security.SslPolicyErrors) As Boolean
+    Public Function ValidateServerCertificate(sender As Object, certificate As X509Certificate, chain As X509Chain, sslPolicyErrors As System.Net.Security.SslPolicyErrors) As Boolean
         ' Returns False for any SSL policy error, including a name mismatch or a broken chain.
         Return sslPolicyErrors = System.Net.Security.SslPolicyErrors.None
     End Function
