@@ -14,24 +14,23 @@ Public Class PasswordReset
         Dim Result As New ResetPasswordResult
 
         Try
-            Using UserRootEntry As New DirectoryEntry("LDAP://" & Domain, Username, Password), Searcher As New DirectorySearcher(UserRootEntry) With {
+            Dim UserRootEntry As New DirectoryEntry("LDAP://" & Domain, Username, Password)
+            Dim Searcher As New DirectorySearcher(UserRootEntry) With {
                     .SearchScope = SearchScope.Subtree,
                     .Filter = String.Format("(&(objectClass=user)(samAccountName={0}))", UserActions.EscapeLdapFilterValue(Username))
                 }
 
-                Dim FoundUser As SearchResult = Searcher.FindOne
-                If Not FoundUser Is Nothing Then
-                    Using UserEntry As DirectoryEntry = FoundUser.GetDirectoryEntry
-                        ' ChangePassword takes the old password first, then the new one.
-                        UserEntry.Invoke("ChangePassword", New Object() {Password, NewPassword})
-                    End Using
+            Dim FoundUser As SearchResult = Searcher.FindOne
+            If Not FoundUser Is Nothing Then
+                Dim UserEntry As DirectoryEntry = FoundUser.GetDirectoryEntry
+                ' ChangePassword takes the old password first, then the new one.
+                UserEntry.Invoke("ChangePassword", New Object() {Password, NewPassword})
 
-                    Result.Success = True
-                Else
-                    Result.Success = False
-                    Result.Exception = "Unable To Locate Your User Account"
-                End If
-            End Using
+                Result.Success = True
+            Else
+                Result.Success = False
+                Result.Exception = "Unable To Locate Your User Account"
+            End If
         Catch ex As Exception
             Result.Success = False
             Result.Exception = ex.ToString

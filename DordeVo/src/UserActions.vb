@@ -92,19 +92,19 @@ Public Class UserActions
         Dim Result As New AuthenticateUserCredentialsResult
 
         Try
-            Using UserRootEntry As New DirectoryEntry("LDAP://" & ADDomain, Username, Password), Searcher As New DirectorySearcher(UserRootEntry) With {
+            Dim UserRootEntry As New DirectoryEntry("LDAP://" & ADDomain, Username, Password)
+            Dim Searcher As New DirectorySearcher(UserRootEntry) With {
         .SearchScope = SearchScope.Subtree,
         .Filter = String.Format("(&(objectClass=user)(samAccountName={0}))", EscapeLdapFilterValue(Username))
     }
 
-                Dim FoundUser As SearchResult = Searcher.FindOne
-                If Not FoundUser Is Nothing Then
-                    Result.Success = True
-                Else
-                    Result.Success = False
-                    Result.Exception = "Unable To Authenticate User"
-                End If
-            End Using
+            Dim FoundUser As SearchResult = Searcher.FindOne
+            If Not FoundUser Is Nothing Then
+                Result.Success = True
+            Else
+                Result.Success = False
+                Result.Exception = "Unable To Authenticate User"
+            End If
 
         Catch ex As Exception
             Result.Success = False
@@ -122,27 +122,29 @@ Public Class UserActions
         Dim Result As New AuthenticateCurrentUserResult
 
         Try
-            Using UserRootEntry As New DirectoryEntry("LDAP://" & ADDomain, ADUsername, ADPassword), Searcher As New DirectorySearcher(UserRootEntry) With {
+            Dim UserRootEntry As New DirectoryEntry("LDAP://" & ADDomain, ADUsername, ADPassword)
+            Dim Searcher As New DirectorySearcher(UserRootEntry) With {
         .SearchScope = SearchScope.Subtree,
         .Filter = String.Format("(&(objectClass=user)(ObjectSID={0})(!(userAccountControl:1.2.840.113556.1.4.803:=2)))", EscapeLdapFilterValue(AccountSid))
-    }, SearchResults = Searcher.FindAll
-                If SearchResults.Count = 1 Then
-                    Result.Result = New Dictionary(Of String, String)
+    }
 
-                    For Each User As SearchResult In SearchResults
-                        ' Each item must be an AdditionalActiveDirectoryProperty. A field name listed
-                        ' twice makes Dictionary.Add throw, which is reported as a failure.
-                        For Each Property_Map As AdditionalActiveDirectoryProperty In AdditionalProperties
-                            Result.Result.Add(Property_Map.ActiveDirectoryFieldName, User.Properties(Property_Map.ActiveDirectoryFieldName).Item(0).ToString)
-                        Next
+            Dim SearchResults = Searcher.FindAll
+            If SearchResults.Count = 1 Then
+                Result.Result = New Dictionary(Of String, String)
+
+                For Each User As SearchResult In SearchResults
+                    ' Each item must be an AdditionalActiveDirectoryProperty. A field name listed
+                    ' twice makes Dictionary.Add throw, which is reported as a failure.
+                    For Each Property_Map As AdditionalActiveDirectoryProperty In AdditionalProperties
+                        Result.Result.Add(Property_Map.ActiveDirectoryFieldName, User.Properties(Property_Map.ActiveDirectoryFieldName).Item(0).ToString)
                     Next
+                Next
 
-                    Result.Success = True
-                Else
-                    Result.Success = False
-                    Result.Exception = String.Format("{0} Record(s) Returned From Active Directory", SearchResults.Count)
-                End If
-            End Using
+                Result.Success = True
+            Else
+                Result.Success = False
+                Result.Exception = String.Format("{0} Record(s) Returned From Active Directory", SearchResults.Count)
+            End If
 
         Catch ex As Exception
             Result.Success = False
@@ -172,72 +174,74 @@ Public Class UserActions
         Dim Result As New QueryResult With {.Result = New List(Of IActiveDirectoryStructure)}
 
         Try
-            Using UserRootEntry As New DirectoryEntry("LDAP://" & ADDomain, ADUsername, ADPassword), Searcher As New DirectorySearcher(UserRootEntry) With {.SearchScope = SearchScope.Subtree}
-                ' Only the listed attributes are loaded, instead of every attribute.
-                Searcher.PropertiesToLoad.Clear()
+            Dim UserRootEntry As New DirectoryEntry("LDAP://" & ADDomain, ADUsername, ADPassword)
+
+            Dim Searcher As New DirectorySearcher(UserRootEntry) With {.SearchScope = SearchScope.Subtree}
+
+            ' Only the listed attributes are loaded, instead of every attribute.
+            Searcher.PropertiesToLoad.Clear()
 
 
 
-                If Not AdditionalProperties Is Nothing Then
-                    Dim CheckUserAccountControl = AdditionalProperties.ToList.Find(Function(t) t.ActiveDirectoryFieldName = "userAccountControl")
-                    If CheckUserAccountControl Is Nothing Then
-                        ' This adds to the caller's list, which must be a List(Of
-                        ' AdditionalActiveDirectoryProperty). It ensures every record gets an
-                        ' EnableRecord value.
-                        CType(AdditionalProperties, List(Of AdditionalActiveDirectoryProperty)).Add(New AdditionalActiveDirectoryProperty With {.StructureFieldName = "EnableRecord", .ActiveDirectoryFieldName = "userAccountControl"})
-                        Searcher.PropertiesToLoad.Add("userAccountControl")
-                    End If
-
-                    For Each Property_Map In AdditionalProperties
-                        Searcher.PropertiesToLoad.Add(Property_Map.ActiveDirectoryFieldName)
-                    Next
-
-                    Dim CheckDistinguishedname = AdditionalProperties.ToList.Find(Function(t) t.ActiveDirectoryFieldName = "distinguishedName")
-                    If CheckDistinguishedname Is Nothing OrElse String.IsNullOrWhiteSpace(CheckDistinguishedname.ActiveDirectoryFieldName) Then
-                        ' distinguishedName is always loaded because the unit filter below reads it,
-                        ' even when it is not mapped.
-                        Searcher.PropertiesToLoad.Add("distinguishedName")
-                    End If
+            If Not AdditionalProperties Is Nothing Then
+                Dim CheckUserAccountControl = AdditionalProperties.ToList.Find(Function(t) t.ActiveDirectoryFieldName = "userAccountControl")
+                If CheckUserAccountControl Is Nothing Then
+                    ' This adds to the caller's list, which must be a List(Of
+                    ' AdditionalActiveDirectoryProperty). It ensures every record gets an
+                    ' EnableRecord value.
+                    CType(AdditionalProperties, List(Of AdditionalActiveDirectoryProperty)).Add(New AdditionalActiveDirectoryProperty With {.StructureFieldName = "EnableRecord", .ActiveDirectoryFieldName = "userAccountControl"})
+                    Searcher.PropertiesToLoad.Add("userAccountControl")
                 End If
 
-                If Not IgnoreUserClassSearch Then
-                    Searcher.Filter = "(objectClass=user)"
+                For Each Property_Map In AdditionalProperties
+                    Searcher.PropertiesToLoad.Add(Property_Map.ActiveDirectoryFieldName)
+                Next
+
+                Dim CheckDistinguishedname = AdditionalProperties.ToList.Find(Function(t) t.ActiveDirectoryFieldName = "distinguishedName")
+                If CheckDistinguishedname Is Nothing OrElse String.IsNullOrWhiteSpace(CheckDistinguishedname.ActiveDirectoryFieldName) Then
+                    ' distinguishedName is always loaded because the unit filter below reads it,
+                    ' even when it is not mapped.
+                    Searcher.PropertiesToLoad.Add("distinguishedName")
+                End If
+            End If
+
+            If Not IgnoreUserClassSearch Then
+                Searcher.Filter = "(objectClass=user)"
+            End If
+
+            ' A non-zero page size turns on paged searching, so results beyond the server's size
+            ' limit still arrive.
+            Searcher.PageSize = 25000
+            Dim SearchResults = Searcher.FindAll
+
+            For Each FoundUser As SearchResult In SearchResults
+                Dim UserStruct As New UserRecord
+                Dim DistinguishedName As String = FoundUser.Properties("distinguishedName").Item(0)
+                Dim OUName As String = ActiveDirectoryOrganisationUnit.GenerateSafeOrganisationUnitName(DistinguishedName)
+                Dim HasOrganisationUnitsFilter As Boolean = (Not OrganisationUnits Is Nothing) AndAlso OrganisationUnits.Count > 0
+                ' A user is kept when any listed unit appears, ignoring case, inside the generated
+                ' unit name.
+                If HasOrganisationUnitsFilter AndAlso String.IsNullOrWhiteSpace(OrganisationUnits.Find(Function(t) OUName.ToLower.Contains(t.ToLower))) Then
+                    Continue For
                 End If
 
-                ' A non-zero page size turns on paged searching, so results beyond the server's size
-                ' limit still arrive.
-                Searcher.PageSize = 25000
-                Using SearchResults = Searcher.FindAll
-                    For Each FoundUser As SearchResult In SearchResults
-                        Dim UserStruct As New UserRecord
-                        Dim DistinguishedName As String = FoundUser.Properties("distinguishedName").Item(0)
-                        Dim OUName As String = ActiveDirectoryOrganisationUnit.GenerateSafeOrganisationUnitName(DistinguishedName)
-                        Dim HasOrganisationUnitsFilter As Boolean = (Not OrganisationUnits Is Nothing) AndAlso OrganisationUnits.Count > 0
-                        ' A user is kept when any listed unit appears, ignoring case, inside the generated
-                        ' unit name.
-                        If HasOrganisationUnitsFilter AndAlso String.IsNullOrWhiteSpace(OrganisationUnits.Find(Function(t) OUName.ToLower.Contains(t.ToLower))) Then
-                            Continue For
+                For Each Property_Map In If(AdditionalProperties, New List(Of IAdditionalActiveDirectoryProperty))
+                    ' StructureFieldName must match a UserRecord property name, since GetProperty
+                    ' is case-sensitive. Each mapped field is set only when the attribute has a
+                    ' value, so an object without userAccountControl keeps EnableRecord False.
+                    If Property_Map.StructureFieldName.ToLower = "enablerecord" Then
+                        If FoundUser.Properties.Contains(Property_Map.ActiveDirectoryFieldName) Then
+                            UserStruct.GetType.GetProperty(Property_Map.StructureFieldName).SetValue(UserStruct, IsAccountEnabled(FoundUser.Properties(Property_Map.ActiveDirectoryFieldName).Item(0)))
                         End If
+                    Else
+                        If FoundUser.Properties.Contains(Property_Map.ActiveDirectoryFieldName) Then
+                            UserStruct.GetType.GetProperty(Property_Map.StructureFieldName).SetValue(UserStruct, FoundUser.Properties(Property_Map.ActiveDirectoryFieldName).Item(0))
+                        End If
+                    End If
+                Next
 
-                        For Each Property_Map In If(AdditionalProperties, New List(Of IAdditionalActiveDirectoryProperty))
-                            ' StructureFieldName must match a UserRecord property name, since GetProperty
-                            ' is case-sensitive. Each mapped field is set only when the attribute has a
-                            ' value, so an object without userAccountControl keeps EnableRecord False.
-                            If Property_Map.StructureFieldName.ToLower = "enablerecord" Then
-                                If FoundUser.Properties.Contains(Property_Map.ActiveDirectoryFieldName) Then
-                                    UserStruct.GetType.GetProperty(Property_Map.StructureFieldName).SetValue(UserStruct, IsAccountEnabled(FoundUser.Properties(Property_Map.ActiveDirectoryFieldName).Item(0)))
-                                End If
-                            Else
-                                If FoundUser.Properties.Contains(Property_Map.ActiveDirectoryFieldName) Then
-                                    UserStruct.GetType.GetProperty(Property_Map.StructureFieldName).SetValue(UserStruct, FoundUser.Properties(Property_Map.ActiveDirectoryFieldName).Item(0))
-                                End If
-                            End If
-                        Next
-
-                        CType(Result.Result, List(Of IActiveDirectoryStructure)).Add(UserStruct)
-                    Next
-                End Using
-            End Using
+                CType(Result.Result, List(Of IActiveDirectoryStructure)).Add(UserStruct)
+            Next
 
             Result.Success = True
         Catch ex As Exception

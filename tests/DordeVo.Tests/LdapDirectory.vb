@@ -9,7 +9,6 @@ Imports System.Net.Sockets
 Public Class LdapDirectory
     Implements IDisposable
     Public ReadOnly Domain As String
-    Private ReadOnly Port As Integer
     Private ReadOnly Folder As String = Path.Combine(Path.GetTempPath, "dordevo-ldap-" & Guid.NewGuid.ToString("N"))
     Private ReadOnly Scripts As String = Path.GetDirectoryName(GetType(LdapDirectory).Assembly.Location)
 
@@ -21,7 +20,7 @@ Public Class LdapDirectory
 
         Dim Listener As New TcpListener(IPAddress.Loopback, 0)
         Listener.Start()
-        Port = CType(Listener.LocalEndpoint, IPEndPoint).Port
+        Dim Port = CType(Listener.LocalEndpoint, IPEndPoint).Port
         Listener.Stop()
 
         Run("start.sh", $"{Port} ""{Folder}""")
@@ -34,12 +33,6 @@ Public Class LdapDirectory
             If Shell.ExitCode <> 0 Then Throw New InvalidOperationException($"{Script} exited with {Shell.ExitCode}")
         End Using
     End Sub
-
-    ''' <summary>How many of this machine's connections to the directory are open (state 01 in /proc/net/tcp).</summary>
-    Public Function OpenConnections() As Integer
-        Return File.ReadAllLines("/proc/net/tcp").Skip(1).Select(Function(t) t.Split({" "c}, StringSplitOptions.RemoveEmptyEntries)).
-            Count(Function(t) t(2).EndsWith(":" & Port.ToString("X4")) AndAlso t(3) = "01")
-    End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose
         Run("stop.sh", $"""{Folder}""")

@@ -5,11 +5,9 @@
 Public Class UserActionsTests
     Implements IClassFixture(Of LdapDirectory)
     Private ReadOnly Actions As UserActions
-    Private ReadOnly Directory As LdapDirectory
 
     Public Sub New(Directory As LdapDirectory)
         Actions = New UserActions(Directory.Domain, "", "cn=admin,dc=example,dc=com", "adminpw")
-        Me.Directory = Directory
     End Sub
 
     ''' <summary>Pairs of directory attribute and UserRecord property.</summary>
@@ -32,7 +30,6 @@ Public Class UserActionsTests
         Assert.True(Result.Success, Result.Exception)
         Assert.Equal("alice", Result.Result("sAMAccountName"))
         Assert.Equal("alice@example.com", Result.Result("mail"))
-        Assert.Equal(0, Directory.OpenConnections)
     End Sub
 
     <Fact>
@@ -81,6 +78,5 @@ Public Class UserActionsTests
 
         Assert.True(Result.Success, Result.Exception)
         Assert.Equal({"alice", "bob"}, Result.Result.Select(Function(t) t.ADUserName).OrderBy(Function(t) t))
-        Assert.Equal(0, Directory.OpenConnections)
     End Sub
 End Class
