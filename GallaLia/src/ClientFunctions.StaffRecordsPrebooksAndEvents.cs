@@ -396,8 +396,8 @@ namespace GallaLia
         /// </summary>
         public static bool IsTokenValid(NetworkInfo networkInfo, string Token)
         {
-            var client = Helpers.CreateWebRequest(networkInfo, "GET", "IsTokenValid/" + Token, true);
-            return Helpers.RunWebRequest<bool>(client);
+            var request = Helpers.CreateWebRequest(networkInfo, "GET", "IsTokenValid/" + Token, true);
+            return Helpers.RunWebRequest<bool>(request);
         }
 
         public static int CountEventAttendeesPresent(NetworkInfo networkInfo, string EventID)
